@@ -1,0 +1,104 @@
+Partial Public Class ScoreType
+
+#Region " Format Dialog Stuff "
+
+    Private Sub AddBars(ByVal N)
+        Dim i, p As Integer
+        For i = 1 To N
+            ' Find the end again on each pass, because every inserted bar moves it.
+            p = EndOfScore()
+            InsertBar("Before", 1, p)
+        Next
+    End Sub
+
+    Private Sub RemoveLastBarline()
+        Dim p As Integer
+        p = EndOfScore()
+        p = PreviousSlot(p)
+        DeleteSlot(p)
+    End Sub
+
+    Public Sub PutStaveData(ByVal st)
+        Dim b1, b2 As Boolean
+        Dim byteoff As Integer
+        Dim p As Integer
+
+        ' Scan the staves to find the correct stave block
+        byteoff = 4
+        For n As Integer = 1 To st
+            byteoff = NextBlock(byteoff)
+        Next
+
+        ' Read the stored pitch-map flag before the new settings overwrite it. Comparing old and
+        ' new decides whether 32 cells are inserted or removed.
+        b1 = (SCD(byteoff + 3) And &H2000000) <> 0
+        b2 = (STD.stdata1 And &H2000000) <> 0
+        PutInteger(byteoff + 3, STD.stdata1)
+        PutInteger(byteoff + 4, STD.stdata2)
+        PutInteger(byteoff + 5, STD.stdata3)
+
+        If b1 And Not b2 Then
+            MoveData(byteoff + 6, -32)
+            ' The two offsets at +1 and +2 shift by the same 32 cells so the data after them can
+            ' still be found.
+            Increment(byteoff + 1, -32)
+            Increment(byteoff + 2, -32)
+        End If
+        If b2 And Not b1 Then
+            MoveData(byteoff + 6, 32)
+            Increment(byteoff + 1, 32)
+            Increment(byteoff + 2, 32)
+        End If
+        If b2 Then
+            PutIntegers(byteoff + 6, 32, STD.stpitchmap)
+        End If
+
+        p = byteoff + 2
+        ' Each string starts where the length stored at p points, so name, abbreviation and voice
+        ' must be written in this order.
+        p += SCD(p) : ChangeString(byteoff, 0, p, STD.stname)
+        p += SCD(p) : ChangeString(byteoff, 0, p, STD.stabbreviation)
+        p += SCD(p) : ChangeString(byteoff, 0, p, STD.stvoice)
+
+        '
+        ' Now fix up the score level data not normally accessed by user
+        ' 
+        byteoff = 4  ' skip over headers
+        byteoff = NextSystemPtr(byteoff, 0)
+        p = ScanSlotForCode(byteoff, -1, "SD") ' start next system slot, look for score data
+        PutInteger(p + 6 + cst, STD.stdata3)
+
+        ExtendAndUpdate()
+    End Sub
+
+#End Region
+
+#Region " Score and Editing Utilities "
+
+    Private Function textlen(ByVal text)
+        Dim n As Integer
+        ' Cells needed for a string. For example, 5 characters give (5+8)>>2 = 3.
+        n = (Len(text) + 8) >> 2 : Return n
+    End Function
+
+    ''' <summary>
+    ''' If a exceeds b, the result is b.
+    ''' </summary>
+    Private Function limit(ByVal x As Integer, ByVal a As Integer, ByVal b As Integer)
+        If x < a Then x = a
+        If x > b Then x = b
+        Return x
+    End Function
+#End Region
+
+    Public Delegate Sub UpdateThisScoreEventHandler(ByVal s As Integer)
+    Public Sub ResetAllCanvases(ByVal fnum) ' May need reset all windows
+        Dim cnvs As CanvasType
+        For Each cnvs In Canvas
+            If cnvs IsNot Nothing Then
+                ' Only canvases showing this score with the same fnum are reset.
+                If (cnvs.ScNo = ThisScNo) And (cnvs.fnum = fnum) Then cnvs.ResetCanvas()
+            End If
+        Next
+    End Sub
+End Class
