@@ -29,6 +29,45 @@ Partial Public Class MDIWindow
     Dim clefoffset() As Integer
     Dim accshift() As Integer
 
+    Private Sub MDIWindow_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        setfonts(My.Settings.BodyTextFontFamily, My.Settings.SansSerifFontFamily)
+        setsymbols()
+        LoadGuitarChords()
+        ' The device arrays are 1-based: element 0 stays an unopened port, and element 1 exists
+        ' even with no device, since MIDIDeviceMap defaults to 1.
+        MIDIOutDevices = API.NumOutDevices()
+        ReDim MIDIOutDevice(Max(MIDIOutDevices, 1))
+        For i As Integer = 0 To MIDIOutDevice.Length - 1
+            MIDIOutDevice(i) = New MIDIOutputPort
+            If (i > 0) And (i <= MIDIOutDevices) Then MIDIOutDevice(i).OpenMidiPort(i - 1)
+        Next
+        MIDIInDevices = API.NumInDevices()
+        ReDim MIDIInDevice(Max(MIDIInDevices, 1))
+        For i As Integer = 0 To MIDIInDevice.Length - 1
+            MIDIInDevice(i) = New MidiInputPort
+            If (i > 0) And (i <= MIDIInDevices) Then MIDIInDevice(i).OpenMidiInPort(i - 1)
+        Next
+        LoadMidiSetupData()
+        SetHeaderDialogRadioButtons()
+        ReDim Score(0), Canvas(0)
+    End Sub
+
+    ''' <summary>
+    ''' Sends the stave's bank select and program change to its port and channel at once.
+    ''' A program byte of 0 means no change; the bank bytes and the program byte are stored plus one.
+    ''' </summary>
+    Public Sub SendPCNow(ByVal stdata1 As Integer, ByVal stdata2 As Integer)
+        Dim dev As MIDIOutputPort = FindMIDIDevice(stdata1 And &H3FFFFFFF)
+        Dim ch As Integer = stdata1 And &HF
+        Dim pc As Integer = stdata2 And &HFF
+        Dim lsb As Integer = (stdata2 >> 8) And &HFF
+        Dim msb As Integer = (stdata2 >> 16) And &HFF
+        If pc = 0 Then Exit Sub
+        If msb > 0 Then dev.SendMsg(&HB0 Or ch Or ((msb - 1) << 16))
+        If lsb > 0 Then dev.SendMsg(&HB0 Or ch Or (32 << 8) Or ((lsb - 1) << 16))
+        dev.SendMsg(&HC0 Or ch Or ((pc - 1) << 8))
+    End Sub
+
     Private Sub PlayNotecluster()
 
         Dim i, beatadjust, beatstep, value As Integer

@@ -254,6 +254,15 @@ Module MainModule
         NoteNumber = n
     End Function
 
+    ''' <summary>
+    ''' If a exceeds b, the result is b.
+    ''' </summary>
+    Public Function limit(ByVal x As Integer, ByVal a As Integer, ByVal b As Integer)
+        If x < a Then x = a
+        If x > b Then x = b
+        Return x
+    End Function
+
     Public Sub LoadGuitarChords()
         Dim s As String
         Dim p, q As Integer

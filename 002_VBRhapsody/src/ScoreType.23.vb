@@ -81,17 +81,8 @@ Partial Public Class ScoreType
         n = (Len(text) + 8) >> 2 : Return n
     End Function
 
-    ''' <summary>
-    ''' If a exceeds b, the result is b.
-    ''' </summary>
-    Private Function limit(ByVal x As Integer, ByVal a As Integer, ByVal b As Integer)
-        If x < a Then x = a
-        If x > b Then x = b
-        Return x
-    End Function
 #End Region
 
-    Public Delegate Sub UpdateThisScoreEventHandler(ByVal s As Integer)
     Public Sub ResetAllCanvases(ByVal fnum) ' May need reset all windows
         Dim cnvs As CanvasType
         For Each cnvs In Canvas

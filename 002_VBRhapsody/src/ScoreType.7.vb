@@ -432,7 +432,7 @@ Partial Public Class ScoreType
     Sub PutInteger(ByVal ptr As Integer, ByVal value As Integer)
         ' An unchanged value adds no undo entry.
         If SCD(ptr) = value Then Exit Sub
-        UND.AddChange(16777217, ptr, SCD(ptr), value)
+        UND.AddChange(New Integer() {16777217, ptr, SCD(ptr), value})
         SCD(ptr) = value
 
     End Sub

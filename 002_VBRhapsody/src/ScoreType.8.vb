@@ -18,6 +18,9 @@ Partial Public Class ScoreType
         Next
         UND.AddChange(ptrs)
     End Sub
+    Sub PutIntegers(ByVal ptr, ByVal n, ByVal v0, ByVal v1, ByVal v2, Optional ByVal v3 = 0)
+        PutIntegers(ptr, n, New Integer() {v0, v1, v2, v3})
+    End Sub
 
     ' GetInt - returns score integer at ptr
     Function GetInt(ByVal ptr)
