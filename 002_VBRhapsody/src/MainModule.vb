@@ -319,7 +319,7 @@ Module MainModule
                 NumInstruments += 1
                 ReDim Preserve MIDIInstrument(NumInstruments)
                 MIDIInstrument(NumInstruments) = New MIDIInstrumentType
-                instrument = DirectoryName.Substring(DirectoryName.LastIndexOf("\") + 1)
+                instrument = System.IO.Path.GetFileName(DirectoryName)
                 MIDIInstrument(NumInstruments).MIDIinstrumentname = instrument
                 iFileName = DirectoryName & "\Tones.txt"
                 If System.IO.File.Exists(iFileName) Then

@@ -66,7 +66,7 @@ Partial Public Class ScoreType
         byteoff = 4  ' skip over headers
         byteoff = NextSystemPtr(byteoff, 0)
         p = ScanSlotForCode(byteoff, -1, "SD") ' start next system slot, look for score data
-        PutInteger(p + 6 + cst, STD.stdata3)
+        PutInteger(p + 6 + st, STD.stdata3)
 
         ExtendAndUpdate()
     End Sub

@@ -1,0 +1,176 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+Imports System.Linq
+
+''' <summary>Score engine jobs 6-11: transposition, block edits, staves, formats, headings, MainModule helpers.</summary>
+Public Class EngineTests2
+
+    ''' <summary>A new score as loadXMLfile makes it: the Empty resource plus one stave per clef given.</summary>
+    Friend Shared Function Blank(ParamArray clefs() As Integer) As ScoreType
+        Dim s = NewScore(), f = Path.GetTempFileName()
+        File.WriteAllBytes(f, VBRhapsody.My.Resources.Empty)
+        s.LoadScore(f)
+        NewStaves(0).stdata1 = clefs.Length
+        For i = 1 To clefs.Length
+            NewStaves(i) = New StaveData With {.stdata1 = i - 1, .stdata3 = &H600060, .stclef = clefs(i - 1), .stkey = 8,
+                .stname = "S" & i, .stabbreviation = "s" & i, .stvoice = ""}
+        Next
+        s.cst = 0
+        s.AddStaves(True, False)
+        Return s
+    End Function
+
+    ''' <summary>The codes of the block at p as "NAME stave:word1" items, e.g. "CL1:1 KS2:8".</summary>
+    Friend Shared Function Codes(s As ScoreType, p As Integer) As String
+        Dim r As New List(Of String), c = p + 3
+        Do Until s.EndOfCodes(c)
+            r.Add(s.SS(c) & s.GetByte(c, 2) & ":" & Hex(s.SCD(c + 1)))
+            c = s.NextCode(c)
+        Loop
+        Return String.Join(" ", r)
+    End Function
+
+    ''' <summary>The SD code of the first system of format 0.</summary>
+    Friend Shared Function SD(s As ScoreType) As Integer
+        Dim p = 4
+        Do : p = s.NextBlock(p) : Loop Until s.SSSS(p) = "**SY"
+        Return s.ScanSlotForCode(p, -1, "SD")
+    End Function
+
+    Friend Shared Function StaveName(s As ScoreType, st As Integer) As String
+        Dim d As New StaveData
+        ReDim d.stpitchmap(31)
+        s.GetStaveData(d, st)
+        Return d.stname
+    End Function
+
+    ''' <summary>Runs job; a message box it shows is closed and its text returned ("" if none).</summary>
+    Friend Shared Function CloseBox(job As Action) As String
+        Dim text As String = "", done As Boolean
+        Dim watcher As New Threading.Thread(
+            Sub()
+                For i = 1 To 200
+                    If done Then Exit Sub
+                    Threading.Thread.Sleep(50)
+                    For Each f As Form In Application.OpenForms
+                        If f.GetType().Name = "MessageBoxForm" Then
+                            text = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+                            f.Invoke(Sub() f.Close())
+                            Exit Sub
+                        End If
+                    Next
+                Next
+            End Sub)
+        watcher.IsBackground = True
+        watcher.Start()
+        Try
+            job()
+        Finally
+            done = True
+            watcher.Join()
+        End Try
+        Return text
+    End Function
+
+    ' Job 8
+    <Fact>
+    Public Sub StavesAreAddedMovedPutAndDeleted()
+        Dim s = Blank(1, 5, 1), cl = s.NextSlot(4)
+        Assert.Equal(3, s.SCD(7))
+        Assert.Equal("CL3:1 CL2:5 CL1:1", Codes(s, cl))
+        s.MoveStave(1)
+        Assert.Equal("S2", StaveName(s, 1))
+        Assert.Equal("S1", StaveName(s, 2))
+        Assert.Equal("CL3:1 CL1:5 CL2:1", Codes(s, s.NextSlot(4)))
+        ' New data for stave 3 while the cursor is on stave 1.
+        STD = New StaveData
+        ReDim STD.stpitchmap(31)
+        s.GetStaveData(STD, 3)
+        STD.stname = "Flute and piccolo" : STD.stdata1 = STD.stdata1 Or &H2000000 : STD.stpitchmap(0) = &H1020304 : STD.stdata3 = &H500040
+        s.cst = 1
+        s.PutStaveData(3)
+        Dim d As New StaveData
+        ReDim d.stpitchmap(31)
+        s.GetStaveData(d, 3)
+        Assert.Equal({"Flute and piccolo", "s3"}, {d.stname, d.stabbreviation})
+        Assert.Equal(&H1020304, d.stpitchmap(0))
+        Assert.Equal(&H2000002, s.GetStaveData1(3))
+        Assert.Equal(&H500040, d.stdata3)
+        Dim p = SD(s)
+        Assert.Equal({&H600060, &H600060, &H500040}, {s.SCD(p + 7), s.SCD(p + 8), s.SCD(p + 9)})
+        s.DeleteStave(1)
+        Assert.Equal(2, s.SCD(7))
+        Assert.Equal("S1", StaveName(s, 1))
+        Assert.Equal("Flute and piccolo", StaveName(s, 2))
+        Assert.Equal("CL2:1 CL1:1", Codes(s, s.NextSlot(4)))
+        p = SD(s)
+        Assert.Equal({&H600060, &H500040, 0}, {s.SCD(p + 7), s.SCD(p + 8), s.SCD(p + 9)})
+    End Sub
+
+    ' Job 10
+    <Fact>
+    Public Sub HeadingsAndFontsComeBack()
+        Dim s = Blank(1), cfg = VBRhapsody.Settings.Default
+        s.SetDefaultHeadings()
+        s.GetHeadings()
+        Assert.Equal(cfg.PageNoText, HeaderText(7))
+        Assert.Equal(cfg.Hpos1, HeaderPos(1))
+        Assert.Equal(cfg.Font1.Name, HeaderFont(1).Name)
+        HeaderText(1) = "Sonata" : HeaderFont(1) = New Font("DejaVu Sans", 20, FontStyle.Bold) : HeaderPos(1) = 2
+        HeaderText(6) = "Footer text" : HeaderPos(6) = 1
+        s.SetHeadings()
+        HeaderText(1) = "" : HeaderText(6) = "" : HeaderPos(1) = 0
+        s.GetHeadings()
+        Assert.Equal({"Sonata", "Footer text", cfg.PageNoText}, {HeaderText(1), HeaderText(6), HeaderText(7)})
+        Assert.Equal({2, 1}, {HeaderPos(1), HeaderPos(6)})
+        Assert.Equal("DejaVu Sans Bold 20", HeaderFont(1).Name & " " & HeaderFont(1).Style.ToString() & " " & HeaderFont(1).Size)
+        s.InsertFont(1, "DejaVu Sans Mono")
+        s.InsertFont(2, "Serif")
+        Assert.Equal({"DejaVu Sans Mono", "Serif", "Times New Roman"}, {s.GetFontByNumber(1), s.GetFontByNumber(2), s.GetFontByNumber(3)})
+        Assert.Equal("**ST", s.SSSS(s.NextBlock(4)))
+    End Sub
+
+    ' Job 11
+    <Fact>
+    Public Sub MainModuleHelpers()
+        Start()
+        Assert.Equal({"C5", "Bb5", ""}, {NoteName(60), NoteName(70), NoteName(0)})
+        Assert.Equal({60, 46, 127, -1}, {NoteNumber("C5"), NoteNumber("Bb3"), NoteNumber("G10"), NoteNumber("G#10")})
+        Dim f = GetFont("DejaVu Sans.Bold Italic", 12)
+        Assert.Equal("DejaVu Sans Bold, Italic 12", f.Name & " " & f.Style.ToString() & " " & f.Size)
+        Dim n As New NumericUpDown With {.Minimum = 0, .Maximum = 10}
+        SetValue(n, 20)
+        Assert.Equal(10D, n.Value)
+        Dim c As New ComboBox
+        c.Items.AddRange({"8", "10", "12"})
+        SetIndex(c, 9)
+        Assert.Equal(1, c.SelectedIndex)
+    End Sub
+
+    <Fact>
+    Public Sub PortSettingsFindDeviceAndInstrument()
+        Start()
+        Dim cfg = VBRhapsody.Settings.Default
+        Try
+            cfg.Port2Settings = "Stand-in MIDI Out," & String.Join(",", Enumerable.Repeat("General MIDI", 16)) & ","
+            cfg.Port3Settings = "No such device," & String.Join(",", Enumerable.Repeat("None", 16)) & ","
+            LoadMidiSetupData()
+            Assert.Same(MIDIOutDevice(1), FindMIDIDevice(&H10000003))
+            Assert.Equal("General MIDI", FindMIDIInstrument(&H10000003).MIDIinstrumentname)
+            Assert.Same(MIDIOutDevice(0), FindMIDIDevice(&H20000003))
+            Assert.Equal("No device allocated", FindMIDIInstrument(&H20000003).MIDIinstrumentname)
+        Finally
+            cfg.Port2Settings = "" : cfg.Port3Settings = ""
+            MIDIDeviceMap = {1, 1, 1, 1}
+            MIDIInstrumentMap = New Integer(3, 15) {}
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CodeStringRefusesBadUserNames()
+        Start()
+        Assert.Equal("", CloseBox(Sub() Assert.Equal("Archimedes", CodeString("Ab cd", True))))
+        Assert.Contains("upper and lower case", CloseBox(Sub() Assert.Equal("Archimedes", CodeString("Abc-defgh", True))))
+        Assert.Contains("at least 6", CloseBox(Sub() Assert.Equal("Archimedes", CodeString("Ab. cd. e", True))))
+    End Sub
+End Class
