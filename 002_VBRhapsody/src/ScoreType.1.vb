@@ -8,7 +8,7 @@ Partial Public Class ScoreType
         Dim flag As Boolean
 
         n = cluster(2) And 15 : g = (cluster(2) >> 4) And 15
-        ' A remainder shorter than a 64th cannot be written; dropping it ends the callers' loops.
+        ' A length shorter than a 64th cannot be written; dropping it ends the callers' loops.
         If (cluster(0) > 0 And cluster(0) < 6) Or slptr = 0 Then cluster(0) = 0 : Return 0
 
         Select Case action
@@ -37,7 +37,12 @@ Partial Public Class ScoreType
             Case Else
                 cluster(0) = 0 : Return 0
         End Select
-        If action <> "Next" And cluster(0) > 0 Then SetMicrobeats(slptr)
+        If cluster(0) > 0 Then
+            If action <> "Next" Then SetMicrobeats(slptr)
+            ' a remainder too short to write is dropped now, so that no tie is left hanging
+            w = NoteDuration(GetBestNoteValue(cluster(0), GetNibble(slptr + 2, 1), st))
+            If cluster(0) - w < 6 Then cluster(0) = w
+        End If
 
         ' MIDI key numbers arrive in bits 24-30; they are spelt as positions for this stave.
         For i = 3 To n + g + 2
