@@ -56,15 +56,13 @@ Partial Public Class ScoreType
         End If
 
         ' Merge: main notes in ascending position, skipping one already there, then grace notes.
+        ' The notes share the cluster's value; a cluster of grace notes only takes theirs.
         m = SCD(p + 3) And 15
         If m = 0 And n > 0 Then
             w = cluster(0) And &H7FFFFFFF
-            If cluster(0) > 0 Then
-                w = GetBestNoteValue(cluster(0), GetNibble(slptr + 2, 1), st)
-                cluster(0) = cluster(0) - NoteDuration(w)
-            End If
+            If cluster(0) > 0 Then w = GetBestNoteValue(cluster(0), GetNibble(slptr + 2, 1), st)
             PutInteger(p + 1, w)
-            PutInteger(p + 2, (cluster(1) And &HFFFFF) Or ((cluster(0) > 0) And &H20000))
+            PutInteger(p + 2, cluster(1) And &HFFFFF)
         ElseIf cluster(1) >= 0 Then
             SetBits(p + 2, cluster(1) And &H20000)
         End If
@@ -210,7 +208,7 @@ Partial Public Class ScoreType
         DeleteCode(slptr, ScanSlotForCode(slptr, 1, "RS"))
         r = annacrucis
         NewRest(slptr, 1, 0, r, 32, True, True)
-        ' the rest of the first bar starts after the pickup
+        ' the other slots of the first bar start after the pickup
         p = NextSlot(slptr)
         Do Until IsBarline(p)
             If GetNibble(p + 2, 1) < annacrucis Then PutNibble(p + 2, 1, annacrucis)
