@@ -38,7 +38,9 @@ Public Class ImportTests
 </score-partwise>
 "
 
-    ' One entry per slot: "|" and the bar length for a barline, else the beat and its codes.
+    ' One entry per slot: "|" and the bar length for a barline, else the beat; E for an end bar;
+    ' then its codes with stave: NC=value (hex), ~ tied, (note positions, g before grace notes);
+    ' RS=value/word 2 (position, 40 pickup, 80 hidden); DN=mark@height; VC=program.
     Friend Shared Function Dump(sc As ScoreType) As String
         Dim s As String = "", c As String, p, q, i, n As Integer
         p = sc.NextSlot(4)
