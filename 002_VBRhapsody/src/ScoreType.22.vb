@@ -131,6 +131,7 @@ Partial Public Class ScoreType
                 End If
 
                 If SlotIsEmpty(zptr) Then
+                    If zptr = exptr Then exptr -= 1
                     DeleteSlot(zptr)
                     z = 1
                 End If

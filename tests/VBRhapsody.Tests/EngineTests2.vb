@@ -20,12 +20,63 @@ Public Class EngineTests2
         Return s
     End Function
 
-    ''' <summary>The codes of the block at p as "NAME stave:word1" items, e.g. "CL1:1 KS2:8".</summary>
+    ''' <summary>The codes of the block at p as "NAME stave:word1" items, e.g. "CL1:1 KS2:8", with
+    ''' (position/accidental) per head for a cluster.</summary>
     Friend Shared Function Codes(s As ScoreType, p As Integer) As String
         Dim r As New List(Of String), c = p + 3
         Do Until s.EndOfCodes(c)
-            r.Add(s.SS(c) & s.GetByte(c, 2) & ":" & Hex(s.SCD(c + 1)))
+            Dim t = s.SS(c) & s.GetByte(c, 2) & ":" & Hex(s.SCD(c + 1))
+            If s.SS(c) = "GC" Then t &= s.GetString(c + 3)
+            If s.SS(c) = "NC" Then
+                For h = 1 To s.SCD(c + 3) And 15
+                    t &= If(h = 1, "(", ",") & (s.SCD(c + 3 + h) And 63) & "/" & ((s.SCD(c + 3 + h) >> 8) And 7)
+                Next
+                t &= ")"
+            End If
+            r.Add(t)
             c = s.NextCode(c)
+        Loop
+        Return String.Join(" ", r)
+    End Function
+
+    Const Xml As String = "<score-partwise><part-list><score-part id=""P1""/><score-part id=""P2""/></part-list>
+<part id=""P1""><measure><attributes><divisions>1</divisions><key><fifths>1</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time>
+<clef><sign>G</sign><line>2</line></clef></attributes>
+<note><pitch><step>C</step><octave>5</octave></pitch><duration>1</duration><type>quarter</type></note>
+<note><pitch><step>D</step><octave>5</octave></pitch><duration>1</duration><type>quarter</type></note>
+<note><pitch><step>E</step><octave>5</octave></pitch><duration>1</duration><type>quarter</type></note>
+<note><pitch><step>F</step><alter>1</alter><octave>5</octave></pitch><duration>1</duration><type>quarter</type></note></measure>
+<measure><note><pitch><step>G</step><octave>5</octave></pitch><duration>4</duration><type>whole</type></note></measure></part>
+<part id=""P2""><measure><attributes><divisions>1</divisions><key><fifths>1</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time>
+<clef><sign>F</sign><line>4</line></clef></attributes>
+<note><pitch><step>C</step><octave>3</octave></pitch><duration>4</duration><type>whole</type></note></measure>
+<measure><note><pitch><step>G</step><octave>2</octave></pitch><duration>4</duration><type>whole</type></note></measure></part>
+</score-partwise>"
+
+    ''' <summary>Two bars in G major, 4/4: treble C D E F# | G, bass C | G.</summary>
+    Friend Shared Function Load() As ScoreType
+        Dim s = NewScore(), f = Path.GetTempFileName()
+        File.WriteAllText(f, Xml)
+        s.loadXMLfile(f)
+        Return s
+    End Function
+
+    ''' <summary>The n-th slot holding a note cluster.</summary>
+    Friend Shared Function NoteSlot(s As ScoreType, n As Integer) As Integer
+        Dim p = s.NextSlot(4)
+        Do Until s.EndOfScore(p)
+            If s.ScanSlotForCode(p, -1, "NC") Then n -= 1 : If n = 0 Then Return p
+            p = s.NextSlot(p)
+        Loop
+        Return 0
+    End Function
+
+    ''' <summary>From the first note on: "|" for a barline, else the slot's beat.</summary>
+    Friend Shared Function Beats(s As ScoreType) As String
+        Dim r As New List(Of String), p = NoteSlot(s, 1)
+        Do Until s.EndOfScore(p)
+            r.Add(If(s.IsBarline(p), "|", CStr(s.GetNibble(p + 2, 1))))
+            p = s.NextSlot(p)
         Loop
         Return String.Join(" ", r)
     End Function
@@ -71,6 +122,81 @@ Public Class EngineTests2
         End Try
         Return text
     End Function
+
+    ' Job 6
+    <Fact>
+    Public Sub TranspositionMovesNotesKeysAndChords()
+        Dim s = Load(), ks = s.NextSlot(s.NextSlot(4))
+        s.cptr = NoteSlot(s, 1) : s.cst = 1 : s.cpos = 0
+        s.InsertGuitarChord("Before", GuitarChords(0, 0), GuitarChordNames(0, 0))
+        Assert.Equal({"GC1:0C", "NC2:6(31/0) NC1:4(33/0)"}, {Codes(s, s.cptr), Codes(s, s.NextSlot(s.cptr))})
+        ' G major up a tone is A major: every note a step higher, the chord C becomes D.
+        s.TransposeScore(2)
+        Assert.Equal("KS2:B KS1:B", Codes(s, ks))
+        Assert.Equal({"GC1:0D", "NC2:6(32/0) NC1:4(34/0)"}, {Codes(s, s.cptr), Codes(s, NoteSlot(s, 1))})
+        ' Stave 1 up a semitone more is B flat major: D becomes E flat, the chord Eb.
+        s.TransposeStave(1, 1)
+        Assert.Equal("KS2:B KS1:6", Codes(s, ks))
+        Assert.Equal({"GC1:0Eb", "NC2:6(32/0) NC1:4(35/0)"}, {Codes(s, s.cptr), Codes(s, NoteSlot(s, 1))})
+        ' Without keys: stave 2 (still A major) up a semitone, D to E flat, A to B flat.
+        s.TransposeBlock(-1, -1, 2, 2, 1, False, -1)
+        Assert.Equal("KS2:B KS1:6", Codes(s, ks))
+        Assert.Equal("NC2:6(33/2)", Codes(s, NoteSlot(s, 1)).Split(" "c)(0))
+        Assert.Equal("NC2:6(30/2)", Codes(s, NoteSlot(s, 5)).Split(" "c)(0))
+        Dim d1 = s.GetStaveData1(1)
+        s.cst = 1
+        s.ChangeTransposeInterval(3)
+        Assert.Equal(d1 + &H300, s.GetStaveData1(1))
+    End Sub
+
+    ' Job 7
+    <Fact>
+    Public Sub BlockEditsChangeTheSelectionOnly()
+        Dim s = Load()
+        s.sbptr = NoteSlot(s, 2) : s.ebptr = NoteSlot(s, 3) : s.sbst = 1 : s.ebst = 1
+        s.ShiftBlock(2, 1, False)
+        Assert.Equal({"NC1:4(33/0)", "NC1:4(36/0)", "NC1:4(37/0)", "NC1:4(36/0)"}, {Codes(s, NoteSlot(s, 1)).Split(" "c)(1), Codes(s, NoteSlot(s, 2)), Codes(s, NoteSlot(s, 3)), Codes(s, NoteSlot(s, 4))})
+        s.ModifyBlock(3, 11, 3, 3, 0)
+        Assert.Equal("0 96 144 192 | 0", Beats(s))
+        s.ModifyBlock(4, 3, 0, 3, 0)
+        s.ReTailBlock(s.sbptr, s.ebptr, 1, 1, 2)
+        Assert.Equal(&H10003, s.SCD(NoteSlot(s, 3) + 5))
+        Assert.Equal(0, s.SCD(NoteSlot(s, 4) + 5))
+        s.cptr = NoteSlot(s, 1) : s.cst = 1 : s.cpos = 0
+        s.ChangeNoteValue(5, False)
+        Assert.Equal("NC2:6(31/0) NC1:5(33/0)", Codes(s, NoteSlot(s, 1)))
+        ' Clearing the two selected notes leaves the next one (F sharp) alone.
+        s.ClearBlock(s.sbptr, s.ebptr, 1, 1, "Notes and rests")
+        Assert.Equal("NC1:4(36/0)", Codes(s, NoteSlot(s, 2)))
+        Assert.Equal("NC2:6(28/0) NC1:6(37/0)", Codes(s, NoteSlot(s, 3)))
+        s.ClearScore()
+        Assert.Equal("CL2:5 CL1:1", Codes(s, s.NextSlot(4)))
+        Assert.True(s.EndOfScore(s.NextSlot(s.NextSlot(4))))
+    End Sub
+
+    <Fact>
+    Public Sub BlockIsReBarredCopiedAndInsertedIntoAnotherScore()
+        Dim s = Load()
+        s.InsertTimesig("At", {2, 4}, s.NextSlot(s.NextSlot(s.NextSlot(4))))
+        s.sbptr = NoteSlot(s, 1) : s.ebptr = NoteSlot(s, 5) : s.sbst = 1 : s.ebst = 2
+        s.ReBarBlock()
+        Assert.Equal("0 96 | 0 96 | 0", Beats(s))
+        ReDim Preserve Score(1)
+        Score(1) = s : s.ThisScNo = 1
+        Dim d = Load()
+        ' Bar 2 of the source (E, F sharp) goes in before the destination's E, on stave 2.
+        d.cptr = NoteSlot(d, 3) : d.cst = 2
+        Assert.True(s.CopyBlock(NoteSlot(s, 3), NoteSlot(s, 4), 1, 1, 0, "Everything", True, 0))
+        Assert.Equal("0 96 0 96 192 288 | 0", Beats(d))
+        Assert.Equal({"NC2:4(35/0)", "NC2:4(36/0)"}, {Codes(d, NoteSlot(d, 3)), Codes(d, NoteSlot(d, 4))})
+        ' The words of the source's first note slot go in after the destination's first.
+        Dim p = NoteSlot(s, 1), w(s.GetNibble(p + 1, 0) - 1) As Integer
+        Array.Copy(s.SCD, p, w, 0, w.Length)
+        d.cptr = NoteSlot(d, 1)
+        d.InsertData(w, 2)
+        Assert.Equal(Codes(d, NoteSlot(d, 1)), Codes(d, NoteSlot(d, 2)))
+        Assert.Equal("0 0 96 0 96 192 288 | 0", Beats(d))
+    End Sub
 
     ' Job 8
     <Fact>
