@@ -1,6 +1,11 @@
 Option Strict On
 Option Explicit On
 Public Class StaveSelector
+    Private Sub StaveSelector_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' One item per stave of the current score, in stave order: item i is stave i + 1.
+        Me.CheckedListBox1.Items.AddRange(Score(CScNo).GetStaveList().ToArray())
+    End Sub
+
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         ' The caller reads this result once Close returns.
         Me.DialogResult = Windows.Forms.DialogResult.OK

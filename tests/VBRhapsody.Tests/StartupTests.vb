@@ -1,3 +1,5 @@
+Imports System.Linq
+Imports System.Windows.Forms
 Public Class StartupTests
 
     <Fact>
@@ -11,5 +13,131 @@ Public Class StartupTests
         Assert.NotEqual(0, MIDIOutDevice(1).DeviceHandle)
         Assert.Equal("Stand-in MIDI In", MIDIInDevice(1).Info.Label.Trim(Chr(0)))
         Assert.Equal(0, MIDIOutDevice(0).DeviceHandle)
+    End Sub
+End Class
+
+Public Class WindowTests
+    ''' <summary>A new score built as LoadMidiData builds one: the Empty resource, then the staves of NewStaves.</summary>
+    Private Shared Function ScoreWithStaves(ParamArray staves() As StaveData) As ScoreType
+        Dim s As ScoreType = NewScore()
+        Dim b() As Byte = VBRhapsody.My.Resources.Empty
+        Dim w(b.Length \ 4 - 1) As Integer
+        Buffer.BlockCopy(b, 0, w, 0, b.Length)
+        s.CopyScoreData(w)
+        NewStaves(0).stdata1 = staves.Length
+        staves.CopyTo(NewStaves, 1)
+        s.cst = 0
+        s.AddStaves(True, False)
+        s.InitializeScore()
+        Return s
+    End Function
+
+    Private Shared Function Stave(name As String, d1 As Integer, d2 As Integer) As StaveData
+        Return New StaveData With {.stname = name, .stabbreviation = "", .stvoice = "", .stdata1 = d1, .stdata2 = d2, .stclef = 1, .stkey = 8}
+    End Function
+
+    <Fact>
+    Public Sub RepositioningCursorSendsStaveProgramChange()
+        Dim s = ScoreWithStaves(Stave("Violin", &H8434023, &H40010302), Stave("Viola", &H8434024, &H40000000), Stave("Flute", &H18434025, &H49))
+        TakeMidiOut()
+        s.RepositionCursor(4, 1, 0)
+        Assert.Equal({"0000B3", "0220B3", "0001C3"}, TakeMidiOut())
+        s.RepositionCursor(4, 2, 0) ' program byte 0: no change
+        Assert.Empty(TakeMidiOut())
+        s.RepositionCursor(4, 3, 0) ' port 1, no bank bytes
+        Assert.Equal({"0048C5"}, TakeMidiOut())
+    End Sub
+
+    <Fact>
+    Public Sub MidiInputRaisesEachFedMessage()
+        Start()
+        Dim feed = Path.GetTempFileName()
+        File.WriteAllLines(feed, {"7F3C90", "3C80", "0507B1"})
+        Environment.SetEnvironmentVariable("WINMM_MIDI_IN", feed)
+        Dim got As New List(Of String)
+        Dim h As MidiInputPort.MidiMsgArrivedEventHandler = Sub(m, t)
+                                                                SyncLock got : got.Add(Hex(m) & "@" & t) : End SyncLock
+                                                            End Sub
+        AddHandler MIDIInDevice(1).MidiMsgArrived, h
+        MIDIInDevice(1).StartMidiIn()
+        Dim w = Stopwatch.StartNew()
+        Do While got.Count < 3 And w.ElapsedMilliseconds < 5000 : Threading.Thread.Sleep(20) : Loop
+        MIDIInDevice(1).StopMidiIn()
+        RemoveHandler MIDIInDevice(1).MidiMsgArrived, h
+        Assert.Equal({"7F3C90@0", "3C80@1", "507B1@2"}, got)
+    End Sub
+
+    <Fact>
+    Public Sub InstrumentReadersAnswerFromShippedData()
+        Start()
+        Dim ins = MIDIInstrument(1)
+        Assert.Equal(3, ins.Generation())
+        Assert.Equal({"GM Sounds", "Drum Kits", "XG Voices"}, ins.GetSectionNames())
+        Dim vc As New VoiceChangeData With {.sectionname = "GM Sounds", .instrumentname = "Acoustic Grand Piano", .stylename = "Dark"}
+        Assert.Equal({"Acoustic Grand Piano", "Violin"}, ins.GetInstrumentNames(vc))
+        Assert.Equal({"Standard", "Bright", "Dark"}, ins.GetStyles(vc))
+        Assert.False(ins.GetWithKeymapFlag(vc))
+        Assert.True(ins.GetVCvalues(vc))
+        Assert.Equal(&H10301, vc.stdata2)
+        Dim back As New VoiceChangeData
+        ins.SetVCValues(&H10301, back)
+        Assert.Equal({"GM Sounds", "Acoustic Grand Piano", "Dark"}, {back.sectionname, back.instrumentname, back.stylename})
+        vc = New VoiceChangeData With {.sectionname = "XG Voices", .groupname = "Strings", .instrumentname = "Viola"}
+        Assert.Equal({"Pianos", "Strings"}, ins.GetGroupNames(vc))
+        Assert.Equal({"Violin", "Viola"}, ins.GetInstrumentNames(vc))
+        Assert.True(ins.GetVCvalues(vc))
+        ins.SetVCValues(vc.stdata2, back)
+        Assert.Equal({"XG Voices", "Strings", "Viola"}, {back.sectionname, back.groupname, back.instrumentname})
+        Assert.True(ins.GetWithKeymapFlag(New VoiceChangeData With {.sectionname = "Drum Kits"}))
+        Assert.Equal({"Room Kick", "Acoustic Bass Drum", "Bass Drum 1"}, {ins.GetDrumName(&H800109, 35), ins.GetDrumName(&H800101, 35), ins.GetDrumName(&H800109, 36)})
+    End Sub
+
+    <Fact>
+    Public Sub GuitarChordsAreFoundByValue()
+        Dim s = NewScore()
+        Dim key, type As Integer
+        For i = 0 To 11
+            For j = 0 To 11
+                s.GetGchordKeyType(GuitarChords(i, j), key, type)
+                Assert.Equal({i, j}, {key, type})
+            Next
+        Next
+        s.GetGchordKeyType(-5, key, type)
+        Assert.Equal(-1, key)
+    End Sub
+
+    <Fact>
+    Public Sub StaveSelectorListsStavesTicksAllOrNoneAndCloses()
+        ScoreWithStaves(Stave("Violin", &H8434020, 0), Stave("Viola", &H8434021, 0))
+        For Each result In {DialogResult.OK, DialogResult.Cancel}
+            Using f As New StaveSelector
+                f.Show()
+                Dim items = f.CheckedListBox1.Items
+                Assert.Equal({"Violin", "Viola"}, items.Cast(Of String))
+                f.Button1.PerformClick()
+                Assert.Equal(2, f.CheckedListBox1.CheckedItems.Count)
+                f.Button2.PerformClick()
+                Assert.Equal(0, f.CheckedListBox1.CheckedItems.Count)
+                If result = DialogResult.OK Then f.OK_Button.PerformClick() Else f.Cancel_Button.PerformClick()
+                Assert.Equal(result, f.DialogResult)
+                Assert.False(f.Visible)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub HeadingsDialogShowsTabPagesWithAlignmentButtons()
+        Start()
+        Dim d = VBRhapsody.My.MyProject.Forms.HeadingsDialog
+        d.Show()
+        Assert.Equal(8, d.TabControl1.TabPages.Count)
+        For j = 0 To 6
+            d.TabControl1.SelectedIndex = j
+            Application.DoEvents()
+            Dim shown = RBC.Cast(Of RadioButton).Where(Function(r) r.Visible).Select(Function(r) r.Text)
+            Dim expect = {"Left", "Right", "Centred", "Inside", "Outside", "Top", "Bottom"}
+            Assert.Equal(If(j = 6, expect, expect.Take(5)), shown)
+        Next
+        d.Hide()
     End Sub
 End Class
