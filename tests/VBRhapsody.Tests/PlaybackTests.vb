@@ -16,6 +16,7 @@ Public Class PlaybackTests
         b.Slot(0, 0, Code2("CL", 1, 1), Code2("CL", 2, 5))
         b.Slot(0, 0, Code2("KS", 1, 8), Code2("KS", 2, 8))
         b.Slot(0, 0, Code2("TS", 0, &H404), Code3("TP", 0, 960), Code3("VO", 2, 11))
+        b.Slot(0, 0, {Code("VC", 2, 4), 0, &H10029, 13})                ' bank MSB 0, program 41
         b.Slot(0, 0, NC(1, 4, 0, 0, 26, 28), NC(2, 5, 0, 0, 31))         ' chord C4 E4; C3
         b.Slot(96, 0, NC(1, 4, &H20000, 0, 30))                          ' G4 tied to ...
         b.Slot(192, 0, NC(1, 5, 0, 0, 30), NC(2, 5, 0, 0, 34))           ' ... G4; F3
@@ -31,6 +32,8 @@ Public Class PlaybackTests
         Window().PlayScore()
         clock.Stop()
         Dim msgs = Array.ConvertAll(TakeMidiOut(), Function(l) Convert.ToInt32(l, 16))
+        Assert.Equal({&HB1, &H28C1}, msgs.Take(2).ToArray())                ' the voice change
+        msgs = msgs.Skip(2).ToArray()
 
         ' 1536 ticks of 625/960 ms, from the first note-on to the last note-off.
         Assert.InRange(clock.ElapsedMilliseconds, 900, 5000)
