@@ -505,8 +505,9 @@ Partial Public Class ScoreType
                                                         ' &HFFF0S is a Short equal to -16, so widened to
                                                         ' Integer it keeps every bit but the low four.
                                                         ' &HFF80S below likewise clears only the low seven
-                                                        ' bits.
-                                                        NewStaves(j).stdata1 = (NewStaves(j).stdata1 And &HFFF0S) Or XMLvalue
+                                                        ' bits. MusicXML numbers channels 1-16; the nibble
+                                                        ' is the 0-based channel SoundNote sends on.
+                                                        NewStaves(j).stdata1 = (NewStaves(j).stdata1 And &HFFF0S) Or ((XMLvalue - 1) And &HF)
                                                     Case "midi-program"
                                                         NewStaves(j).stdata2 = (NewStaves(j).stdata2 And &HFF80S) Or XMLvalue
                                                 End Select
