@@ -3,37 +3,83 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Playback: MDIWindow.PlayScore walks Score(PScNo) and sends through the stand-in MIDI device.
-''' Scores are laid out word by word (score-format.md): CL, KS and TS/TP slots, then bars.
 ''' </summary>
 Public Class PlaybackTests
 
-    ' Treble positions (clef 1): C4 26, D4 27, E4 28, G4 30; bass (clef 5): C3 31, F3 34.
-    ' Note values: 4 crotchet, 5 minim, 6 semibreve. Word 2: accent in bits 0-4, &H20000 tied.
+    ' Two parts on MIDI channels 1 and 2, the second with program 41: a chord, a tied note, an
+    ' appoggiatura and a repeated bar.
+    Const Xml As String = "<?xml version=""1.0""?>
+<score-partwise version=""3.1"">
+<part-list>
+<score-part id=""P1""><part-name>Up</part-name><midi-instrument id=""I1""><midi-channel>1</midi-channel></midi-instrument></score-part>
+<score-part id=""P2""><part-name>Down</part-name><midi-instrument id=""I2""><midi-channel>2</midi-channel><midi-program>41</midi-program></midi-instrument></score-part>
+</part-list>
+<part id=""P1"">
+<measure number=""1"">
+<attributes><divisions>1</divisions><key><fifths>0</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time><clef><sign>G</sign><line>2</line></clef></attributes>
+<note><pitch><step>C</step><octave>5</octave></pitch><duration>1</duration><type>quarter</type></note>
+<note><chord/><pitch><step>E</step><octave>5</octave></pitch><duration>1</duration><type>quarter</type></note>
+<note><pitch><step>G</step><octave>4</octave></pitch><duration>1</duration><type>quarter</type><notations><tied type=""start""/></notations></note>
+<note><pitch><step>G</step><octave>4</octave></pitch><duration>2</duration><type>half</type><notations><tied type=""stop""/></notations></note>
+</measure>
+<measure number=""2"">
+<barline location=""left""><repeat direction=""forward""/></barline>
+<note><grace/><pitch><step>D</step><octave>5</octave></pitch><type>eighth</type></note>
+<note><pitch><step>E</step><octave>5</octave></pitch><duration>2</duration><type>half</type></note>
+<note><pitch><step>D</step><octave>5</octave></pitch><duration>2</duration><type>half</type></note>
+<barline location=""right""><repeat direction=""backward""/></barline>
+</measure>
+<measure number=""3"">
+<note><pitch><step>C</step><octave>5</octave></pitch><duration>4</duration><type>whole</type></note>
+</measure>
+</part>
+<part id=""P2"">
+<measure number=""1"">
+<attributes><divisions>1</divisions><key><fifths>0</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time><clef><sign>F</sign><line>4</line></clef></attributes>
+<note><pitch><step>C</step><octave>3</octave></pitch><duration>2</duration><type>half</type></note>
+<note><pitch><step>F</step><octave>3</octave></pitch><duration>2</duration><type>half</type></note>
+</measure>
+<measure number=""2"">
+<barline location=""left""><repeat direction=""forward""/></barline>
+<note><pitch><step>C</step><octave>3</octave></pitch><duration>4</duration><type>whole</type></note>
+<barline location=""right""><repeat direction=""backward""/></barline>
+</measure>
+<measure number=""3"">
+<note><pitch><step>C</step><octave>3</octave></pitch><duration>4</duration><type>whole</type></note>
+</measure>
+</part>
+</score-partwise>
+"
 
     <Fact>
-    Public Sub PlaysTwoStavesWithChordTieTempoGraceTremoloAndRepeat()
-        Dim b As New ScoreWords(&H8004000, &H8004001) ' channels 0 and 1
-        b.Slot(0, 0, Code2("CL", 1, 1), Code2("CL", 2, 5))
-        b.Slot(0, 0, Code2("KS", 1, 8), Code2("KS", 2, 8))
-        b.Slot(0, 0, Code2("TS", 0, &H404), Code3("TP", 0, 960), Code3("VO", 2, 11))
-        b.Slot(0, 0, {Code("VC", 2, 4), 0, &H10029, 13})                ' bank MSB 0, program 41
-        b.Slot(0, 0, NC(1, 4, 0, 0, 26, 28), NC(2, 5, 0, 0, 31))         ' chord C4 E4; C3
-        b.Slot(96, 0, NC(1, 4, &H20000, 0, 30))                          ' G4 tied to ...
-        b.Slot(192, 0, NC(1, 5, 0, 0, 30), NC(2, 5, 0, 0, 34))           ' ... G4; F3
-        b.Slot(0, 384, Code2("OB", 0, 4))                                ' start repeat
-        b.Slot(0, 0, NC(1, 5, 0, 1, 28, 27), NC(2, 6, 0, 0, 31))         ' grace D4 then E4; C3
-        b.Slot(192, 0, NC(1, 5, 9, 0, 27))                               ' D4, tremolo
-        b.Slot(0, 384, Code2("OB", 0, 5))                                ' end repeat
-        b.Slot(0, 0, NC(1, 6, 0, 0, 26), NC(2, 6, 0, 0, 31))
-        b.Slot(0, 384)
-        b.Load()
+    Public Sub PlaysImportedScoreWithChordTieTempoGraceTremoloAndRepeat()
+        Dim sc As ScoreType = NewScore()
+        Dim f As String = Path.GetTempFileName()
+        File.WriteAllText(f, Xml)
+        sc.loadXMLfile(f)
+        File.Delete(f)
+        ' In the time-signature slot: tempo 960, and for stave 2 volume 11 and a voice change to
+        ' bank MSB 0 program 42. Bar 2's D5 gets the two-stroke tremolo (accent 9).
+        Dim p As Integer = sc.NextSlot(sc.NextSlot(sc.NextSlot(4)))
+        sc.cst = 2
+        sc.InsertTempVolExp("At", "TP", p, 960, 0, False, False)
+        sc.InsertTempVolExp("At", "VO", p, 11, 0, False, False)
+        sc.InsertVoiceChange("At", p, &H1002A, "Viola")
+        Do Until sc.EndOfScore(p)
+            For q = p + 3 To sc.NextBlock(p) - 1
+                If sc.SS(q) = "NC" AndAlso sc.Stave(q) = 1 AndAlso (sc.SCD(q + 4) And 63) = 34 Then sc.SCD(q + 2) = sc.SCD(q + 2) Or 9
+            Next
+            p = sc.NextSlot(p)
+        Loop
+        sc.cptr = sc.NextSlot(4)
         TakeMidiOut()
         Dim clock = Stopwatch.StartNew()
         Window().PlayScore()
         clock.Stop()
         Dim msgs = Array.ConvertAll(TakeMidiOut(), Function(l) Convert.ToInt32(l, 16))
-        Assert.Equal({&HB1, &H28C1}, msgs.Take(2).ToArray())                ' the voice change
-        msgs = msgs.Skip(2).ToArray()
+        ' stave 2's own program, then its voice change
+        Assert.Equal({&H28C1, &HB1, &H29C1}, msgs.Take(3).ToArray())
+        msgs = msgs.Skip(3).ToArray()
 
         ' 1536 ticks of 625/960 ms, from the first note-on to the last note-off.
         Assert.InRange(clock.ElapsedMilliseconds, 900, 5000)
@@ -42,20 +88,18 @@ Public Class PlaybackTests
         ' mf (the default) plays at 87 and VO 11 at 101 through the default dynamics map.
         Assert.All(ons, Sub(m) Assert.Equal(If((m And 1) = 0, 87, 101), m >> 16))
         Dim count = Function(ch As Integer, pitch As Integer) Array.FindAll(ons, Function(m) (m And &HFFFF) = (&H90 Or ch Or pitch << 8)).Length
-        Assert.Equal(2, count(0, 60))
-        Assert.Equal(3, count(0, 64))          ' once in bar 1, twice in the repeated bar
-        Assert.Equal(1, count(0, 67))          ' the tied note sounds once
-        Assert.Equal(2 * (1 + 16), count(0, 62)) ' grace note and 16 strokes of 12 ticks, twice
+        Assert.Equal(2, count(0, 72))
+        Assert.Equal(3, count(0, 76))            ' once in bar 1, twice in the repeated bar
+        Assert.Equal(1, count(0, 67))            ' the tied note sounds once
+        Assert.Equal(2 * (1 + 16), count(0, 74)) ' grace note and 16 strokes of 12 ticks, twice
         Assert.Equal(4, count(1, 48))
         Assert.Equal(1, count(1, 53))
         Assert.Equal(ons.Length * 2, msgs.Length)
-        ' Chord and bass start together; the tied G4 lasts past F3's start; the grace D4 comes
-        ' before E4 each time; every note-on is ended later by its own note-off.
-        Assert.Equal({&H573C90, &H574090, &H653091}, msgs.Take(3).ToArray())
-        Dim iG4off = Array.IndexOf(msgs, &H574380), iF3on = Array.IndexOf(msgs, &H653591)
-        Assert.True(iG4off > iF3on)
-        Dim iGrace = Array.IndexOf(msgs, &H573E90)
-        Assert.True(iGrace < Array.IndexOf(msgs, &H574090, 3))
+        ' Bass and chord start together; the tied G4 lasts past F3's start; the grace D5 comes
+        ' before E5 each time; every note-on is ended later by its own note-off.
+        Assert.Equal({&H653091, &H574890, &H574C90}, msgs.Take(3).ToArray())
+        Assert.True(Array.IndexOf(msgs, &H574380) > Array.IndexOf(msgs, &H653591))
+        Assert.True(Array.IndexOf(msgs, &H574A90) < Array.IndexOf(msgs, &H574C90, 3))
         Dim sounding As New HashSet(Of Integer)
         For Each m In msgs
             If (m And &HF0) = &H90 Then Assert.True(sounding.Add(m And &HFF0F)) Else Assert.True(sounding.Remove(m And &HFF0F))
@@ -85,20 +129,22 @@ Public Class PlaybackTests
         Assert.Equal({"0:1643F80:0", "5:1643D80:0", "7:3C010:0", "10:1643C90:7", "10:1643E80:0"}, got.ToArray())
     End Sub
 
+    ' A score laid out word by word (score-format.md). Treble positions: D4 27, E4 28, F4 29.
+    ' Note value 6 is a semibreve; word 2 bit 17 ties to the next note.
     <Fact>
     Public Sub RepeatPlaysTheSectionTwiceTakingTheSecondTimeBarAndLeavesTheScoreAsItWas()
-        Dim b As New ScoreWords(&H8004000)
-        b.Slot(0, 0, Code2("CL", 1, 1))
-        b.Slot(0, 0, Code2("KS", 1, 9))                                   ' G major: F sharp
-        b.Slot(0, 0, Code2("TS", 0, &H404), Code3("TP", 0, 4000))
-        b.Slot(0, 0, NC(1, 6, 0, 0, 29))                                  ' F#4
-        b.Slot(0, 384, Code2("OB", 0, 4))
-        b.Slot(0, 0, NC(1, 6, &H20000, 0, 27))                            ' D4 tied into ending 1
-        b.Slot(0, 384, Nothing, 2)                                         ' first-time bar
-        b.Slot(0, 0, NC(1, 6, 0, 0, 27))
-        b.Slot(0, 384, Code2("OB", 0, 5), 3)                              ' end repeat, second-time bar
-        b.Slot(0, 0, NC(1, 6, 0, 0, 28))
-        b.Slot(0, 384)
+        Dim b As New ScoreWords()
+        b.Slot(0, 0, {Code("CL", 1, 2), 1})
+        b.Slot(0, 0, {Code("KS", 1, 2), 9})                                 ' G major: F sharp
+        b.Slot(0, 0, {Code("TS", 0, 2), &H404}, {Code("TP", 0, 3), 4000, 0})
+        b.Slot(0, 0, NC(6, 0, 29))                                          ' F#4
+        b.Slot(384, 0, {Code("OB", 0, 2), 4})                               ' start repeat
+        b.Slot(0, 0, NC(6, &H20000, 27))                                    ' D4 tied into ending 1
+        b.Slot(384, 2)                                                      ' first-time bar
+        b.Slot(0, 0, NC(6, 0, 27))
+        b.Slot(384, 3, {Code("OB", 0, 2), 5})                               ' end repeat, second-time bar
+        b.Slot(0, 0, NC(6, 0, 28))
+        b.Slot(384, 0)
         Dim s = b.Load()
         Dim before = CType(s.SCD.Clone(), Integer())
         Window().PlayScore()
@@ -109,7 +155,7 @@ Public Class PlaybackTests
             n = MeventData(n).ptr
         Loop
         Assert.Equal({"0:66", "384:62", "1152:62", "1536:64"}, ons.ToArray())
-        Assert.Equal(before, s.SCD)                                        ' no absorbed-cluster mark left
+        Assert.Equal(before, s.SCD)                                         ' no absorbed-cluster mark left
         Assert.False(IgnoreUNDO)
         Assert.Equal(0, Window().repeat_ptr + Window().repeatbar_ptr + Window().psptr)
     End Sub
@@ -126,41 +172,25 @@ Public Class PlaybackTests
     Private Shared Function Code(name As String, st As Integer, len As Integer) As Integer
         Return AscW(name(0)) Or (AscW(name(1)) << 8) Or (st << 16) Or (len << 24)
     End Function
-    Private Shared Function Code2(name As String, st As Integer, v As Integer) As Integer()
-        Return {Code(name, st, 2), v}
-    End Function
-    Private Shared Function Code3(name As String, st As Integer, v As Integer) As Integer()
-        Return {Code(name, st, 3), v, 0}
-    End Function
-    ''' <summary>A note cluster: value, word 2, then main notes followed by ngrace grace notes (on the beat).</summary>
-    Private Shared Function NC(st As Integer, nv As Integer, flags As Integer, ngrace As Integer, ParamArray notes() As Integer) As Integer()
-        Dim c As New List(Of Integer) From {Code("NC", st, 4 + notes.Length), nv, flags, (notes.Length - ngrace) Or (ngrace << 4) Or If(ngrace > 0, &H300, 0)}
-        c.AddRange(notes)
-        Return c.ToArray()
+
+    ''' <summary>A one-note cluster on stave 1: value, word 2, the note's position.</summary>
+    Private Shared Function NC(nv As Integer, flags As Integer, note As Integer) As Integer()
+        Return {Code("NC", 1, 5), nv, flags, 1, note}
     End Function
 
-    ''' <summary>A version 5 score built word by word: header, staves, format-0 system, headings, slots.</summary>
+    ''' <summary>A one-stave version 5 score: header, stave, format-0 system, headings, slots.</summary>
     Private Class ScoreWords
-        Private ReadOnly w As New List(Of Integer)
-        Public Sub New(ParamArray stdata1() As Integer)
-            Dim nst = stdata1.Length
-            w.AddRange({&H50414852, &H59444F53, &H302E3035, 13, &H43532A2A, 25, 10, nst, 0, 0, 0, 0, 0, 16, 0, &H1010100,
-                        5, &H656D6954, &H654E2073, &H6F522077, &HD6E616D, 3, &H65697241, &HD6C,
-                        5, &H656D6954, &H654E2073, &H6F522077, &HD6E616D})
-            For Each d In stdata1
-                w.AddRange({&H54532A2A, 12, 4, d, &H40000000, &H600060, 2, 13, 2, 13, 2, 13})
-            Next
-            w.AddRange({&H59532A2A, &H7000000 Or (11 + nst), 16, Code("SD", 0, 8 + nst), 0, 0, 400, 160, -1, -1})
-            For i = 1 To nst : w.Add(&H600060) : Next
-            w.AddRange({0, &H44482A2A, 3, 0})
-        End Sub
-        ''' <summary>A slot at beat, or a barline ending a bar of barlen, with its ending number in bits 16-18.</summary>
-        Public Sub Slot(beat As Integer, barlen As Integer, Optional c1 As Integer() = Nothing, Optional c2 As Object = Nothing, Optional c3 As Integer() = Nothing)
-            Dim ending = If(TypeOf c2 Is Integer, CInt(c2), 0)
-            Dim codes = New List(Of Integer())({c1, TryCast(c2, Integer()), c3}).FindAll(Function(c) c IsNot Nothing)
-            Dim len = 3 + codes.Sum(Function(c) c.Length)
-            w.AddRange({&H4C532A2A, len Or (ending << 16) Or If(barlen > 0, &H80000000, 0), 16 Or (If(barlen > 0, barlen, beat) << 16)})
-            codes.ForEach(Sub(c) w.AddRange(c))
+        Private ReadOnly w As New List(Of Integer) From {
+            &H50414852, &H59444F53, &H302E3035, 13, &H43532A2A, 25, 10, 1, 0, 0, 0, 0, 0, 16, 0, &H1010100,
+            5, &H656D6954, &H654E2073, &H6F522077, &HD6E616D, 3, &H65697241, &HD6C,
+            5, &H656D6954, &H654E2073, &H6F522077, &HD6E616D,
+            &H54532A2A, 12, 4, &H8004000, &H40000000, &H600060, 2, 13, 2, 13, 2, 13,
+            &H59532A2A, &H700000C, 16, Code("SD", 0, 9), 0, 0, 400, 160, -1, -1, &H600060, 0,
+            &H44482A2A, 3, 0}
+        ''' <summary>A slot at beat 0 (barlen 0), or a barline ending a bar of barlen with ending in bits 16-18.</summary>
+        Public Sub Slot(barlen As Integer, ending As Integer, ParamArray codes()() As Integer)
+            w.AddRange({&H4C532A2A, (3 + codes.Sum(Function(c) c.Length)) Or (ending << 16) Or If(barlen > 0, &H80000000, 0), 16 Or (barlen << 16)})
+            For Each c In codes : w.AddRange(c) : Next
         End Sub
         Public Function Load() As ScoreType
             Dim s = NewScore()
