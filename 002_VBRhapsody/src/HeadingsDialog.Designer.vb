@@ -46,7 +46,7 @@ Partial Class HeadingsDialog
         Me.TabPage5.Text = "Header"
         Me.TabPage6.Text = "Footer"
         Me.TabPage7.Text = "Page number"
-        Me.TabPage8.Text = "Other"
+        Me.TabPage8.Text = "Signature"
         Me.TabPage7.Controls.Add(Me.Panel1)
         '
         'Panel1

@@ -17,18 +17,14 @@ Public Class StartupTests
 End Class
 
 Public Class WindowTests
-    ''' <summary>A new score built as LoadMidiData builds one: the Empty resource, then the staves of NewStaves.</summary>
+    ''' <summary>A new score with these staves and no music, made by the MIDI-file import (LoadMidiData) from an empty event list.</summary>
     Private Shared Function ScoreWithStaves(ParamArray staves() As StaveData) As ScoreType
         Dim s As ScoreType = NewScore()
-        Dim b() As Byte = VBRhapsody.My.Resources.Empty
-        Dim w(b.Length \ 4 - 1) As Integer
-        Buffer.BlockCopy(b, 0, w, 0, b.Length)
-        s.CopyScoreData(w)
+        ReDim MeventData(0)
+        MeventData(0).ptr = -1
         NewStaves(0).stdata1 = staves.Length
         staves.CopyTo(NewStaves, 1)
-        s.cst = 0
-        s.AddStaves(True, False)
-        s.InitializeScore()
+        s.LoadMidiData(1, 1, False, 0)
         Return s
     End Function
 
