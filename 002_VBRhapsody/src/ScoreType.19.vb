@@ -312,6 +312,8 @@ Partial Public Class ScoreType
                                 ' The +1200 keeps the Mod non-negative for intervals down to -171.
                                 lod = (lod + (7 * int) + 1200) Mod 12
                                 PutInteger(pos + 2, GuitarChords(lod, hid))
+                                j = 3 + (Len(GuitarChordNames(lod, hid)) + 4 >> 2) - GetByte(pos, 3)
+                                If j > 0 Then MoveData(pos + 3, j) : Increment(ptr + 1, j) : Increment(pos, j << 24) : eptr += j
                                 PutString(pos + 3, GuitarChordNames(lod, hid))
                             End If
                         End If

@@ -128,16 +128,16 @@ Public Class EngineTests2
     Public Sub TranspositionMovesNotesKeysAndChords()
         Dim s = Load(), ks = s.NextSlot(s.NextSlot(4))
         s.cptr = NoteSlot(s, 1) : s.cst = 1 : s.cpos = 0
-        s.InsertGuitarChord("Before", GuitarChords(0, 0), GuitarChordNames(0, 0))
-        Assert.Equal({"GC1:0C", "NC2:6(31/0) NC1:4(33/0)"}, {Codes(s, s.cptr), Codes(s, s.NextSlot(s.cptr))})
-        ' G major up a tone is A major: every note a step higher, the chord C becomes D.
+        s.InsertGuitarChord("Before", GuitarChords(0, 3), GuitarChordNames(0, 3))
+        Assert.Equal({"GC1:0Cm7", "NC2:6(31/0) NC1:4(33/0)"}, {Codes(s, s.cptr), Codes(s, s.NextSlot(s.cptr))})
+        ' G major up a tone is A major: every note a step higher, the chord Cm7 becomes Dm7.
         s.TransposeScore(2)
         Assert.Equal("KS2:B KS1:B", Codes(s, ks))
-        Assert.Equal({"GC1:0D", "NC2:6(32/0) NC1:4(34/0)"}, {Codes(s, s.cptr), Codes(s, NoteSlot(s, 1))})
-        ' Stave 1 up a semitone more is B flat major: D becomes E flat, the chord Eb.
-        s.TransposeStave(1, 1)
+        Assert.Equal({"GC1:0Dm7", "NC2:6(32/0) NC1:4(34/0)"}, {Codes(s, s.cptr), Codes(s, NoteSlot(s, 1))})
+        ' Stave 1 up a semitone more is B flat major: D becomes E flat, the chord Ebm7, a longer name.
+        Within(Sub() s.TransposeStave(1, 1))
         Assert.Equal("KS2:B KS1:6", Codes(s, ks))
-        Assert.Equal({"GC1:0Eb", "NC2:6(32/0) NC1:4(35/0)"}, {Codes(s, s.cptr), Codes(s, NoteSlot(s, 1))})
+        Assert.Equal({"GC1:0Ebm7", "NC2:6(32/0) NC1:4(35/0)"}, {Codes(s, s.cptr), Codes(s, NoteSlot(s, 1))})
         ' Without keys: stave 2 (still A major) up a semitone, D to E flat, A to B flat.
         s.TransposeBlock(-1, -1, 2, 2, 1, False, -1)
         Assert.Equal("KS2:B KS1:6", Codes(s, ks))
@@ -198,6 +198,21 @@ Public Class EngineTests2
         Assert.Equal("0 0 96 0 96 192 288 | 0", Beats(d))
     End Sub
 
+    ''' <summary>Runs job on another thread and fails, rather than hangs, if it does not end.</summary>
+    Friend Shared Sub Within(job As Action)
+        Dim err As Exception = Nothing, t As New Threading.Thread(Sub()
+                                                                     Try
+                                                                         job()
+                                                                     Catch ex As Exception
+                                                                         err = ex
+                                                                     End Try
+                                                                 End Sub)
+        t.IsBackground = True
+        t.Start()
+        Assert.True(t.Join(30000), "The job did not end")
+        If err IsNot Nothing Then Throw New Exception("The job failed", err)
+    End Sub
+
     ' Job 8
     <Fact>
     Public Sub StavesAreAddedMovedPutAndDeleted()
@@ -212,7 +227,7 @@ Public Class EngineTests2
         STD = New StaveData
         ReDim STD.stpitchmap(31)
         s.GetStaveData(STD, 3)
-        STD.stname = "Flute and piccolo" : STD.stdata1 = STD.stdata1 Or &H2000000 : STD.stpitchmap(0) = &H1020304 : STD.stdata3 = &H500040
+        STD.stname = "Flute and piccolo" : STD.stdata1 = STD.stdata1 Or &H2000000 : STD.stpitchmap(0) = &H1020304 : STD.stdata3 = &H500040 : STD.stdata2 = &H10203
         s.cst = 1
         s.PutStaveData(3)
         Dim d As New StaveData
@@ -220,7 +235,7 @@ Public Class EngineTests2
         s.GetStaveData(d, 3)
         Assert.Equal({"Flute and piccolo", "s3"}, {d.stname, d.stabbreviation})
         Assert.Equal(&H1020304, d.stpitchmap(0))
-        Assert.Equal(&H2000002, s.GetStaveData1(3))
+        Assert.Equal({&H2000002, &H10203}, {s.GetStaveData1(3), s.GetStaveData2(3)})
         Assert.Equal(&H500040, d.stdata3)
         Dim p = SD(s)
         Assert.Equal({&H600060, &H600060, &H500040}, {s.SCD(p + 7), s.SCD(p + 8), s.SCD(p + 9)})
@@ -231,6 +246,66 @@ Public Class EngineTests2
         Assert.Equal("CL2:1 CL1:1", Codes(s, s.NextSlot(4)))
         p = SD(s)
         Assert.Equal({&H600060, &H500040, 0}, {s.SCD(p + 7), s.SCD(p + 8), s.SCD(p + 9)})
+    End Sub
+
+    ' Job 9
+    <Fact>
+    Public Sub FormatIsCreatedReadReformattedAndRepaginated()
+        Dim s = Load(), hits(1) As Integer
+        ReDim Preserve Canvas(2)
+        For f = 0 To 1
+            Dim c As New CanvasType With {.ScNo = 0, .fnum = f, .MdiParent = VBRhapsody.My.MyProject.Forms.MDIWindow}, k = f
+            c.Show()
+            AddHandler c.Invalidated, Sub() hits(k) += 1
+            Canvas(f + 1) = c
+        Next
+        Try
+            Assert.Equal({0, False, -1L, &H6640000C}, {s.GetFormats().Count, s.FormatExists(1), s.GetFormatSelection(1), s.GetFormatParas(1)})
+            Assert.Equal(1, s.CreateFormat(-1, 1, &H664000C, 6L, 2100, 2970, 100, 120, 150, 160, "A4 parts"))
+            Assert.Equal({0, 1}, hits)
+            Assert.Equal({"1 A4 parts"}, s.GetFormats().ToArray())
+            Assert.Equal({True, False, 6L}, {s.FormatExists(1), s.FormatExists(2), s.GetFormatSelection(1)})
+            Dim pw, pl, tm, bm, lm, rm As Integer
+            s.GetAllMargins(1, pw, pl, tm, bm, lm, rm)
+            Assert.Equal({2100, 2970, 150, 160, 100, 120}, {pw, pl, tm, bm, lm, rm})
+            ' One page: the page count is byte 1 of the paragraph word.
+            Assert.Equal({1, &H664010C}, {s.GetFormatOpt(1), s.GetFormatParas(1)})
+            s.PutFormatOpt(1, 0)
+            Assert.Equal(0, s.GetFormatOpt(1))
+            Dim p = 4
+            Do : p = s.NextBlock(p) : Loop Until s.SSSS(p) = "**SY" AndAlso s.GetByte(p + 1, 2) = 1
+            s.ReformatSystem(p, 300, 1500, 0, 0, 0)
+            Assert.Equal(300, s.SCD(s.ScanSlotForCode(p, -1, "SD") + 3))
+            s.ReformatSystem(p, 0, 0, 0, 0, 4)
+            Assert.Equal({0, 2}, hits)
+            Assert.Equal(15, s.RemoveSystem(p, True))
+            Assert.Equal(0, s.GetFormats().Count)
+        Finally
+            Canvas(1).Close() : Canvas(2).Close()
+            ReDim Canvas(0)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub BarsAreResetKernedAndTheScoreReset()
+        Dim s = Load()
+        s.cptr = NoteSlot(s, 1) : s.cst = 1 : s.cpos = 0
+        s.ChangeNoteValue(5, False)
+        s.ResetBar(NoteSlot(s, 2))
+        Assert.Equal("0 192 288 384 | 0", Beats(s))
+        Assert.Contains("Too many notes on stave 1", s.ReportText)
+        ' An empty slot left in the bar goes when the bar is kerned.
+        s.cptr = NoteSlot(s, 2)
+        s.InsertGuitarChord("Before", GuitarChords(0, 0), "C")
+        s.InsertGuitarChord("Delete", 0, "")
+        Assert.Equal("0 192 192 288 384 | 0", Beats(s))
+        s.KernBar(NoteSlot(s, 2), False)
+        Assert.Equal("0 192 288 384 | 0", Beats(s))
+        s.cptr = NoteSlot(s, 1)
+        s.ChangeNoteValue(4, False)
+        s.ResetScore()
+        Assert.Equal("0 96 192 288 | 0", Beats(s))
+        Assert.Equal("", s.ReportText)
     End Sub
 
     ' Job 10
