@@ -281,8 +281,7 @@ Partial Public Class ScoreType
         SCD(12) = n
     End Sub
     Public Sub CopyScoreData(ByVal Scoredata)
-        ' The array gets one more element than the source, and that extra last word stays zero.
-        ReDim SCD(Scoredata.length)
+        ReDim SCD(Scoredata.length - 1)
         For i = 0 To Scoredata.length - 1
             SCD(i) = Scoredata(i)
         Next
