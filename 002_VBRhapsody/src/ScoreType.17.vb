@@ -375,7 +375,7 @@ Partial Public Class ScoreType
             ' "Before" and "After" create a fresh slot and move cptr onto it. "After" inserts
             ' ahead of the following slot.
             If action = "After" Then cptr = NextSlot(cptr)
-            InsertSlot(cptr, 0, -1)
+            n = cptr : InsertSlot(n, 0, -1) : cptr = n
 
         Else
             n = ScanSlotForCode(cptr, cst, "GC")

@@ -82,7 +82,7 @@ Partial Public Class ScoreType
                 End If
 
             Case "RightCtrl"
-                cptr = PreviousSlot(SCD(12))
+                cptr = PreviousSlot(SCD(12) - 1)
 
             Case "Up"
                 cpos += 1
