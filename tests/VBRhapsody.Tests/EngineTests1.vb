@@ -17,16 +17,48 @@ Partial Public Class EngineTests1
         Return s
     End Function
 
-    ''' <summary>AddStaves of n treble staves without key below stave cst.</summary>
-    Private Shared Sub AddNew(s As ScoreType, cst As Integer, n As Integer)
+    ''' <summary>NewStaves: n treble staves without key, named after their place below stave cst.</summary>
+    Private Shared Sub StaveList(cst As Integer, n As Integer)
         NewStaves(0).stdata1 = n
         For i = 1 To n
             NewStaves(i) = New StaveData With {.stdata1 = &H8034000, .stdata2 = &H40000000, .stdata3 = &H600060,
                 .stclef = 1, .stkey = 8, .stname = "Stave" & (cst + i), .stabbreviation = "", .stvoice = ""}
         Next
+    End Sub
+
+    Private Shared Sub AddNew(s As ScoreType, cst As Integer, n As Integer)
+        StaveList(cst, n)
         s.cst = cst
         s.AddStaves(True, False)
     End Sub
+
+    ''' <summary>MusicXML through loadXMLfile: treble C5 D5 E5(half) | G4(whole); bass C3 | G2.</summary>
+    Private Shared Function FromXml() As ScoreType
+        Dim m = "<measure><attributes><divisions>1</divisions><key><fifths>0</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time><clef><sign>{0}</sign><line>{1}</line></clef></attributes>{2}</measure><measure>{3}</measure>"
+        Dim n = "<note><pitch><step>{0}</step><octave>{1}</octave></pitch><duration>{2}</duration><type>{3}</type></note>"
+        Dim f = Path.Combine(Dir, "s.xml")
+        File.WriteAllText(f, "<?xml version=""1.0""?>" & vbLf & "<score-partwise><part-list><score-part id=""P1""/><score-part id=""P2""/></part-list><part id=""P1"">" &
+            String.Format(m, "G", 2, String.Format(n, "C", 5, 1, "quarter") & String.Format(n, "D", 5, 1, "quarter") & String.Format(n, "E", 5, 2, "half"), String.Format(n, "G", 4, 4, "whole")) &
+            "</part><part id=""P2"">" & String.Format(m, "F", 4, String.Format(n, "C", 3, 4, "whole"), String.Format(n, "G", 2, 4, "whole")) & "</part></score-partwise>")
+        Dim s = NewScore()
+        s.loadXMLfile(f)
+        Return s
+    End Function
+
+    ''' <summary>LoadMidiData of (time, stave, data) events on a treble and a bass stave, with a pickup.</summary>
+    Private Shared Function FromMidi(ev(,) As Integer, pickup As Integer) As ScoreType
+        Dim n = ev.GetLength(0)
+        ReDim MeventData(n - 1)
+        For i = 0 To n - 1
+            MeventData(i).ptr = If(i = n - 1, -1, i + 1)
+            MeventData(i).time = ev(i, 0) : MeventData(i).stave = ev(i, 1) : MeventData(i).data = ev(i, 2)
+        Next
+        StaveList(0, 2)
+        NewStaves(2).stclef = 5
+        Dim s = NewScore()
+        s.LoadMidiData(1, n, False, pickup)
+        Return s
+    End Function
 
     Private Shared Function Words(s As ScoreType) As Integer()
         Return CType(s.SCD.Clone(), Integer())
@@ -127,6 +159,87 @@ Partial Public Class EngineTests1
     End Sub
 
     <Fact>
+    Public Sub Job3_CursorAndScoreFacts()
+        ' 3/4 at tempo 100 after a crotchet pickup: C5 (stave 1) and C3 (stave 2), E5, G5
+        Dim s = FromMidi({{0, 0, &H20 Or 3 << 8 Or 4 << 16}, {0, 0, &H10 Or 100 << 8}, {96, 1, &H90 Or 72 << 8}, {96, 2, &H90 Or 48 << 8},
+            {192, 1, &H80 Or 72 << 8}, {288, 1, &H90 Or 76 << 8}, {576, 1, &H80 Or 76 << 8}, {576, 1, &H90 Or 79 << 8},
+            {672, 1, &H80 Or 79 << 8}, {672, 2, &H80 Or 48 << 8}, {99999, 0, 0}}, 96)
+        Dim first = s.NextSlot(4), b1 = s.NextBar(first), b2 = s.NextBar(b1), last = s.PreviousSlot(s.EndOfScore())
+        Assert.Equal(first, s.SetPointerTo("Start", 0))
+        Assert.Equal(last, s.SetPointerTo("End", 0))
+        Assert.True(s.HasAnnacrucis())
+        Assert.Equal(96, s.AnnacrucisRest())
+        Assert.Equal(b1, s.SetPointerTo("Bar", 1))
+        s.SetCursorTo("Bar", 2)
+        Assert.Equal(b2, s.cptr)
+        Assert.Equal(0, s.NRehearsalLetters())
+        s.PutBits(b1 + 1, &H70000, &H40000)
+        Assert.Equal(1, s.NRehearsalLetters())
+        Assert.Equal(b1, s.SetPointerTo("Letter", 1))
+        Dim nbars, time As Integer
+        s.GetScoreInfo(nbars, time)
+        Assert.Equal({2, 3600}, {nbars, time})
+        Assert.Equal({"Stave1", "Stave2"}, s.GetStaveList().ToArray())
+        s.RepositionCursor(4, 1, 0)
+        Assert.Equal(first, s.cptr)
+        Dim moves = {"Right", "RightShift", "Left", "LeftShift", "RightCtrl", "LastSlot", "LeftCtrl", "DownCtrl", "Up"}
+        Dim want = {s.NextSlot(first), b1, s.PreviousSlot(b1), first, last, s.PreviousSlot(last), first, first, first}
+        For i = 0 To moves.Length - 1
+            s.MoveCursor(moves(i))
+            Assert.Equal(moves(i) & want(i), moves(i) & s.cptr)
+        Next
+        Assert.Equal({2, 1}, {s.cst, s.cpos})
+        ' A click 30 to the right of a slot's left edge and 16 below stave 2's top line
+        Dim p = s.NextSlot(s.NextSlot(s.NextSlot(first)))
+        Dim slptr, stave, pos, x, y, code, sl2, cd, xo, yo As Object
+        s.ScanScoreForXY(s.ScanScoreForPointer(p) + 30, 464, 0, slptr, stave, pos, x, y, code, sl2, cd, xo, yo)
+        Assert.Equal({p, 2, -2, 448}, {slptr, stave, pos, y})
+    End Sub
+
+    <Fact>
+    Public Sub Job4_ClefKeyAndTime()
+        Dim s = FromXml()
+        s.cst = 1
+        Dim cl = s.NextSlot(4), ks = s.NextSlot(cl), ts = s.NextSlot(ks), p = s.NextSlot(ts)
+        Dim nc = s.ScanSlotForCode(p, 1, "NC") + 4 - p
+        Assert.Equal(&H21, s.SCD(p + nc) And &H3F)
+        ' A bass clef before the first notes moves them 12 steps up: same pitch (C5) under the new clef
+        Assert.Equal(p, s.InsertClef("Before", 5, p, True))
+        Assert.Equal("2014C43 105", Codes(s, p))
+        p = s.NextSlot(p)
+        Assert.Equal(&H2D, s.SCD(p + nc) And &H3F)
+        s.ScanScoreUpto(p, 1, True)
+        Assert.Equal(&H2D, s.CodePitch(1, 72))
+        s.InsertClef("Delete", 0, s.NextSlot(ts), True)
+        p = s.NextSlot(s.NextSlot(ts))
+        Assert.Equal(&H21, s.SCD(p + nc) And &H3F)
+        ' Next: the first slot with room for a clef on stave 2 is the time signature slot
+        s.cst = 2
+        Assert.Equal(ts, s.InsertClef("Next", 4, cl, False))
+        Assert.Equal("2024C43 504 | 2005354 404", Codes(s, ts))
+        Assert.True(s.InsertKeySig("At", 10, ks, False))
+        Assert.Equal("202534B A | 201534B 8", Codes(s, ks))
+        p = s.NextSlot(s.NextSlot(ts))
+        Assert.True(s.InsertKeySig("Before", 9, p, False))
+        Assert.Equal("202534B A09", Codes(s, p))
+        Assert.True(s.InsertTimesig("At", New Integer() {3, 4}, ts))
+        Dim b = s.NextBar(p)
+        Assert.True(s.InsertTimesig("After", New Integer() {2, 4}, b))
+        Assert.Equal("2005354 402", Codes(s, s.NextSlot(b)))
+        Assert.True(s.InsertTimesig("Delete", New Integer() {0, 0}, s.NextSlot(b)))
+        Assert.Equal("Time signatures must always be placed at the start of a bar.", MsgOf(Sub() Assert.False(s.InsertTimesig("Before", New Integer() {2, 4}, s.PreviousSlot(b)))))
+        s.InsertTimesigAtEnd(&H403)
+        s.InsertKeysigAtEnd(7)
+        s.InsertEndBarline()
+        Dim e = s.PreviousSlot(s.EndOfScore())
+        Assert.Equal("200424F 3", Codes(s, e))
+        Assert.Equal(&H100000, s.SCD(e + 1) And &H80100000)
+        e = s.PreviousSlot(e)
+        Assert.Equal("202534B 7 | 201534B 7", Codes(s, e))
+        Assert.Equal("2005354 403", Codes(s, s.PreviousSlot(e)))
+    End Sub
+
+    <Fact>
     Public Sub Job5_MarksAtTheCursor()
         Dim s = Loaded()
         s.cptr = s.SetPointerTo("End", 0) : s.cst = 1 : s.cpos = 2
@@ -155,5 +268,20 @@ Partial Public Class EngineTests1
         Assert.True(s.InsertGuitarChord("At", GuitarChords(1, 0), GuitarChordNames(1, 0)))
         Assert.Equal("4014347 10 1 D2343", Codes(s, p).Split("|"c)(0).Trim())
         Assert.Equal(&H60000000, s.SCD(p + 1) And &H60000000)
+    End Sub
+
+    <Fact>
+    Public Sub GuitarChordBeforeAndAfterGoInTheNewSlot()
+        Dim s = Loaded()
+        s.cptr = s.SetPointerTo("End", 0) : s.cst = 1 : s.cpos = 0
+        Dim p = s.cptr
+        Assert.True(s.InsertGuitarChord("Before", 1, "C#"))
+        Assert.Equal(p, s.cptr)
+        Assert.Equal("4014347 0 1 D2343", Codes(s, p))
+        Assert.Equal("2005354 404", Codes(s, s.NextSlot(p)))
+        Assert.True(s.InsertGuitarChord("After", 2, "D"))
+        Assert.Equal(s.NextSlot(p), s.cptr)
+        Assert.Equal("4014347 0 2 D44", Codes(s, s.cptr))
+        Assert.Equal("2005354 404", Codes(s, s.NextSlot(s.cptr)))
     End Sub
 End Class
