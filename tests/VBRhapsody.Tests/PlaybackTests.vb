@@ -1,0 +1,204 @@
+Imports System.Linq
+Imports System.Reflection
+
+''' <summary>
+''' Playback: MDIWindow.PlayScore walks Score(PScNo) and sends through the stand-in MIDI device.
+''' </summary>
+Public Class PlaybackTests
+
+    ' Two parts on MIDI channels 1 and 2, the second with program 41: a chord, a tied note, an
+    ' appoggiatura and a repeated bar.
+    Const Xml As String = "<?xml version=""1.0""?>
+<score-partwise version=""3.1"">
+<part-list>
+<score-part id=""P1""><part-name>Up</part-name><midi-instrument id=""I1""><midi-channel>1</midi-channel></midi-instrument></score-part>
+<score-part id=""P2""><part-name>Down</part-name><midi-instrument id=""I2""><midi-channel>2</midi-channel><midi-program>41</midi-program></midi-instrument></score-part>
+</part-list>
+<part id=""P1"">
+<measure number=""1"">
+<attributes><divisions>1</divisions><key><fifths>0</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time><clef><sign>G</sign><line>2</line></clef></attributes>
+<note><pitch><step>C</step><octave>5</octave></pitch><duration>1</duration><type>quarter</type></note>
+<note><chord/><pitch><step>E</step><octave>5</octave></pitch><duration>1</duration><type>quarter</type></note>
+<note><pitch><step>G</step><octave>4</octave></pitch><duration>1</duration><type>quarter</type><notations><tied type=""start""/></notations></note>
+<note><pitch><step>G</step><octave>4</octave></pitch><duration>2</duration><type>half</type><notations><tied type=""stop""/></notations></note>
+</measure>
+<measure number=""2"">
+<barline location=""left""><repeat direction=""forward""/></barline>
+<note><grace/><pitch><step>D</step><octave>5</octave></pitch><type>eighth</type></note>
+<note><pitch><step>E</step><octave>5</octave></pitch><duration>2</duration><type>half</type></note>
+<note><pitch><step>D</step><octave>5</octave></pitch><duration>2</duration><type>half</type></note>
+<barline location=""right""><repeat direction=""backward""/></barline>
+</measure>
+<measure number=""3"">
+<note><pitch><step>C</step><octave>5</octave></pitch><duration>4</duration><type>whole</type></note>
+</measure>
+</part>
+<part id=""P2"">
+<measure number=""1"">
+<attributes><divisions>1</divisions><key><fifths>0</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time><clef><sign>F</sign><line>4</line></clef></attributes>
+<note><pitch><step>C</step><octave>3</octave></pitch><duration>2</duration><type>half</type></note>
+<note><pitch><step>F</step><octave>3</octave></pitch><duration>2</duration><type>half</type></note>
+</measure>
+<measure number=""2"">
+<barline location=""left""><repeat direction=""forward""/></barline>
+<note><pitch><step>C</step><octave>3</octave></pitch><duration>4</duration><type>whole</type></note>
+<barline location=""right""><repeat direction=""backward""/></barline>
+</measure>
+<measure number=""3"">
+<note><pitch><step>C</step><octave>3</octave></pitch><duration>4</duration><type>whole</type></note>
+</measure>
+</part>
+</score-partwise>
+"
+
+    <Fact>
+    Public Sub PlaysImportedScoreWithChordTieTempoGraceTremoloAndRepeat()
+        Dim sc As ScoreType = NewScore()
+        Dim f As String = Path.GetTempFileName()
+        File.WriteAllText(f, Xml)
+        sc.loadXMLfile(f)
+        File.Delete(f)
+        ' In the time-signature slot: tempo 960, and for stave 2 volume 11 and a voice change to
+        ' bank MSB 0 program 42. Bar 2's D5 gets the two-stroke tremolo (accent 9).
+        Dim p As Integer = sc.NextSlot(sc.NextSlot(sc.NextSlot(4)))
+        sc.cst = 2
+        sc.InsertTempVolExp("At", "TP", p, 960, 0, False, False)
+        sc.InsertTempVolExp("At", "VO", p, 11, 0, False, False)
+        sc.InsertVoiceChange("At", p, &H1002A, "Viola")
+        Do Until sc.EndOfScore(p)
+            For q = p + 3 To sc.NextBlock(p) - 1
+                If sc.SS(q) = "NC" AndAlso sc.Stave(q) = 1 AndAlso (sc.SCD(q + 4) And 63) = 34 Then sc.SCD(q + 2) = sc.SCD(q + 2) Or 9
+            Next
+            p = sc.NextSlot(p)
+        Loop
+        sc.cptr = sc.NextSlot(4)
+        TakeMidiOut()
+        Dim clock = Stopwatch.StartNew()
+        Window().PlayScore()
+        clock.Stop()
+        Dim msgs = Array.ConvertAll(TakeMidiOut(), Function(l) Convert.ToInt32(l, 16))
+        ' stave 2's own program, then its voice change
+        Assert.Equal({&H28C1, &HB1, &H29C1}, msgs.Take(3).ToArray())
+        msgs = msgs.Skip(3).ToArray()
+
+        ' 1536 ticks of 625/960 ms, from the first note-on to the last note-off.
+        Assert.InRange(clock.ElapsedMilliseconds, 900, 5000)
+        Assert.All(msgs, Sub(m) Assert.Contains(m And &HEF, {&H80, &H81})) ' notes only, channels 0/1
+        Dim ons = Array.FindAll(msgs, Function(m) (m And &HF0) = &H90)
+        ' mf (the default) plays at 87 and VO 11 at 101 through the default dynamics map.
+        Assert.All(ons, Sub(m) Assert.Equal(If((m And 1) = 0, 87, 101), m >> 16))
+        Dim count = Function(ch As Integer, pitch As Integer) Array.FindAll(ons, Function(m) (m And &HFFFF) = (&H90 Or ch Or pitch << 8)).Length
+        Assert.Equal(2, count(0, 72))
+        Assert.Equal(3, count(0, 76))            ' once in bar 1, twice in the repeated bar
+        Assert.Equal(1, count(0, 67))            ' the tied note sounds once
+        Assert.Equal(2 * (1 + 16), count(0, 74)) ' grace note and 16 strokes of 12 ticks, twice
+        Assert.Equal(4, count(1, 48))
+        Assert.Equal(1, count(1, 53))
+        Assert.Equal(ons.Length * 2, msgs.Length)
+        ' Bass and chord start together; the tied G4 lasts past F3's start; the grace D5 comes
+        ' before E5 each time; every note-on is ended later by its own note-off.
+        Assert.Equal({&H653091, &H574890, &H574C90}, msgs.Take(3).ToArray())
+        Assert.True(Array.IndexOf(msgs, &H574380) > Array.IndexOf(msgs, &H653591))
+        Assert.True(Array.IndexOf(msgs, &H574A90) < Array.IndexOf(msgs, &H574C90, 3))
+        Dim sounding As New HashSet(Of Integer)
+        For Each m In msgs
+            If (m And &HF0) = &H90 Then Assert.True(sounding.Add(m And &HFF0F)) Else Assert.True(sounding.Remove(m And &HFF0F))
+        Next
+        Assert.Empty(sounding)
+    End Sub
+
+    <Fact>
+    Public Sub InsertMIDIEventKeepsTimeOrderFromEntryZeroAndCopiesTheBytes()
+        Dim w = Window()
+        Invoke(w, "ResetEvents")
+        Dim ev As Byte() = {1, &H90, 60, 100}
+        Invoke(w, "InsertMIDIEvent", 10, 7, ev)
+        ev(1) = &H80 : ev(2) = 61
+        Invoke(w, "InsertMIDIEvent", 5, 0, ev)
+        ev(2) = 62
+        Invoke(w, "InsertMIDIEvent", 10, 0, ev)
+        ev(2) = 63
+        Invoke(w, "InsertMIDIEvent", 0, 0, ev)
+        Invoke(w, "InsertMIDIEvent", 7, 0, New Byte() {0, &H10, &HC0, 3})
+        Dim got As New List(Of String)
+        Dim n = 0
+        Do While MeventData(n).ptr >= 0
+            got.Add(MeventData(n).time & ":" & Hex(MeventData(n).data) & ":" & MeventData(n).stave)
+            n = MeventData(n).ptr
+        Loop
+        Assert.Equal({"0:1643F80:0", "5:1643D80:0", "7:3C010:0", "10:1643C90:7", "10:1643E80:0"}, got.ToArray())
+    End Sub
+
+    ' A score laid out word by word (score-format.md). Treble positions: D4 27, E4 28, F4 29.
+    ' Note value 6 is a semibreve; word 2 bit 17 ties to the next note.
+    <Fact>
+    Public Sub RepeatPlaysTheSectionTwiceTakingTheSecondTimeBarAndLeavesTheScoreAsItWas()
+        Dim b As New ScoreWords()
+        b.Slot(0, 0, {Code("CL", 1, 2), 1})
+        b.Slot(0, 0, {Code("KS", 1, 2), 9})                                 ' G major: F sharp
+        b.Slot(0, 0, {Code("TS", 0, 2), &H404}, {Code("TP", 0, 3), 4000, 0})
+        b.Slot(0, 0, NC(6, 0, 29))                                          ' F#4
+        b.Slot(384, 0, {Code("OB", 0, 2), 4})                               ' start repeat
+        b.Slot(0, 0, NC(6, &H20000, 27))                                    ' D4 tied into ending 1
+        b.Slot(384, 2)                                                      ' first-time bar
+        b.Slot(0, 0, NC(6, 0, 27))
+        b.Slot(384, 3, {Code("OB", 0, 2), 5})                               ' end repeat, second-time bar
+        b.Slot(0, 0, NC(6, 0, 28))
+        b.Slot(384, 0)
+        Dim s = b.Load()
+        Dim before = CType(s.SCD.Clone(), Integer())
+        Window().PlayScore()
+        Dim ons As New List(Of String)
+        Dim n = 0
+        Do While MeventData(n).ptr >= 0
+            If (MeventData(n).data And &HF0) = &H90 Then ons.Add(MeventData(n).time & ":" & ((MeventData(n).data >> 8) And &H7F))
+            n = MeventData(n).ptr
+        Loop
+        Assert.Equal({"0:66", "384:62", "1152:62", "1536:64"}, ons.ToArray())
+        Assert.Equal(before, s.SCD)                                         ' no absorbed-cluster mark left
+        Assert.False(IgnoreUNDO)
+        Assert.Equal(0, Window().repeat_ptr + Window().repeatbar_ptr + Window().psptr)
+    End Sub
+
+    Private Shared Function Window() As MDIWindow
+        Start()
+        Return VBRhapsody.My.MyProject.Forms.MDIWindow
+    End Function
+
+    Private Shared Sub Invoke(w As Object, name As String, ParamArray args() As Object)
+        GetType(MDIWindow).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(w, args)
+    End Sub
+
+    Private Shared Function Code(name As String, st As Integer, len As Integer) As Integer
+        Return AscW(name(0)) Or (AscW(name(1)) << 8) Or (st << 16) Or (len << 24)
+    End Function
+
+    ''' <summary>A one-note cluster on stave 1: value, word 2, the note's position.</summary>
+    Private Shared Function NC(nv As Integer, flags As Integer, note As Integer) As Integer()
+        Return {Code("NC", 1, 5), nv, flags, 1, note}
+    End Function
+
+    ''' <summary>A one-stave version 5 score: header, stave, format-0 system, headings, slots.</summary>
+    Private Class ScoreWords
+        Private ReadOnly w As New List(Of Integer) From {
+            &H50414852, &H59444F53, &H302E3035, 13, &H43532A2A, 25, 10, 1, 0, 0, 0, 0, 0, 16, 0, &H1010100,
+            5, &H656D6954, &H654E2073, &H6F522077, &HD6E616D, 3, &H65697241, &HD6C,
+            5, &H656D6954, &H654E2073, &H6F522077, &HD6E616D,
+            &H54532A2A, 12, 4, &H8004000, &H40000000, &H600060, 2, 13, 2, 13, 2, 13,
+            &H59532A2A, &H700000C, 16, Code("SD", 0, 9), 0, 0, 400, 160, -1, -1, &H600060, 0,
+            &H44482A2A, 3, 0}
+        ''' <summary>A slot at beat 0 (barlen 0), or a barline ending a bar of barlen with ending in bits 16-18.</summary>
+        Public Sub Slot(barlen As Integer, ending As Integer, ParamArray codes()() As Integer)
+            w.AddRange({&H4C532A2A, (3 + codes.Sum(Function(c) c.Length)) Or (ending << 16) Or If(barlen > 0, &H80000000, 0), 16 Or (barlen << 16)})
+            For Each c In codes : w.AddRange(c) : Next
+        End Sub
+        Public Function Load() As ScoreType
+            Dim s = NewScore()
+            w.Add(&H2A2A2A2A)
+            w(12) = w.Count
+            s.SCD = w.ToArray()
+            s.cptr = s.NextSlot(4)
+            Return s
+        End Function
+    End Class
+End Class
