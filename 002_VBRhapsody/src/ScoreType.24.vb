@@ -32,16 +32,14 @@ Partial Public Class ScoreType
     ' MoveCodeToBeat - Moves the code at cdptr from slot slptr to a slot at beat in the same bar
     Private Function MoveCodeToBeat(ByVal slptr, ByVal cdptr, ByVal st, ByVal beat, ByVal earlier, ByVal d, ByVal alt) As Integer
         ' d = stalk side of a note (0/1) or -1 for a rest. MoveData does not adjust these local
-        ' pointers, so every insert or delete before them is allowed for here.
+        ' pointers, so the moves before them are allowed for here.
         Dim dest, n As Integer
-        n = SCD.Length
         dest = FindSlotForBeat(slptr, beat, earlier, st, d, alt)
         If dest = 0 Then Return 0
-        ' A new slot inserted in front of the source slot shifts it up by 3
-        If SCD.Length > n And dest <= slptr Then slptr += 3 : cdptr += 3
         n = GetByte(cdptr, 3)
         MoveCode(slptr, cdptr, dest)
-        If dest < slptr Then slptr += n
+        ' MoveCode inserts at dest and then deletes at cdptr: whichever comes later shifts by n
+        If dest < slptr Then slptr += n Else dest -= n
         TidySlot(dest, -1, 0)
         If SlotIsEmpty(slptr) Then
             DeleteSlot(slptr)
@@ -55,9 +53,9 @@ Partial Public Class ScoreType
     ' FindSlotForBeat - Returns a slot of the bar holding slptr at the given beat with space for the code
     Private Function FindSlotForBeat(ByVal slptr, ByVal beat, ByVal earlier, ByVal st, ByVal d, ByVal alt)
         ' earlier: look from the start of the bar up to slptr (these slots already hold the
-        ' positions of this pass); else look from slptr to the closing barline.
-        ' If no slot at that beat has space, a new slot is inserted in front of the first slot
-        ' beyond the beat. Returns 0 if the beat is outside the bar.
+        ' positions of this pass); else look from slptr to the closing barline, where a new slot
+        ' is inserted in front of the first slot beyond the beat if none at the beat has space.
+        ' Returns 0 if the beat is outside the bar or no slot is found.
         Dim q, b As Integer
         If beat < 0 Or beat >= microbeats Then Return 0
         If earlier Then q = NextSlot(StartOfBar(slptr)) Else q = NextSlot(slptr)
@@ -73,6 +71,9 @@ Partial Public Class ScoreType
             End If
             q = NextSlot(q)
         Loop
+        ' Each voice end before slptr has had its own slot in this pass. A new slot behind a slot
+        ' with notes would take the next position, not this beat.
+        If earlier Then Return 0
         InsertSlot(q, 0, beat)
         Return q
     End Function
