@@ -34,12 +34,15 @@ Partial Public Class ScoreType
         ' d = stalk side of a note (0/1) or -1 for a rest. MoveData does not adjust these local
         ' pointers, so the moves before them are allowed for here.
         Dim dest, n As Integer
+        Dim hold As MainModule.SlotNoteData
         dest = FindSlotForBeat(slptr, beat, earlier, st, d, alt)
         If dest = 0 Then Return 0
         n = GetByte(cdptr, 3)
         MoveCode(slptr, cdptr, dest)
         ' MoveCode inserts at dest and then deletes at cdptr: whichever comes later shifts by n
         If dest < slptr Then slptr += n Else dest -= n
+        ' TidySlot overwrites SND, which UpdateQueues still reads after the first of two moves
+        hold = SND
         TidySlot(dest, -1, 0)
         If SlotIsEmpty(slptr) Then
             DeleteSlot(slptr)
@@ -47,6 +50,7 @@ Partial Public Class ScoreType
         Else
             TidySlot(slptr, -1, 0)
         End If
+        SND = hold
         Return dest
     End Function
 
