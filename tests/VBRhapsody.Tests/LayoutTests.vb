@@ -4,6 +4,103 @@
 ''' </summary>
 Public Class LayoutTests
 
+    Const Xml As String = "<?xml version=""1.0""?>
+<score-partwise version=""3.1""><part-list>
+<score-part id=""P1""><part-name>Up</part-name></score-part><score-part id=""P2""><part-name>Down</part-name></score-part>
+</part-list>
+<part id=""P1""><measure number=""1"">
+<attributes><divisions>2</divisions><key><fifths>0</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time><clef><sign>G</sign><line>2</line></clef></attributes>
+<note><pitch><step>C</step><octave>5</octave></pitch><duration>2</duration><type>quarter</type><stem>up</stem></note>
+<note><pitch><step>D</step><octave>5</octave></pitch><duration>1</duration><type>eighth</type><stem>up</stem></note>
+<note><pitch><step>E</step><octave>5</octave></pitch><duration>1</duration><type>eighth</type><stem>up</stem></note>
+<note><pitch><step>F</step><octave>5</octave></pitch><duration>4</duration><type>half</type><stem>up</stem></note>
+</measure><measure number=""2"">
+<note><pitch><step>G</step><octave>5</octave></pitch><duration>4</duration><type>half</type><stem>up</stem></note>
+<note><pitch><step>A</step><octave>5</octave></pitch><duration>4</duration><type>half</type><stem>up</stem></note>
+<backup><duration>8</duration></backup>
+<note><pitch><step>C</step><octave>5</octave></pitch><duration>2</duration><type>quarter</type><stem>down</stem></note>
+<note><pitch><step>D</step><octave>5</octave></pitch><duration>2</duration><type>quarter</type><stem>down</stem></note>
+<note><pitch><step>E</step><octave>5</octave></pitch><duration>2</duration><type>quarter</type><stem>down</stem></note>
+<note><pitch><step>F</step><octave>5</octave></pitch><duration>2</duration><type>quarter</type><stem>down</stem></note>
+</measure></part>
+<part id=""P2""><measure number=""1"">
+<attributes><divisions>2</divisions><key><fifths>0</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time><clef><sign>F</sign><line>4</line></clef></attributes>
+<note><rest/><duration>4</duration><type>half</type></note>
+<note><pitch><step>C</step><octave>3</octave></pitch><duration>4</duration><type>half</type><stem>up</stem></note>
+</measure><measure number=""2"">
+<note><pitch><step>G</step><octave>2</octave></pitch><duration>8</duration><type>whole</type><stem>up</stem></note>
+</measure></part></score-partwise>
+"
+    ' Where each cluster and rest of Xml belongs: beat in its bar, code and stave.
+    Const XmlBeats As String = "0:NC1,RS2 96:NC1 144:NC1 192:NC1,NC2 | 0:NC1,NC1,NC2 96:NC1 192:NC1,NC1 288:NC1"
+
+    ''' <summary>AlignScore runs each slot of an imported score through UpdateQueues and leaves every cluster on its beat.</summary>
+    <Fact>
+    Public Sub AlignScoreLeavesImportedClustersOnTheirBeats()
+        Dim s As ScoreType = Imported()
+        Assert.Equal(XmlBeats, Walk(s))
+        s.AlignScore(True)
+        Assert.Equal(XmlBeats, Walk(s))
+        Assert.Equal("", s.ReportText)
+    End Sub
+
+    ''' <summary>KernScore on an imported score leaves every cluster on its beat and the score width summed from the slots.</summary>
+    <Fact>
+    Public Sub KernScoreKeepsImportedClustersOnTheirBeats()
+        Dim s As ScoreType = Imported()
+        s.KernScore(False)
+        Assert.Equal(XmlBeats, Walk(s))
+        Dim w As Integer = 16, p As Integer = s.NextSlot(4)
+        Do Until s.EndOfScore(p)
+            Assert.False(s.SlotIsEmpty(p))
+            w += s.Slotwidth(p) : p = s.NextSlot(p)
+        Loop
+        Assert.Equal(w, s.SCD(13))
+    End Sub
+
+    ''' <summary>
+    ''' CreateFormat for stave 1 only: systems cut at barlines, each holding the selection, with
+    ''' a width entry for each slot that has a barline, TS or stave-1 code, and the stave-2-only
+    ''' slots folded into the entry before them.
+    ''' </summary>
+    <Fact>
+    Public Sub CreateFormatWithStaveSelectionBuildsSystems()
+        Dim s As ScoreType = PartScore()
+        Dim fn As Integer
+        MessagesOf(Sub() fn = s.CreateFormat(-1, 0, 12 Or (100 << 16), 2L, 600, 4000, 0, 0, 100, 100, "Part"))
+        Assert.True(fn > 0)
+        Dim systems, entries, folded As Integer
+        Dim p As Integer = 4
+        Do Until s.EndOfScore(p)
+            If s.SSSS(p) = "**SY" AndAlso s.GetFnum(p) = fn Then
+                systems += 1
+                If systems > 1 Then Assert.True(s.IsBarline(s.PreviousBlock(p)))
+                Dim sd As Integer = s.ScanSlotForCode(p, 0, "SD")
+                Assert.Equal(2L, s.GetLong(sd + 5))
+                Dim t As Integer = sd + 7 + s.SCD(7)
+                For i = 2 To s.GetInt(t)
+                    entries += 1 : folded += s.GetByte(t + i, 2)
+                Next
+            End If
+            p = s.NextBlock(p)
+        Loop
+        Assert.True(systems > 1)
+        Assert.Equal(2 + 8 * 3, entries)      ' clef and TS slots; per bar two minim slots and the barline
+        Assert.Equal(8 * 2, folded)           ' per bar the two slots with stave-2 crotchets only
+    End Sub
+
+    ''' <summary>RemoveFormat takes out every system of the format, leaving the score as it was before CreateFormat.</summary>
+    <Fact>
+    Public Sub RemoveFormatTakesTheSystemsOut()
+        Dim s As ScoreType = PartScore()
+        Dim before() As Integer = CType(s.SCD.Clone(), Integer())
+        Dim fn As Integer
+        MessagesOf(Sub() fn = s.CreateFormat(-1, 0, 12 Or (100 << 16), 2L, 600, 4000, 0, 0, 100, 100, "Part"))
+        Assert.True(s.SCD.Length > before.Length)
+        s.RemoveFormat(fn, 0, False, False)
+        Assert.Equal(before, s.SCD)
+    End Sub
+
     ''' <summary>
     ''' Bars whose clusters or rest sit in the wrong slot for their voice: AlignScore moves them
     ''' (MoveNotecluster earlier/later, both stalk sides, MoveRest) to the slot at their beat.
@@ -30,13 +127,33 @@ Public Class LayoutTests
                 s = MakeScore(2, Slot(0, NC(1, 4), NC(2, 4)), Slot(96, NC(1, 4)), Slot(192, NC(1, 4), RS(2, 4)), Slot(288, NC(1, 4), NC(2, 4)), Slot(-1))
         End Select
         s.AlignScore(True)
-        Assert.Equal(expected, Bar1(s))
+        Assert.Equal(expected & " |", Walk(s))
     End Sub
 
     ' ---- building and walking scores -------------------------------------------------------
 
-    ''' <summary>The program's empty score with nst staves (treble, no key) and a 4/4 slot, then the given slots.</summary>
-    Private Function MakeScore(nst As Integer, ParamArray slots()() As Integer) As ScoreType
+    Private Shared Function Imported() As ScoreType
+        Dim s As ScoreType = NewScore()
+        Dim f As String = Path.GetTempFileName()
+        File.WriteAllText(f, Xml)
+        s.loadXMLfile(f)
+        File.Delete(f)
+        Return s
+    End Function
+
+    ''' <summary>Two staves, 8 bars: stave 1 minims, stave 2 crotchets.</summary>
+    Private Shared Function PartScore() As ScoreType
+        Dim bars As New List(Of Integer())
+        For i = 1 To 8
+            bars.AddRange({Slot(0, NC(1, 5), NC(2, 4)), Slot(96, NC(2, 4)), Slot(192, NC(1, 5), NC(2, 4)), Slot(288, NC(2, 4)), Slot(-1)})
+        Next
+        Dim s As ScoreType = MakeScore(2, bars.ToArray())
+        s.KernScore(False)
+        Return s
+    End Function
+
+    ''' <summary>The program's empty score with nst treble staves and a 4/4 slot, then the given slots.</summary>
+    Private Shared Function MakeScore(nst As Integer, ParamArray slots()() As Integer) As ScoreType
         Dim s As ScoreType = NewScore()
         Dim b() As Byte = VBRhapsody.My.Resources.Empty
         Dim w((b.Length >> 2) - 1) As Integer
@@ -52,7 +169,7 @@ Public Class LayoutTests
         s.AddStaves(True, False)
         Dim all As New List(Of Integer)(s.SCD)
         all.RemoveAt(all.Count - 1)
-        all.AddRange(New Integer() {s.CodeNumber("**SL"), 5, &H810, s.CodeNumber("TS") + (2 << 24), 4 + (4 << 8)})
+        all.AddRange(Slot(0, {s.CodeNumber("TS") + (2 << 24), 4 + (4 << 8)}))
         For Each sl In slots : all.AddRange(sl) : Next
         all.Add(s.CodeNumber("****"))
         s.SCD = all.ToArray()
@@ -68,20 +185,20 @@ Public Class LayoutTests
         Return w.ToArray()
     End Function
 
-    ''' <summary>A one-note cluster: nv 4 crotchet, 5 minim; pos from the middle line.</summary>
-    Private Shared Function NC(st As Integer, nv As Integer, Optional down As Boolean = False, Optional pos As Integer = 0) As Integer()
-        Return {&H434E + (st << 16) + (5 << 24), nv, If(down, &H10000, 0), 1, 32 + pos}
+    ''' <summary>A one-note cluster on the middle line: nv 4 crotchet, 5 minim; stalk up or down.</summary>
+    Private Shared Function NC(st As Integer, nv As Integer, Optional down As Boolean = False) As Integer()
+        Return {&H434E + (st << 16) + (5 << 24), nv, If(down, &H10000, 0), 1, 32}
     End Function
 
     Private Shared Function RS(st As Integer, nv As Integer) As Integer()
         Return {&H5352 + (st << 16) + (3 << 24), nv, 32}
     End Function
 
-    ''' <summary>"beat:codes" of the note slots of bar 1, codes sorted</summary>
-    Private Function Bar1(s As ScoreType) As String
+    ''' <summary>"beat:codes" (sorted) for each slot holding notes or rests, "|" for each barline.</summary>
+    Private Shared Function Walk(s As ScoreType) As String
         Dim r As New List(Of String)
         Dim p As Integer = s.NextSlot(4)
-        Do Until s.IsBarline(p)
+        Do Until s.EndOfScore(p)
             Dim c As New List(Of String)
             Dim q As Integer = p + 3
             Do Until s.EndOfCodes(q)
@@ -89,27 +206,28 @@ Public Class LayoutTests
                 q = s.NextCode(q)
             Loop
             c.Sort()
-            If c.Count > 0 Then r.Add((s.GetInt(p + 2) >> 16) & ":" & String.Join(",", c))
+            If s.IsBarline(p) Then
+                r.Add("|")
+            ElseIf c.Count > 0 Then
+                r.Add((s.GetInt(p + 2) >> 16) & ":" & String.Join(",", c))
+            End If
             p = s.NextSlot(p)
         Loop
         Return String.Join(" ", r)
     End Function
 
-    ''' <summary>"bar:beat:code stave" for every NC and RS, walking the slots in score order.</summary>
-    Private Function Events(s As ScoreType) As String
-        Dim r As New List(Of String)
-        Dim bar As Integer = 1
-        Dim p As Integer = s.NextSlot(4)
-        Do Until s.EndOfScore(p)
-            If s.IsBarline(p) Then bar += 1
-            Dim c As Integer = p + 3
-            Do Until s.EndOfCodes(c)
-                If s.SS(c) = "NC" Or s.SS(c) = "RS" Then r.Add(bar & ":" & (s.GetInt(p + 2) >> 16) & ":" & s.SS(c) & s.Stave(c))
-                c = s.NextCode(c)
-            Loop
-            p = s.NextSlot(p)
-        Loop
-        Return String.Join(" ", r)
+    ''' <summary>Runs the job, closing any message box it shows (the format warnings), and returns their texts.</summary>
+    Private Shared Function MessagesOf(job As Action) As String
+        Dim msgs As New List(Of String)
+        Dim tm As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler tm.Tick, Sub()
+                                For Each f As Windows.Forms.Form In New List(Of Windows.Forms.Form)(Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form))
+                                    If f.Modal Then msgs.Add(f.Text) : f.Close()
+                                Next
+                            End Sub
+        tm.Start()
+        Try : job() : Finally : tm.Stop() : End Try
+        Return String.Join(" ", msgs)
     End Function
 
 End Class
