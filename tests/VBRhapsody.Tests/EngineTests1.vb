@@ -194,6 +194,19 @@ Partial Public Class EngineTests1
         Dim slptr, stave, pos, x, y, code, sl2, cd, xo, yo As Object
         s.ScanScoreForXY(s.ScanScoreForPointer(p) + 30, 464, 0, slptr, stave, pos, x, y, code, sl2, cd, xo, yo)
         Assert.Equal({p, 2, -2, 448}, {slptr, stave, pos, y})
+        ' In a page format each slot has an entry in the system's width table (entry 1 is the system's)
+        Dim fn As Integer
+        MsgOf(Sub() fn = s.CreateFormat(-1, 0, 12 Or (100 << 16), 6L, 600, 4000, 0, 0, 100, 100, "F"))
+        Dim sd = 4
+        Do : sd = s.NextBlock(sd) : Loop Until s.SSSS(sd) = "**SY" AndAlso s.GetFnum(sd) = fn
+        sd = s.ScanSlotForCode(sd, 0, "SD")
+        Dim slw, num As Object
+        p = s.NextSlot(s.NextSlot(4))
+        s.ScanScoreForSlptr(fn, p, slw, num)
+        Assert.Equal({sd + 9, 3}, {slw, num})
+        x = s.SCD(sd + 3) + s.GetByte(slw + 1, 0) + s.GetByte(slw + 2, 0) + 1
+        s.ScanScoreForXY(x, s.SCD(sd + 4) + 112, fn, slptr, stave, pos, x, y, code, sl2, cd, xo, yo)
+        Assert.Equal({p, 1, -2}, {slptr, stave, pos})
     End Sub
 
     <Fact>
