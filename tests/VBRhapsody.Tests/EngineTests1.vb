@@ -1,15 +1,15 @@
 ''' <summary>Score engine jobs 1-5: load/save, undo/redo, cursor and score facts, clef/key/time, marks.</summary>
-Partial Public Class EngineTests1
+Public Class EngineTests1
     Private Shared ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "vbr-e1-" & Process.GetCurrentProcess().Id)).FullName
 
     ''' <summary>Empty resource, staves and a 4/4 slot as loadXMLfile builds them, saved and loaded as a .vbr.</summary>
-    Private Shared Function Loaded(Optional nst As Integer = 2) As ScoreType
+    Private Shared Function Loaded() As ScoreType
         Dim s = NewScore()
         Dim b() As Byte = VBRhapsody.My.Resources.Empty
         Dim w(b.Length \ 4 - 1) As Integer
         Buffer.BlockCopy(b, 0, w, 0, b.Length)
         s.CopyScoreData(w)
-        AddNew(s, 0, nst)
+        AddNew(s, 0, 2)
         s.InsertTimesig("Before", New Integer() {4, 4}, s.EndOfScore())
         s.SaveScore(Path.Combine(Dir, "t"), True)
         s = NewScore()
