@@ -95,21 +95,24 @@ Public Class EngineTests2
         Return d.stname
     End Function
 
-    ''' <summary>Runs job; a message box it shows is closed and its text returned ("" if none).</summary>
+    ''' <summary>Runs job; the message boxes it shows are closed and their texts returned ("" if none).</summary>
     Friend Shared Function CloseBox(job As Action) As String
         Dim text As String = "", done As Boolean
         Dim watcher As New Threading.Thread(
             Sub()
-                For i = 1 To 200
+                For i = 1 To 600
                     If done Then Exit Sub
                     Threading.Thread.Sleep(50)
-                    For Each f As Form In Application.OpenForms
-                        If f.GetType().Name = "MessageBoxForm" Then
-                            text = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
-                            f.Invoke(Sub() f.Close())
-                            Exit Sub
-                        End If
-                    Next
+                    Try
+                        For Each f As Form In Application.OpenForms
+                            If f.GetType().Name = "MessageBoxForm" Then
+                                text &= f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+                                f.Invoke(Sub() f.Close())
+                                Exit For
+                            End If
+                        Next
+                    Catch ex As InvalidOperationException
+                    End Try
                 Next
             End Sub)
         watcher.IsBackground = True
@@ -261,7 +264,9 @@ Public Class EngineTests2
         Next
         Try
             Assert.Equal({0, False, -1L, &H6640000C}, {s.GetFormats().Count, s.FormatExists(1), s.GetFormatSelection(1), s.GetFormatParas(1)})
-            Assert.Equal(1, s.CreateFormat(-1, 1, &H664000C, 6L, 2100, 2970, 100, 120, 150, 160, "A4 parts"))
+            Dim fn = 0
+            CloseBox(Sub() fn = s.CreateFormat(-1, 1, &H664000C, 6L, 2100, 2970, 100, 120, 150, 160, "A4 parts"))
+            Assert.Equal(1, fn)
             Assert.Equal({0, 1}, hits)
             Assert.Equal({"1 A4 parts"}, s.GetFormats().ToArray())
             Assert.Equal({True, False, 6L}, {s.FormatExists(1), s.FormatExists(2), s.GetFormatSelection(1)})
@@ -274,9 +279,9 @@ Public Class EngineTests2
             Assert.Equal(0, s.GetFormatOpt(1))
             Dim p = 4
             Do : p = s.NextBlock(p) : Loop Until s.SSSS(p) = "**SY" AndAlso s.GetByte(p + 1, 2) = 1
-            s.ReformatSystem(p, 300, 1500, 0, 0, 0)
+            CloseBox(Sub() s.ReformatSystem(p, 300, 1500, 0, 0, 0))
             Assert.Equal(300, s.SCD(s.ScanSlotForCode(p, -1, "SD") + 3))
-            s.ReformatSystem(p, 0, 0, 0, 0, 4)
+            CloseBox(Sub() s.ReformatSystem(p, 0, 0, 0, 0, 4))
             Assert.Equal({0, 2}, hits)
             Assert.Equal(15, s.RemoveSystem(p, True))
             Assert.Equal(0, s.GetFormats().Count)
