@@ -126,6 +126,21 @@ Public Class EngineTests2
         Return text
     End Function
 
+    ''' <summary>Runs job on another thread and fails, rather than hangs, if it does not end.</summary>
+    Friend Shared Sub Within(job As Action)
+        Dim err As Exception = Nothing, t As New Threading.Thread(Sub()
+                                                                     Try
+                                                                         job()
+                                                                     Catch ex As Exception
+                                                                         err = ex
+                                                                     End Try
+                                                                 End Sub)
+        t.IsBackground = True
+        t.Start()
+        Assert.True(t.Join(30000), "The job did not end")
+        If err IsNot Nothing Then Throw New Exception("The job failed", err)
+    End Sub
+
     ' Job 6
     <Fact>
     Public Sub TranspositionMovesNotesKeysAndChords()
@@ -199,21 +214,6 @@ Public Class EngineTests2
         d.InsertData(w, 2)
         Assert.Equal(Codes(d, NoteSlot(d, 1)), Codes(d, NoteSlot(d, 2)))
         Assert.Equal("0 0 96 0 96 192 288 | 0", Beats(d))
-    End Sub
-
-    ''' <summary>Runs job on another thread and fails, rather than hangs, if it does not end.</summary>
-    Friend Shared Sub Within(job As Action)
-        Dim err As Exception = Nothing, t As New Threading.Thread(Sub()
-                                                                     Try
-                                                                         job()
-                                                                     Catch ex As Exception
-                                                                         err = ex
-                                                                     End Try
-                                                                 End Sub)
-        t.IsBackground = True
-        t.Start()
-        Assert.True(t.Join(30000), "The job did not end")
-        If err IsNot Nothing Then Throw New Exception("The job failed", err)
     End Sub
 
     ' Job 8
@@ -322,14 +322,15 @@ Public Class EngineTests2
         Assert.Equal(cfg.PageNoText, HeaderText(7))
         Assert.Equal(cfg.Hpos1, HeaderPos(1))
         Assert.Equal(cfg.Font1.Name, HeaderFont(1).Name)
-        HeaderText(1) = "Sonata" : HeaderFont(1) = New Font("DejaVu Sans", 20, FontStyle.Bold) : HeaderPos(1) = 2
+        Dim sans = FontFamily.GenericSansSerif.Name
+        HeaderText(1) = "Sonata" : HeaderFont(1) = New Font(sans, 20, FontStyle.Bold) : HeaderPos(1) = 2
         HeaderText(6) = "Footer text" : HeaderPos(6) = 1
         s.SetHeadings()
         HeaderText(1) = "" : HeaderText(6) = "" : HeaderPos(1) = 0
         s.GetHeadings()
         Assert.Equal({"Sonata", "Footer text", cfg.PageNoText}, {HeaderText(1), HeaderText(6), HeaderText(7)})
         Assert.Equal({2, 1}, {HeaderPos(1), HeaderPos(6)})
-        Assert.Equal("DejaVu Sans Bold 20", HeaderFont(1).Name & " " & HeaderFont(1).Style.ToString() & " " & HeaderFont(1).Size)
+        Assert.Equal(sans & " Bold 20", HeaderFont(1).Name & " " & HeaderFont(1).Style.ToString() & " " & HeaderFont(1).Size)
         s.InsertFont(1, "DejaVu Sans Mono")
         s.InsertFont(2, "Serif")
         Assert.Equal({"DejaVu Sans Mono", "Serif", "Times New Roman"}, {s.GetFontByNumber(1), s.GetFontByNumber(2), s.GetFontByNumber(3)})
@@ -342,8 +343,8 @@ Public Class EngineTests2
         Start()
         Assert.Equal({"C5", "Bb5", ""}, {NoteName(60), NoteName(70), NoteName(0)})
         Assert.Equal({60, 46, 127, -1}, {NoteNumber("C5"), NoteNumber("Bb3"), NoteNumber("G10"), NoteNumber("G#10")})
-        Dim f = GetFont("DejaVu Sans.Bold Italic", 12)
-        Assert.Equal("DejaVu Sans Bold, Italic 12", f.Name & " " & f.Style.ToString() & " " & f.Size)
+        Dim sans = FontFamily.GenericSansSerif.Name, f = GetFont(sans & ".Bold Italic", 12)
+        Assert.Equal(sans & " Bold, Italic 12", f.Name & " " & f.Style.ToString() & " " & f.Size)
         Dim n As New NumericUpDown With {.Minimum = 0, .Maximum = 10}
         SetValue(n, 20)
         Assert.Equal(10D, n.Value)
