@@ -309,8 +309,8 @@ Partial Public Class ScoreType
                         If st >= sst And st <= est Then
                             GetGchordKeyType(SCD(pos + 2), lod, hid)
                             If lod > -1 Then
-                                ' The +1200 keeps the Mod non-negative for intervals down to -1200.
-                                lod = (lod + int + 1200) Mod 12
+                                ' The +1200 keeps the Mod non-negative for intervals down to -171.
+                                lod = (lod + (7 * int) + 1200) Mod 12
                                 PutInteger(pos + 2, GuitarChords(lod, hid))
                                 j = 3 + (Len(GuitarChordNames(lod, hid)) + 4 >> 2) - GetByte(pos, 3)
                                 If j > 0 Then MoveData(pos + 3, j) : Increment(ptr + 1, j) : Increment(pos, j << 24) : eptr += j

@@ -278,7 +278,7 @@ Public Class EngineTests1
         Assert.Equal(&H80000000, s.SCD(tx + 2))
         s.AutospaceText(False)
         Assert.Equal({&H10, 0}, {s.SCD(tx + 1), s.SCD(tx + 2)})
-        Assert.True(s.InsertGuitarChord("At", GuitarChords(1, 0), GuitarChordNames(1, 0)))
+        Assert.True(s.InsertGuitarChord("At", 1, "C#"))
         Assert.Equal("4014347 10 1 D2343", Codes(s, p).Split("|"c)(0).Trim())
         Assert.Equal(&H60000000, s.SCD(p + 1) And &H60000000)
     End Sub
