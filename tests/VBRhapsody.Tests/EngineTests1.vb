@@ -75,27 +75,6 @@ Public Class EngineTests1
         Return r.TrimEnd(" "c, "|"c)
     End Function
 
-    ''' <summary>Runs act, closing the modal message box it shows; returns the message ("" if none).</summary>
-    Private Shared Function MsgOf(act As Action) As String
-        Dim text = ""
-        Dim t As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               For Each f As Windows.Forms.Form In Windows.Forms.Application.OpenForms
-                                   If f.Modal Then
-                                       text = CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f))
-                                       f.Close() : Exit For
-                                   End If
-                               Next
-                           End Sub
-        t.Start()
-        Try
-            act()
-        Finally
-            t.Stop()
-        End Try
-        Return text
-    End Function
-
     <Fact>
     Public Sub Job1_SaveLoadBlankAndCopy()
         Dim s = Loaded()
@@ -109,8 +88,8 @@ Public Class EngineTests1
         Dim t = NewScore()
         t.LoadScore(Path.Combine(Dir, "a.vbr"))
         Assert.Equal(w, t.SCD)
-        Assert.Equal("", MsgOf(Sub() t.SaveScore("", False)))
-        Assert.Equal("Use 'Save as...' to save this file", MsgOf(Sub() NewScore().SaveScore("", True)))
+        Assert.Equal("", MessagesOf(Sub() t.SaveScore("", False)))
+        Assert.Equal("Use 'Save as...' to save this file", MessagesOf(Sub() NewScore().SaveScore("", True)))
         ' The blank template keeps the staves and the clef slot only, and loads.
         s.SaveBlankScore(Path.Combine(Dir, "b.vbr"))
         t = NewScore()
@@ -191,16 +170,16 @@ Public Class EngineTests1
         Assert.Equal({2, 1}, {s.cst, s.cpos})
         ' A click 30 to the right of a slot's left edge and 16 below stave 2's top line
         Dim p = s.NextSlot(s.NextSlot(s.NextSlot(first)))
-        Dim slptr, stave, pos, x, y, code, sl2, cd, xo, yo As Object
+        Dim slptr As Object = Nothing, stave As Object = Nothing, pos As Object = Nothing, x As Object = Nothing, y As Object = Nothing, code As Object = Nothing, sl2 As Object = Nothing, cd As Object = Nothing, xo As Object = Nothing, yo As Object = Nothing
         s.ScanScoreForXY(s.ScanScoreForPointer(p) + 30, 464, 0, slptr, stave, pos, x, y, code, sl2, cd, xo, yo)
         Assert.Equal({p, 2, -2, 448}, {slptr, stave, pos, y})
         ' In a page format each slot has an entry in the system's width table (entry 1 is the system's)
         Dim fn As Integer
-        MsgOf(Sub() fn = s.CreateFormat(-1, 0, 12 Or (100 << 16), 6L, 600, 4000, 0, 0, 100, 100, "F"))
+        MessagesOf(Sub() fn = s.CreateFormat(-1, 0, 12 Or (100 << 16), 6L, 600, 4000, 0, 0, 100, 100, "F"))
         Dim sd = 4
         Do : sd = s.NextBlock(sd) : Loop Until s.SSSS(sd) = "**SY" AndAlso s.GetFnum(sd) = fn
         sd = s.ScanSlotForCode(sd, 0, "SD")
-        Dim slw, num As Object
+        Dim slw As Object = Nothing, num As Object = Nothing
         p = s.NextSlot(s.NextSlot(4))
         s.ScanScoreForSlptr(fn, p, slw, num)
         Assert.Equal({sd + 9, 3}, {slw, num})
@@ -240,7 +219,7 @@ Public Class EngineTests1
         Assert.True(s.InsertTimesig("After", New Integer() {2, 4}, b))
         Assert.Equal("2005354 402", Codes(s, s.NextSlot(b)))
         Assert.True(s.InsertTimesig("Delete", New Integer() {0, 0}, s.NextSlot(b)))
-        Assert.Equal("Time signatures must always be placed at the start of a bar.", MsgOf(Sub() Assert.False(s.InsertTimesig("Before", New Integer() {2, 4}, s.PreviousSlot(b)))))
+        Assert.Equal("Time signatures must always be placed at the start of a bar.", MessagesOf(Sub() Assert.False(s.InsertTimesig("Before", New Integer() {2, 4}, s.PreviousSlot(b)))))
         s.InsertTimesigAtEnd(&H403)
         s.InsertKeysigAtEnd(7)
         s.InsertEndBarline()

@@ -95,37 +95,6 @@ Public Class EngineTests2
         Return d.stname
     End Function
 
-    ''' <summary>Runs job; the message boxes it shows are closed and their texts returned ("" if none).</summary>
-    Friend Shared Function CloseBox(job As Action) As String
-        Dim text As String = "", done As Boolean
-        Dim watcher As New Threading.Thread(
-            Sub()
-                For i = 1 To 600
-                    If done Then Exit Sub
-                    Threading.Thread.Sleep(50)
-                    Try
-                        For Each f As Form In Application.OpenForms
-                            If f.GetType().Name = "MessageBoxForm" Then
-                                text &= f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
-                                f.Invoke(Sub() f.Close())
-                                Exit For
-                            End If
-                        Next
-                    Catch ex As InvalidOperationException
-                    End Try
-                Next
-            End Sub)
-        watcher.IsBackground = True
-        watcher.Start()
-        Try
-            job()
-        Finally
-            done = True
-            watcher.Join()
-        End Try
-        Return text
-    End Function
-
     ''' <summary>Runs job on another thread and fails, rather than hangs, if it does not end.</summary>
     Friend Shared Sub Within(job As Action)
         Dim err As Exception = Nothing, t As New Threading.Thread(Sub()
@@ -265,7 +234,7 @@ Public Class EngineTests2
         Try
             Assert.Equal({0, False, -1L, &H6640000C}, {s.GetFormats().Count, s.FormatExists(1), s.GetFormatSelection(1), s.GetFormatParas(1)})
             Dim fn = 0
-            CloseBox(Sub() fn = s.CreateFormat(-1, 1, &H664000C, 6L, 2100, 2970, 100, 120, 150, 160, "A4 parts"))
+            MessagesOf(Sub() fn = s.CreateFormat(-1, 1, &H664000C, 6L, 2100, 2970, 100, 120, 150, 160, "A4 parts"))
             Assert.Equal(1, fn)
             Assert.Equal({0, 1}, hits)
             Assert.Equal({"1 A4 parts"}, s.GetFormats().ToArray())
@@ -279,9 +248,9 @@ Public Class EngineTests2
             Assert.Equal(0, s.GetFormatOpt(1))
             Dim p = 4
             Do : p = s.NextBlock(p) : Loop Until s.SSSS(p) = "**SY" AndAlso s.GetByte(p + 1, 2) = 1
-            CloseBox(Sub() s.ReformatSystem(p, 300, 1500, 0, 0, 0))
+            MessagesOf(Sub() s.ReformatSystem(p, 300, 1500, 0, 0, 0))
             Assert.Equal(300, s.SCD(s.ScanSlotForCode(p, -1, "SD") + 3))
-            CloseBox(Sub() s.ReformatSystem(p, 0, 0, 0, 0, 4))
+            MessagesOf(Sub() s.ReformatSystem(p, 0, 0, 0, 0, 4))
             Assert.Equal({0, 2}, hits)
             Assert.Equal(15, s.RemoveSystem(p, True))
             Assert.Equal(0, s.GetFormats().Count)
@@ -376,8 +345,8 @@ Public Class EngineTests2
     <Fact>
     Public Sub CodeStringRefusesBadUserNames()
         Start()
-        Assert.Equal("", CloseBox(Sub() Assert.Equal("Archimedes", CodeString("Ab cd", True))))
-        Assert.Contains("upper and lower case", CloseBox(Sub() Assert.Equal("Archimedes", CodeString("Abc-defgh", True))))
-        Assert.Contains("at least 6", CloseBox(Sub() Assert.Equal("Archimedes", CodeString("Ab. cd. e", True))))
+        Assert.Equal("", MessagesOf(Sub() Assert.Equal("Archimedes", CodeString("Ab cd", True))))
+        Assert.Contains("upper and lower case", MessagesOf(Sub() Assert.Equal("Archimedes", CodeString("Abc-defgh", True))))
+        Assert.Contains("at least 6", MessagesOf(Sub() Assert.Equal("Archimedes", CodeString("Ab. cd. e", True))))
     End Sub
 End Class

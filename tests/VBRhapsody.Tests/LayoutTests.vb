@@ -216,18 +216,4 @@ Public Class LayoutTests
         Return String.Join(" ", r)
     End Function
 
-    ''' <summary>Runs the job, closing any message box it shows (the format warnings), and returns their texts.</summary>
-    Private Shared Function MessagesOf(job As Action) As String
-        Dim msgs As New List(Of String)
-        Dim tm As New Windows.Forms.Timer With {.Interval = 100}
-        AddHandler tm.Tick, Sub()
-                                For Each f As Windows.Forms.Form In New List(Of Windows.Forms.Form)(Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form))
-                                    If f.Modal Then msgs.Add(f.Text) : f.Close()
-                                Next
-                            End Sub
-        tm.Start()
-        Try : job() : Finally : tm.Stop() : End Try
-        Return String.Join(" ", msgs)
-    End Function
-
 End Class

@@ -34,4 +34,30 @@ Module Startup
         File.Delete(MidiOut)
         Return lines
     End Function
+
+    ''' <summary>
+    ''' Runs job while a timer closes each modal message box it shows; returns the boxes' texts, one a
+    ''' line ("" if none). Mono keeps a message box's text in its private field msgbox_text.
+    ''' </summary>
+    Public Function MessagesOf(job As Action) As String
+        Dim texts As New List(Of String)
+        Dim closer As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler closer.Tick, Sub()
+                                    For Each f In New List(Of Windows.Forms.Form)(Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)())
+                                        If f.Modal Then
+                                            Dim text = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                                            If text IsNot Nothing Then texts.Add(CStr(text.GetValue(f)))
+                                            f.Close()
+                                        End If
+                                    Next
+                                End Sub
+        closer.Start()
+        Try
+            job()
+        Finally
+            closer.Stop()
+            closer.Dispose()
+        End Try
+        Return String.Join(vbLf, texts)
+    End Function
 End Module
