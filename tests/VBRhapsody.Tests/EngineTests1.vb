@@ -17,17 +17,13 @@ Public Class EngineTests1
         Return s
     End Function
 
-    ''' <summary>NewStaves: n treble staves without key, named after their place below stave cst.</summary>
-    Private Shared Sub StaveList(cst As Integer, n As Integer)
-        NewStaves(0).stdata1 = n
-        For i = 1 To n
-            NewStaves(i) = New StaveData With {.stdata1 = &H8034000, .stdata2 = &H40000000, .stdata3 = &H600060,
-                .stclef = 1, .stkey = 8, .stname = "Stave" & (cst + i), .stabbreviation = "", .stvoice = ""}
-        Next
-    End Sub
-
+    ''' <summary>Adds n treble staves without key below stave cst, named after their place.</summary>
     Private Shared Sub AddNew(s As ScoreType, cst As Integer, n As Integer)
-        StaveList(cst, n)
+        Dim staves(n - 1) As StaveData
+        For i = 1 To n
+            staves(i - 1) = PlainStave("Stave" & (cst + i), 1, 8)
+        Next
+        SetNewStaves(staves)
         s.cst = cst
         s.AddStaves(True, False)
     End Sub
@@ -47,17 +43,7 @@ Public Class EngineTests1
 
     ''' <summary>LoadMidiData of (time, stave, data) events on a treble and a bass stave, with a pickup.</summary>
     Private Shared Function FromMidi(ev(,) As Integer, pickup As Integer) As ScoreType
-        Dim n = ev.GetLength(0)
-        ReDim MeventData(n - 1)
-        For i = 0 To n - 1
-            MeventData(i).ptr = If(i = n - 1, -1, i + 1)
-            MeventData(i).time = ev(i, 0) : MeventData(i).stave = ev(i, 1) : MeventData(i).data = ev(i, 2)
-        Next
-        StaveList(0, 2)
-        NewStaves(2).stclef = 5
-        Dim s = NewScore()
-        s.LoadMidiData(1, n, False, pickup)
-        Return s
+        Return ScoreFromMidi(ev, pickup, PlainStave("Stave1", 1, 8), PlainStave("Stave2", 5, 8))
     End Function
 
     Private Shared Function Words(s As ScoreType) As Integer()

@@ -10,11 +10,12 @@ Public Class EngineTests2
         Dim s = NewScore(), f = Path.GetTempFileName()
         File.WriteAllBytes(f, VBRhapsody.My.Resources.Empty)
         s.LoadScore(f)
-        NewStaves(0).stdata1 = clefs.Length
+        Dim staves(clefs.Length - 1) As StaveData
         For i = 1 To clefs.Length
-            NewStaves(i) = New StaveData With {.stdata1 = i - 1, .stdata3 = &H600060, .stclef = clefs(i - 1), .stkey = 8,
+            staves(i - 1) = New StaveData With {.stdata1 = i - 1, .stdata3 = &H600060, .stclef = clefs(i - 1), .stkey = 8,
                 .stname = "S" & i, .stabbreviation = "s" & i, .stvoice = ""}
         Next
+        SetNewStaves(staves)
         s.cst = 0
         s.AddStaves(True, False)
         Return s

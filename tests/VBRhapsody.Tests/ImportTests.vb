@@ -88,23 +88,14 @@ Public Class ImportTests
         Assert.Equal(" 0: CL2 CL1 0: KS2 KS1 0: TS0=1028 0: NC2=6(31) DN1=6@-80 NC1=4(33,35) 96: RS1=4/20 192: NC1=4(30g31) 288: NC1=4~(36)|384 0: NC2=6(28) NC1=5(36) 192: NC1=5(37) 384:E OB0=3", Dump(sc))
     End Sub
 
-    ' Fills the time-ordered event chain (time, stave, data; a last sentinel ends it) and the
-    ' staves (treble, then bass) as the MIDI reader would, then loads them.
+    ' Loads the events (time, stave, data; a last sentinel ends them) as the MIDI reader would
+    ' pass them, on unnamed staves (treble, then bass).
     Private Shared Function LoadMidi(ev(,) As Integer, staves As Integer, pickup As Integer) As ScoreType
-        Dim sc As ScoreType = NewScore()
-        Dim n As Integer = ev.GetLength(0)
-        ReDim MeventData(n - 1)
-        For i As Integer = 0 To n - 1
-            MeventData(i).ptr = If(i = n - 1, -1, i + 1)
-            MeventData(i).time = ev(i, 0) : MeventData(i).stave = ev(i, 1) : MeventData(i).data = ev(i, 2)
-        Next
-        NewStaves(0).stdata1 = staves
+        Dim unnamed(staves - 1) As StaveData
         For st As Integer = 1 To staves
-            NewStaves(st).stdata1 = &H8034000 : NewStaves(st).stdata2 = &H40000000 : NewStaves(st).stdata3 = &H600060
-            NewStaves(st).stclef = If(st = 1, 1, 5) : NewStaves(st).stkey = 8
-            NewStaves(st).stname = "" : NewStaves(st).stabbreviation = "" : NewStaves(st).stvoice = ""
+            unnamed(st - 1) = PlainStave("", If(st = 1, 1, 5), 8)
         Next
-        sc.LoadMidiData(1, n, False, pickup)
+        Dim sc As ScoreType = ScoreFromMidi(ev, pickup, unnamed)
         Assert.Equal(staves, sc.SCD(7))
         Assert.True(sc.HasAnnacrucis())
         Assert.Equal(CDbl(pickup), sc.AnnacrucisRest())

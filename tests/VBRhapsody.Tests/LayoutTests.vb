@@ -160,12 +160,11 @@ Public Class LayoutTests
         Buffer.BlockCopy(b, 0, w, 0, w.Length * 4)
         w(12) = w.Length
         s.SCD = w
-        NewStaves(0).stdata1 = nst
+        Dim staves(nst - 1) As StaveData
         For i = 1 To nst
-            NewStaves(i).stdata1 = &H8034000 : NewStaves(i).stdata2 = &H40000000 : NewStaves(i).stdata3 = &H600060
-            NewStaves(i).stclef = 1 : NewStaves(i).stkey = 0
-            NewStaves(i).stname = "S" & i : NewStaves(i).stabbreviation = "" : NewStaves(i).stvoice = ""
+            staves(i - 1) = PlainStave("S" & i, 1, 0)
         Next
+        SetNewStaves(staves)
         s.AddStaves(True, False)
         Dim all As New List(Of Integer)(s.SCD)
         all.RemoveAt(all.Count - 1)

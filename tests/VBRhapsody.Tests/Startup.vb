@@ -27,6 +27,36 @@ Module Startup
         Return s
     End Function
 
+    ''' <summary>A stave as the MIDI reader and loadXMLfile start one (data words &amp;H8034000,
+    ''' &amp;H40000000, &amp;H600060), with this name, clef and key and no abbreviation or voice.</summary>
+    Public Function PlainStave(name As String, clef As Integer, key As Integer) As StaveData
+        Return New StaveData With {.stdata1 = &H8034000, .stdata2 = &H40000000, .stdata3 = &H600060,
+            .stclef = clef, .stkey = key, .stname = name, .stabbreviation = "", .stvoice = ""}
+    End Function
+
+    ''' <summary>Puts these staves in NewStaves, which AddStaves and LoadMidiData make staves from:
+    ''' the count in entry 0, the staves from entry 1.</summary>
+    Public Sub SetNewStaves(staves() As StaveData)
+        NewStaves(0).stdata1 = staves.Length
+        staves.CopyTo(NewStaves, 1)
+    End Sub
+
+    ''' <summary>A new score made by the MIDI-file import (LoadMidiData): the time-ordered event
+    ''' chain (time, stave, data; a last sentinel ends it) and the staves filled as the MIDI reader
+    ''' fills them, then loaded with a pickup of this length.</summary>
+    Public Function ScoreFromMidi(events(,) As Integer, pickup As Integer, ParamArray staves() As StaveData) As ScoreType
+        Dim s = NewScore()
+        Dim n = events.GetLength(0)
+        ReDim MeventData(n - 1)
+        For i = 0 To n - 1
+            MeventData(i).ptr = If(i = n - 1, -1, i + 1)
+            MeventData(i).time = events(i, 0) : MeventData(i).stave = events(i, 1) : MeventData(i).data = events(i, 2)
+        Next
+        SetNewStaves(staves)
+        s.LoadMidiData(1, n, False, pickup)
+        Return s
+    End Function
+
     ''' <summary>The messages the stand-in MIDI device has recorded since the last call.</summary>
     Public Function TakeMidiOut() As String()
         If Not File.Exists(MidiOut) Then Return New String() {}

@@ -19,13 +19,7 @@ End Class
 Public Class WindowTests
     ''' <summary>A new score with these staves and no music, made by the MIDI-file import (LoadMidiData) from an empty event list.</summary>
     Private Shared Function ScoreWithStaves(ParamArray staves() As StaveData) As ScoreType
-        Dim s As ScoreType = NewScore()
-        ReDim MeventData(0)
-        MeventData(0).ptr = -1
-        NewStaves(0).stdata1 = staves.Length
-        staves.CopyTo(NewStaves, 1)
-        s.LoadMidiData(1, 1, False, 0)
-        Return s
+        Return ScoreFromMidi({{0, 0, 0}}, 0, staves) ' the sentinel only
     End Function
 
     Private Shared Function Stave(name As String, d1 As Integer, d2 As Integer) As StaveData
