@@ -32,13 +32,9 @@ Public Class EngineTests1
     Private Shared Function FromXml() As ScoreType
         Dim m = "<measure><attributes><divisions>1</divisions><key><fifths>0</fifths></key><time><beats>4</beats><beat-type>4</beat-type></time><clef><sign>{0}</sign><line>{1}</line></clef></attributes>{2}</measure><measure>{3}</measure>"
         Dim n = "<note><pitch><step>{0}</step><octave>{1}</octave></pitch><duration>{2}</duration><type>{3}</type></note>"
-        Dim f = Path.Combine(Dir, "s.xml")
-        File.WriteAllText(f, "<?xml version=""1.0""?>" & vbLf & "<score-partwise><part-list><score-part id=""P1""/><score-part id=""P2""/></part-list><part id=""P1"">" &
+        Return ScoreFromMusicXml("<?xml version=""1.0""?>" & vbLf & "<score-partwise><part-list><score-part id=""P1""/><score-part id=""P2""/></part-list><part id=""P1"">" &
             String.Format(m, "G", 2, String.Format(n, "C", 5, 1, "quarter") & String.Format(n, "D", 5, 1, "quarter") & String.Format(n, "E", 5, 2, "half"), String.Format(n, "G", 4, 4, "whole")) &
             "</part><part id=""P2"">" & String.Format(m, "F", 4, String.Format(n, "C", 3, 4, "whole"), String.Format(n, "G", 2, 4, "whole")) & "</part></score-partwise>")
-        Dim s = NewScore()
-        s.loadXMLfile(f)
-        Return s
     End Function
 
     ''' <summary>LoadMidiData of (time, stave, data) events on a treble and a bass stave, with a pickup.</summary>

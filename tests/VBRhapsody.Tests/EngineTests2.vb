@@ -56,10 +56,7 @@ Public Class EngineTests2
 
     ''' <summary>Two bars in G major, 4/4: treble C D E F# | G, bass C | G.</summary>
     Friend Shared Function Load() As ScoreType
-        Dim s = NewScore(), f = Path.GetTempFileName()
-        File.WriteAllText(f, Xml)
-        s.loadXMLfile(f)
-        Return s
+        Return ScoreFromMusicXml(Xml)
     End Function
 
     ''' <summary>The n-th slot holding a note cluster.</summary>

@@ -78,11 +78,7 @@ Public Class ImportTests
 
     <Fact>
     Public Sub MusicXmlBecomesStavesBarsClustersRestsTiesAndBarStyle()
-        Dim sc As ScoreType = NewScore()
-        Dim f As String = Path.GetTempFileName()
-        File.WriteAllText(f, Xml)
-        sc.loadXMLfile(f)
-        File.Delete(f)
+        Dim sc As ScoreType = ScoreFromMusicXml(Xml)
         Assert.Equal(2, sc.SCD(7))
         ' bar 1: C5+E5 chord with f below, C3 whole; rest; G4 with grace A4; F5 tied to bar 2
         Assert.Equal(" 0: CL2 CL1 0: KS2 KS1 0: TS0=1028 0: NC2=6(31) DN1=6@-80 NC1=4(33,35) 96: RS1=4/20 192: NC1=4(30g31) 288: NC1=4~(36)|384 0: NC2=6(28) NC1=5(36) 192: NC1=5(37) 384:E OB0=3", Dump(sc))

@@ -37,7 +37,7 @@ Public Class LayoutTests
     ''' <summary>AlignScore runs each slot of an imported score through UpdateQueues and leaves every cluster on its beat.</summary>
     <Fact>
     Public Sub AlignScoreLeavesImportedClustersOnTheirBeats()
-        Dim s As ScoreType = Imported()
+        Dim s As ScoreType = ScoreFromMusicXml(Xml)
         Assert.Equal(XmlBeats, Walk(s))
         s.AlignScore(True)
         Assert.Equal(XmlBeats, Walk(s))
@@ -47,7 +47,7 @@ Public Class LayoutTests
     ''' <summary>KernScore on an imported score leaves every cluster on its beat and the score width summed from the slots.</summary>
     <Fact>
     Public Sub KernScoreKeepsImportedClustersOnTheirBeats()
-        Dim s As ScoreType = Imported()
+        Dim s As ScoreType = ScoreFromMusicXml(Xml)
         s.KernScore(False)
         Assert.Equal(XmlBeats, Walk(s))
         Dim w As Integer = 16, p As Integer = s.NextSlot(4)
@@ -131,15 +131,6 @@ Public Class LayoutTests
     End Sub
 
     ' ---- building and walking scores -------------------------------------------------------
-
-    Private Shared Function Imported() As ScoreType
-        Dim s As ScoreType = NewScore()
-        Dim f As String = Path.GetTempFileName()
-        File.WriteAllText(f, Xml)
-        s.loadXMLfile(f)
-        File.Delete(f)
-        Return s
-    End Function
 
     ''' <summary>Two staves, 8 bars: stave 1 minims, stave 2 crotchets.</summary>
     Private Shared Function PartScore() As ScoreType

@@ -53,11 +53,7 @@ Public Class PlaybackTests
 
     <Fact>
     Public Sub PlaysImportedScoreWithChordTieTempoGraceTremoloAndRepeat()
-        Dim sc As ScoreType = NewScore()
-        Dim f As String = Path.GetTempFileName()
-        File.WriteAllText(f, Xml)
-        sc.loadXMLfile(f)
-        File.Delete(f)
+        Dim sc As ScoreType = ScoreFromMusicXml(Xml)
         ' In the time-signature slot: tempo 960, and for stave 2 volume 11 and a voice change to
         ' bank MSB 0 program 42. Bar 2's D5 gets the two-stroke tremolo (accent 9).
         Dim p As Integer = sc.NextSlot(sc.NextSlot(sc.NextSlot(4)))

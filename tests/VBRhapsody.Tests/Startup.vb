@@ -57,6 +57,17 @@ Module Startup
         Return s
     End Function
 
+    ''' <summary>A new score made by the MusicXML import (loadXMLfile) from this text, read from a
+    ''' temporary file.</summary>
+    Public Function ScoreFromMusicXml(xml As String) As ScoreType
+        Dim s = NewScore()
+        Dim f = Path.GetTempFileName()
+        File.WriteAllText(f, xml)
+        s.loadXMLfile(f)
+        File.Delete(f)
+        Return s
+    End Function
+
     ''' <summary>The messages the stand-in MIDI device has recorded since the last call.</summary>
     Public Function TakeMidiOut() As String()
         If Not File.Exists(MidiOut) Then Return New String() {}
