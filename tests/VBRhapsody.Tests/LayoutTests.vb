@@ -177,11 +177,11 @@ Public Class LayoutTests
 
     ''' <summary>A one-note cluster on the middle line: nv 4 crotchet, 5 minim; stalk up or down.</summary>
     Private Shared Function NC(st As Integer, nv As Integer, Optional down As Boolean = False) As Integer()
-        Return {&H434E + (st << 16) + (5 << 24), nv, If(down, &H10000, 0), 1, 32}
+        Return OneNoteCluster(st, nv, If(down, &H10000, 0), 32)
     End Function
 
     Private Shared Function RS(st As Integer, nv As Integer) As Integer()
-        Return {&H5352 + (st << 16) + (3 << 24), nv, 32}
+        Return {Code("RS", st, 3), nv, 32}
     End Function
 
     ''' <summary>"beat:codes" (sorted) for each slot holding notes or rests, "|" for each barline.</summary>

@@ -165,13 +165,9 @@ Public Class PlaybackTests
         GetType(MDIWindow).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(w, args)
     End Sub
 
-    Private Shared Function Code(name As String, st As Integer, len As Integer) As Integer
-        Return AscW(name(0)) Or (AscW(name(1)) << 8) Or (st << 16) Or (len << 24)
-    End Function
-
     ''' <summary>A one-note cluster on stave 1: value, word 2, the note's position.</summary>
     Private Shared Function NC(nv As Integer, flags As Integer, note As Integer) As Integer()
-        Return {Code("NC", 1, 5), nv, flags, 1, note}
+        Return OneNoteCluster(1, nv, flags, note)
     End Function
 
     ''' <summary>A one-stave version 5 score: header, stave, format-0 system, headings, slots.</summary>

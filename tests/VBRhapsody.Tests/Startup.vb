@@ -68,6 +68,16 @@ Module Startup
         Return s
     End Function
 
+    ''' <summary>The first word of a code (score-format.md): its two-letter name, stave and length in words.</summary>
+    Public Function Code(name As String, st As Integer, len As Integer) As Integer
+        Return AscW(name(0)) Or (AscW(name(1)) << 8) Or (st << 16) Or (len << 24)
+    End Function
+
+    ''' <summary>A one-note cluster code: stave, note value, word 2 (stalk, tie and accent bits), the note's position.</summary>
+    Public Function OneNoteCluster(st As Integer, nv As Integer, flags As Integer, position As Integer) As Integer()
+        Return {Code("NC", st, 5), nv, flags, 1, position}
+    End Function
+
     ''' <summary>The messages the stand-in MIDI device has recorded since the last call.</summary>
     Public Function TakeMidiOut() As String()
         If Not File.Exists(MidiOut) Then Return New String() {}
