@@ -86,11 +86,16 @@ Public Class EngineTests2
         Return s.ScanSlotForCode(p, -1, "SD")
     End Function
 
-    Friend Shared Function StaveName(s As ScoreType, st As Integer) As String
+    ''' <summary>Stave st's data as GetStaveData reads it, into a 32-word pitch map.</summary>
+    Friend Shared Function StaveDataOf(s As ScoreType, st As Integer) As StaveData
         Dim d As New StaveData
         ReDim d.stpitchmap(31)
         s.GetStaveData(d, st)
-        Return d.stname
+        Return d
+    End Function
+
+    Friend Shared Function StaveName(s As ScoreType, st As Integer) As String
+        Return StaveDataOf(s, st).stname
     End Function
 
     ''' <summary>Runs job on another thread and fails, rather than hangs, if it does not end.</summary>
@@ -194,15 +199,11 @@ Public Class EngineTests2
         Assert.Equal("S1", StaveName(s, 2))
         Assert.Equal("CL3:1 CL1:5 CL2:1", Codes(s, s.NextSlot(4)))
         ' New data for stave 3 while the cursor is on stave 1.
-        STD = New StaveData
-        ReDim STD.stpitchmap(31)
-        s.GetStaveData(STD, 3)
+        STD = StaveDataOf(s, 3)
         STD.stname = "Flute and piccolo" : STD.stdata1 = STD.stdata1 Or &H2000000 : STD.stpitchmap(0) = &H1020304 : STD.stdata3 = &H500040 : STD.stdata2 = &H10203
         s.cst = 1
         s.PutStaveData(3)
-        Dim d As New StaveData
-        ReDim d.stpitchmap(31)
-        s.GetStaveData(d, 3)
+        Dim d = StaveDataOf(s, 3)
         Assert.Equal({"Flute and piccolo", "s3"}, {d.stname, d.stabbreviation})
         Assert.Equal(&H1020304, d.stpitchmap(0))
         Assert.Equal({&H2000002, &H10203}, {s.GetStaveData1(3), s.GetStaveData2(3)})
