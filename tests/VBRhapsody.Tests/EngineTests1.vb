@@ -5,10 +5,7 @@ Public Class EngineTests1
     ''' <summary>Empty resource, staves and a 4/4 slot as loadXMLfile builds them, saved and loaded as a .vbr.</summary>
     Private Shared Function Loaded() As ScoreType
         Dim s = NewScore()
-        Dim b() As Byte = VBRhapsody.My.Resources.Empty
-        Dim w(b.Length \ 4 - 1) As Integer
-        Buffer.BlockCopy(b, 0, w, 0, b.Length)
-        s.CopyScoreData(w)
+        s.CopyScoreData(EmptyScoreWords())
         AddNew(s, 0, 2)
         s.InsertTimesig("Before", New Integer() {4, 4}, s.EndOfScore())
         s.SaveScore(Path.Combine(Dir, "t"), True)

@@ -146,9 +146,7 @@ Public Class LayoutTests
     ''' <summary>The program's empty score with nst treble staves and a 4/4 slot, then the given slots.</summary>
     Private Shared Function MakeScore(nst As Integer, ParamArray slots()() As Integer) As ScoreType
         Dim s As ScoreType = NewScore()
-        Dim b() As Byte = VBRhapsody.My.Resources.Empty
-        Dim w((b.Length >> 2) - 1) As Integer
-        Buffer.BlockCopy(b, 0, w, 0, w.Length * 4)
+        Dim w() As Integer = EmptyScoreWords()
         w(12) = w.Length
         s.SCD = w
         Dim staves(nst - 1) As StaveData

@@ -27,6 +27,14 @@ Module Startup
         Return s
     End Function
 
+    ''' <summary>The words of the program's empty score (the Empty resource).</summary>
+    Public Function EmptyScoreWords() As Integer()
+        Dim b() As Byte = VBRhapsody.My.Resources.Empty
+        Dim w(b.Length \ 4 - 1) As Integer
+        Buffer.BlockCopy(b, 0, w, 0, b.Length)
+        Return w
+    End Function
+
     ''' <summary>A stave as the MIDI reader and loadXMLfile start one (data words &amp;H8034000,
     ''' &amp;H40000000, &amp;H600060), with this name, clef and key and no abbreviation or voice.</summary>
     Public Function PlainStave(name As String, clef As Integer, key As Integer) As StaveData
