@@ -173,16 +173,14 @@ Partial Public Class MDIWindow
     End Sub
 
     ''' <summary>
-    ''' Queues bank select and program change for stave st from a stdata2 word, decoded as
-    ''' SendPCNow does. A program byte of 0 means no change.
+    ''' Queues bank select and program change for stave st from a stdata2 word, as SendPCNow
+    ''' sends them.
     ''' </summary>
     Private Sub QueueProgram(ByVal st As Integer, ByVal stdata2 As Integer, ByVal beat As Integer)
-        If (stdata2 And &HFF) = 0 Then Exit Sub
         Dim port As Byte = (stdata(st) >> 28) And 3
-        Dim cc As Byte = &HB0 Or (stdata(st) And &HF)
-        If ((stdata2 >> 16) And &HFF) > 0 Then InsertMIDIEvent(beat, 0, New Byte() {port, cc, 0, ((stdata2 >> 16) And &HFF) - 1})
-        If ((stdata2 >> 8) And &HFF) > 0 Then InsertMIDIEvent(beat, 0, New Byte() {port, cc, 32, ((stdata2 >> 8) And &HFF) - 1})
-        InsertMIDIEvent(beat, 0, New Byte() {port, cc + &H10, (stdata2 And &HFF) - 1, 0})
+        For Each msg As Integer In ProgramChange(stdata(st), stdata2)
+            InsertMIDIEvent(beat, 0, New Byte() {port, msg And &HFF, (msg >> 8) And &HFF, (msg >> 16) And &HFF})
+        Next
     End Sub
 
     Private Sub ResetEvents()

@@ -54,19 +54,30 @@ Partial Public Class MDIWindow
 
     ''' <summary>
     ''' Sends the stave's bank select and program change to its port and channel at once.
-    ''' A program byte of 0 means no change; the bank bytes and the program byte are stored plus one.
     ''' </summary>
     Public Sub SendPCNow(ByVal stdata1 As Integer, ByVal stdata2 As Integer)
         Dim dev As MIDIOutputPort = FindMIDIDevice(stdata1 And &H3FFFFFFF)
+        For Each msg As Integer In ProgramChange(stdata1, stdata2)
+            dev.SendMsg(msg)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The bank select and program change for a stave's data words, as packed short messages; none
+    ''' when the program byte is 0 (no change). The bank bytes and the program byte are stored plus one.
+    ''' </summary>
+    Private Function ProgramChange(ByVal stdata1 As Integer, ByVal stdata2 As Integer) As List(Of Integer)
+        Dim msgs As New List(Of Integer)
         Dim ch As Integer = stdata1 And &HF
         Dim pc As Integer = stdata2 And &HFF
         Dim lsb As Integer = (stdata2 >> 8) And &HFF
         Dim msb As Integer = (stdata2 >> 16) And &HFF
-        If pc = 0 Then Exit Sub
-        If msb > 0 Then dev.SendMsg(&HB0 Or ch Or ((msb - 1) << 16))
-        If lsb > 0 Then dev.SendMsg(&HB0 Or ch Or (32 << 8) Or ((lsb - 1) << 16))
-        dev.SendMsg(&HC0 Or ch Or ((pc - 1) << 8))
-    End Sub
+        If pc = 0 Then Return msgs
+        If msb > 0 Then msgs.Add(&HB0 Or ch Or ((msb - 1) << 16))
+        If lsb > 0 Then msgs.Add(&HB0 Or ch Or (32 << 8) Or ((lsb - 1) << 16))
+        msgs.Add(&HC0 Or ch Or ((pc - 1) << 8))
+        Return msgs
+    End Function
 
     Private Sub PlayNotecluster()
 
