@@ -434,7 +434,7 @@ Partial Public Class ScoreType
                     slptr = p + 3
                     Do
                         If SS(slptr) = "FD" Then
-                            Return SCD(slptr + 3) + (SCD(slptr + 4) << 0)
+                            Return GetLong(slptr + 3)
                         End If
                         slptr = NextCode(slptr)
                     Loop Until SS(slptr) = "**"

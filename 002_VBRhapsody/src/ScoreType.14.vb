@@ -519,10 +519,10 @@ Partial Public Class ScoreType
         nleading = 100
         If leading > 0 Then
             Do While leading > 0 And (nleading > 0)
-                ' Random.Next excludes its upper bound, so only entries 1 to optibar - 2 change
+                ' Entries 1 to optibar - 1 change (entry 1 alone when the system holds one slot),
                 ' and repeated runs can differ. Each miss at the 255 limit, or at the byte 1 + 16
                 ' floor when shrinking, counts toward 100 before giving up with bit 1 or 2.
-                bkidx = rnd.Next(1, optibar - 1)
+                bkidx = rnd.Next(1, optibar)
                 If GetByte(bkptr + bkidx, 0) + fract < 255 Then
                     Increment(bkptr + bkidx, fract)
                     leading = leading - fract
@@ -532,7 +532,7 @@ Partial Public Class ScoreType
             Loop
         Else
             Do While leading < 0 And (nleading > 0)
-                bkidx = rnd.Next(1, optibar - 1)
+                bkidx = rnd.Next(1, optibar)
                 If (GetByte(bkptr + bkidx, 0) - fract) > (GetByte(bkptr + bkidx, 1) + 16) Then
                     Increment(bkptr + bkidx, -fract)
                     leading = leading + fract

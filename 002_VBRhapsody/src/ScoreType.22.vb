@@ -347,7 +347,7 @@ Partial Public Class ScoreType
                         zstptr = ScanSlotForCode(stptr, -1, "SD")
                         If zstptr > 0 Then
                             If newst < 32 Then
-                                bstptr = (1 << newst) - 1
+                                bstptr = (1L << newst) - 1
                                 PutInteger(zstptr + 6, (SCD(zstptr + 6) << 1) - (SCD(zstptr + 6) < 0))
                                 ' Opens a gap at bit newst in the low mask word and sets that bit
                                 ' for the new stave. Bits from newst up move one place higher, so

@@ -368,6 +368,7 @@ Partial Public Class ScoreType
 
         MDIWindow.ProgressBar1.Hide()
         TidyScore()
+        ResetUndoBuffer()
 
         System.IO.File.Delete(tempfile)
 

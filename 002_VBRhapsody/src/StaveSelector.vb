@@ -3,6 +3,7 @@ Option Explicit On
 Public Class StaveSelector
     Private Sub StaveSelector_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' One item per stave of the current score, in stave order: item i is stave i + 1.
+        Me.CheckedListBox1.Items.Clear()
         Me.CheckedListBox1.Items.AddRange(Score(CScNo).GetStaveList().ToArray())
     End Sub
 
