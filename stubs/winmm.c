@@ -4,12 +4,14 @@
  * WINMM_MIDI_OUT (standard error when unset): a short message as its packed value, a long
  * message as "L" and its bytes.
  * Input: after midiInStart, each line of the file named by WINMM_MIDI_IN (a packed short
- * message in hex) is handed to the callback given to midiInOpen, as MIM_DATA. */
+ * message in hex) is handed to the callback given to midiInOpen, as MIM_DATA, with the
+ * milliseconds since midiInStart as its time. */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 #include <stdint.h>
 #include <pthread.h>
+#include <time.h>
 
 typedef int (*midi_callback)(int handle, int msg, int instance, int param1, int param2);
 
@@ -17,6 +19,7 @@ static midi_callback in_callback;
 static int in_instance;
 static pthread_t in_thread;
 static int in_running;
+static struct timespec in_start;
 
 #define MIM_DATA 0x3C3
 
@@ -114,10 +117,13 @@ static void *feed(void *arg)
     const char *name = getenv("WINMM_MIDI_IN");
     FILE *f = name ? fopen(name, "r") : NULL;
     unsigned msg;
-    int t = 0;
+    struct timespec now;
     if (!f) return NULL;
-    while (in_running && fscanf(f, "%x", &msg) == 1)
-        in_callback(1, MIM_DATA, in_instance, (int)msg, t++);
+    while (in_running && fscanf(f, "%x", &msg) == 1) {
+        clock_gettime(CLOCK_MONOTONIC, &now);
+        in_callback(1, MIM_DATA, in_instance, (int)msg,
+                    (int)((now.tv_sec - in_start.tv_sec) * 1000 + (now.tv_nsec - in_start.tv_nsec) / 1000000));
+    }
     fclose(f);
     return NULL;
 }
@@ -126,6 +132,7 @@ int midiInStart(int handle)
 {
     if (in_running || !in_callback) return 0;
     in_running = 1;
+    clock_gettime(CLOCK_MONOTONIC, &in_start);
     return pthread_create(&in_thread, NULL, feed, NULL);
 }
 

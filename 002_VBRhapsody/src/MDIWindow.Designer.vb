@@ -2,12 +2,6 @@
 Partial Class MDIWindow
     Inherits System.Windows.Forms.Form
 
-    ' Play pointers into Score(PScNo).SCD, kept in step by MoveData; 0 when unset.
-    Public repeat_ptr As Integer
-    Public repeatbar_ptr As Integer
-    Public repeatbar_ptr1 As Integer
-    Public segno_ptr As Integer
-
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

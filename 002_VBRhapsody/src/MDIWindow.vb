@@ -5,6 +5,11 @@ Partial Public Class MDIWindow
     Inherits System.Windows.Forms.Form
 
     Public psptr As Integer ' next item to play
+    ' Play pointers into Score(PScNo).SCD, kept in step by MoveData; 0 when unset.
+    Public repeat_ptr As Integer
+    Public repeatbar_ptr As Integer
+    Public repeatbar_ptr1 As Integer
+    Public segno_ptr As Integer
     Dim pptr As Integer     ' pointer to notes in stave
     Dim playopt As Integer
     Dim emphasis As Integer

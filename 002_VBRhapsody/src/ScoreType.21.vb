@@ -121,9 +121,9 @@ Partial Public Class ScoreType
 		' An empty slot is added so there is a slot to copy into.
 		If MainModule.Score(DestScNo).EndOfScore(MainModule.Score(DestScNo).bxptr) = True Then MainModule.Score(DestScNo).InsertBxptrSlot(0, 0)
 		
-		' Time offset between the destination cursor slot and the first source slot. When not
+		' Time offset between the destination slot copied into and the first source slot. When not
 		' inserting, FindTs adds barline times to jj to keep the two scores aligned.
-		j = CInt(MainModule.Score(DestScNo).GetNibble(MainModule.Score(DestScNo).cptr + 2, 1) - GetNibble(sxptr + 2, 1))
+		j = CInt(MainModule.Score(DestScNo).GetNibble(MainModule.Score(DestScNo).bxptr + 2, 1) - GetNibble(sxptr + 2, 1))
 		jj = 0
 		
 		Do Until EndOfScore(axptr) Or axptr > exptr 'For each slot in the _source selection.

@@ -18,6 +18,8 @@ Partial Public Class ScoreType
         Next
         UND.AddChange(ptrs)
     End Sub
+
+    ' PutIntegers - puts the first n of three or four integers given one by one in the score data
     Sub PutIntegers(ByVal ptr, ByVal n, ByVal v0, ByVal v1, ByVal v2, Optional ByVal v3 = 0)
         PutIntegers(ptr, n, New Integer() {v0, v1, v2, v3})
     End Sub

@@ -440,6 +440,7 @@ Partial Public Class ScoreType
                 ' Each stave is tidied for both the normal and the alternate key.
                 TidyNotes(slptr, st, False)
                 TidyNotes(slptr, st, True)
+                TidyRests(slptr, st)
             Next
         End If
         CalculateSlotWidth(slptr, selection, k, slw, lowbit)
@@ -501,8 +502,9 @@ Partial Public Class ScoreType
     Private Sub TidyRests(ByVal slptr, ByVal st)
         Dim rptr As Integer = slptr + 3
         Do Until EndOfCodes(rptr)
-            ' Rest codes on this stave get the computed rest position plus &H20.
-            If SS(rptr) = "RS" And GetByte(rptr, 2) = st Then PutInteger(rptr + 2, GetRestPos(slptr, st) + &H20)
+            ' Rest codes on this stave get the computed rest position plus &H20 in bits 0-5; the
+            ' pickup and hidden bits above stay.
+            If SS(rptr) = "RS" And GetByte(rptr, 2) = st Then PutInteger(rptr + 2, (SCD(rptr + 2) And Not &H3F) Or (GetRestPos(slptr, st) + &H20))
             rptr = NextCode(rptr)
         Loop
     End Sub

@@ -2,28 +2,15 @@
 Public Class EngineTests1
     Private Shared ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "vbr-e1-" & Process.GetCurrentProcess().Id)).FullName
 
-    ''' <summary>Empty resource, staves and a 4/4 slot as loadXMLfile builds them, saved and loaded as a .vbr.</summary>
+    ''' <summary>Two treble staves and a 4/4 slot, as loadXMLfile builds them, saved and loaded as a .vbr.</summary>
     Private Shared Function Loaded() As ScoreType
-        Dim s = NewScore()
-        s.CopyScoreData(EmptyScoreWords())
-        AddNew(s, 0, 2)
+        Dim s = ScoreWithStaves(PlainStave("Stave1", 1, 8), PlainStave("Stave2", 1, 8))
         s.InsertTimesig("Before", New Integer() {4, 4}, s.EndOfScore())
         s.SaveScore(Path.Combine(Dir, "t"), True)
         s = NewScore()
         s.LoadScore(Path.Combine(Dir, "t.vbr"))
         Return s
     End Function
-
-    ''' <summary>Adds n treble staves without key below stave cst, named after their place.</summary>
-    Private Shared Sub AddNew(s As ScoreType, cst As Integer, n As Integer)
-        Dim staves(n - 1) As StaveData
-        For i = 1 To n
-            staves(i - 1) = PlainStave("Stave" & (cst + i), 1, 8)
-        Next
-        SetNewStaves(staves)
-        s.cst = cst
-        s.AddStaves(True, False)
-    End Sub
 
     ''' <summary>MusicXML through loadXMLfile: treble C5 D5 E5(half) | G4(whole); bass C3 | G2.</summary>
     Private Shared Function FromXml() As ScoreType
@@ -41,17 +28,6 @@ Public Class EngineTests1
 
     Private Shared Function Words(s As ScoreType) As Integer()
         Return CType(s.SCD.Clone(), Integer())
-    End Function
-
-    ''' <summary>The codes of the slot at p, each as its words in hex.</summary>
-    Private Shared Function Codes(s As ScoreType, p As Integer) As String
-        Dim r = ""
-        p += 3
-        Do Until s.SS(p) = "**"
-            For k = 0 To (s.SCD(p) >> 24) - 1 : r &= Hex(s.SCD(p + k)) & " " : Next
-            r &= "| " : p = s.NextCode(p)
-        Loop
-        Return r.TrimEnd(" "c, "|"c)
     End Function
 
     <Fact>
@@ -75,7 +51,7 @@ Public Class EngineTests1
         t.LoadScore(Path.Combine(Dir, "b.vbr"))
         Assert.Equal({"Stave1", "Stave2"}, t.GetStaveList().ToArray())
         Dim p = t.NextSlot(4)
-        Assert.Equal("2024C43 101 | 2014C43 101", Codes(t, p))
+        Assert.Equal("0: CL2=101 CL1=101", Dump(t, p, 1))
         Assert.Equal("****", t.SSSS(t.NextSlot(p)))
         File.WriteAllText(Path.Combine(Dir, "c.vbr"), "This is a text file.")
         Assert.Equal("This is not a RHAPSODY score", Assert.Throws(Of Exception)(Sub() t.LoadScore(Path.Combine(Dir, "c.vbr"))).Message)
@@ -94,7 +70,9 @@ Public Class EngineTests1
         s.InsertClef("After", 5, s.cptr, False)
         s.AddMarker()
         Dim w1 = Words(s)
-        AddNew(s, 2, 1)
+        SetNewStaves({PlainStave("Stave3", 1, 8)})
+        s.cst = 2
+        s.AddStaves(True, False)
         s.ClearBlock(-1, -1, 1, 3, "Everything")
         s.AddMarker()
         Dim w2 = Words(s)
@@ -176,7 +154,7 @@ Public Class EngineTests1
         Assert.Equal(&H21, s.SCD(p + nc) And &H3F)
         ' A bass clef before the first notes moves them 12 steps up: same pitch (C5) under the new clef
         Assert.Equal(p, s.InsertClef("Before", 5, p, True))
-        Assert.Equal("2014C43 105", Codes(s, p))
+        Assert.Equal("0: CL1=105", Dump(s, p, 1))
         p = s.NextSlot(p)
         Assert.Equal(&H2D, s.SCD(p + nc) And &H3F)
         s.ScanScoreUpto(p, 1, True)
@@ -187,27 +165,22 @@ Public Class EngineTests1
         ' Next: the first slot with room for a clef on stave 2 is the time signature slot
         s.cst = 2
         Assert.Equal(ts, s.InsertClef("Next", 4, cl, False))
-        Assert.Equal("2024C43 504 | 2005354 404", Codes(s, ts))
+        Assert.Equal("0: CL2=504 TS0=404", Dump(s, ts, 1))
         Assert.True(s.InsertKeySig("At", 10, ks, False))
-        Assert.Equal("202534B A | 201534B 8", Codes(s, ks))
+        Assert.Equal("0: KS2=A KS1=8", Dump(s, ks, 1))
         p = s.NextSlot(s.NextSlot(ts))
         Assert.True(s.InsertKeySig("Before", 9, p, False))
-        Assert.Equal("202534B A09", Codes(s, p))
+        Assert.Equal("0: KS2=A09", Dump(s, p, 1))
         Assert.True(s.InsertTimesig("At", New Integer() {3, 4}, ts))
         Dim b = s.NextBar(p)
         Assert.True(s.InsertTimesig("After", New Integer() {2, 4}, b))
-        Assert.Equal("2005354 402", Codes(s, s.NextSlot(b)))
+        Assert.Equal("0: TS0=402", Dump(s, s.NextSlot(b), 1))
         Assert.True(s.InsertTimesig("Delete", New Integer() {0, 0}, s.NextSlot(b)))
         Assert.Equal("Time signatures must always be placed at the start of a bar.", MessagesOf(Sub() Assert.False(s.InsertTimesig("Before", New Integer() {2, 4}, s.PreviousSlot(b)))))
         s.InsertTimesigAtEnd(&H403)
         s.InsertKeysigAtEnd(7)
         s.InsertEndBarline()
-        Dim e = s.PreviousSlot(s.EndOfScore())
-        Assert.Equal("200424F 3", Codes(s, e))
-        Assert.Equal(&H100000, s.SCD(e + 1) And &H80100000)
-        e = s.PreviousSlot(e)
-        Assert.Equal("202534B 7 | 201534B 7", Codes(s, e))
-        Assert.Equal("2005354 403", Codes(s, s.PreviousSlot(e)))
+        Assert.Equal("0: TS0=403 0: KS2=7 KS1=7 0:E OB0=3", Dump(s, s.PreviousSlot(s.PreviousSlot(s.PreviousSlot(s.EndOfScore())))))
     End Sub
 
     <Fact>
@@ -220,7 +193,7 @@ Public Class EngineTests1
         Assert.True(s.InsertTempVolExp("At", "EX", p, 3, 1, False, False))
         Assert.True(s.InsertVoiceChange("At", p, &H40000005, "Piano"))
         s.InsertMidiMessage("At", "Main volume", "100")
-        Assert.Equal("701444D 64 0 0 302C6342 78782C37 D | 5014356 0 5 6E616950 D6F | 3005845 3 1 | 3014F56 50 0 | 3005054 64 2 | 2005354 404", Codes(s, p))
+        Assert.Equal("0: MD1=64,0,0,302C6342,78782C37,D VC1=0,5,6E616950,D6F EX0=3,1 VO1=50,0 TP0=64,2 TS0=404", Dump(s, p, 1))
         Dim td(15) As Integer
         ResetTrillDefinitions(td)
         td(3) = 12345
@@ -237,7 +210,7 @@ Public Class EngineTests1
         s.AutospaceText(False)
         Assert.Equal({&H10, 0}, {s.SCD(tx + 1), s.SCD(tx + 2)})
         Assert.True(s.InsertGuitarChord("At", 1, "C#"))
-        Assert.Equal("4014347 10 1 D2343", Codes(s, p).Split("|"c)(0).Trim())
+        Assert.StartsWith("0: GC1=10,1,D2343 ", Dump(s, p, 1))
         Assert.Equal(&H60000000, s.SCD(p + 1) And &H60000000)
     End Sub
 
@@ -248,11 +221,9 @@ Public Class EngineTests1
         Dim p = s.cptr
         Assert.True(s.InsertGuitarChord("Before", 1, "C#"))
         Assert.Equal(p, s.cptr)
-        Assert.Equal("4014347 0 1 D2343", Codes(s, p))
-        Assert.Equal("2005354 404", Codes(s, s.NextSlot(p)))
+        Assert.Equal("0: GC1=0,1,D2343 0: TS0=404", Dump(s, p))
         Assert.True(s.InsertGuitarChord("After", 2, "D"))
         Assert.Equal(s.NextSlot(p), s.cptr)
-        Assert.Equal("4014347 0 2 D44", Codes(s, s.cptr))
-        Assert.Equal("2005354 404", Codes(s, s.NextSlot(s.cptr)))
+        Assert.Equal("0: GC1=0,1,D2343 0: GC1=0,2,D44 0: TS0=404", Dump(s, p))
     End Sub
 End Class

@@ -1,43 +1,18 @@
 Imports System.Drawing
 Imports System.Windows.Forms
-Imports System.Linq
 
 ''' <summary>Score engine jobs 6-11: transposition, block edits, staves, formats, headings, MainModule helpers.</summary>
 Public Class EngineTests2
 
-    ''' <summary>A new score as loadXMLfile makes it: the Empty resource plus one stave per clef given.</summary>
+    ''' <summary>A new score with one stave per clef given: stave i on channel i - 1, named "Si",
+    ''' abbreviated "si".</summary>
     Friend Shared Function Blank(ParamArray clefs() As Integer) As ScoreType
-        Dim s = NewScore(), f = Path.GetTempFileName()
-        File.WriteAllBytes(f, VBRhapsody.My.Resources.Empty)
-        s.LoadScore(f)
         Dim staves(clefs.Length - 1) As StaveData
         For i = 1 To clefs.Length
             staves(i - 1) = New StaveData With {.stdata1 = i - 1, .stdata3 = &H600060, .stclef = clefs(i - 1), .stkey = 8,
                 .stname = "S" & i, .stabbreviation = "s" & i, .stvoice = ""}
         Next
-        SetNewStaves(staves)
-        s.cst = 0
-        s.AddStaves(True, False)
-        Return s
-    End Function
-
-    ''' <summary>The codes of the block at p as "NAME stave:word1" items, e.g. "CL1:1 KS2:8", with
-    ''' (position/accidental) per head for a cluster.</summary>
-    Friend Shared Function Codes(s As ScoreType, p As Integer) As String
-        Dim r As New List(Of String), c = p + 3
-        Do Until s.EndOfCodes(c)
-            Dim t = s.SS(c) & s.GetByte(c, 2) & ":" & Hex(s.SCD(c + 1))
-            If s.SS(c) = "GC" Then t &= s.GetString(c + 3)
-            If s.SS(c) = "NC" Then
-                For h = 1 To s.SCD(c + 3) And 15
-                    t &= If(h = 1, "(", ",") & (s.SCD(c + 3 + h) And 63) & "/" & ((s.SCD(c + 3 + h) >> 8) And 7)
-                Next
-                t &= ")"
-            End If
-            r.Add(t)
-            c = s.NextCode(c)
-        Loop
-        Return String.Join(" ", r)
+        Return ScoreWithStaves(staves)
     End Function
 
     Const Xml As String = "<score-partwise><part-list><score-part id=""P1""/><score-part id=""P2""/></part-list>
@@ -119,20 +94,19 @@ Public Class EngineTests2
         Dim s = Load(), ks = s.NextSlot(s.NextSlot(4))
         s.cptr = NoteSlot(s, 1) : s.cst = 1 : s.cpos = 0
         s.InsertGuitarChord("Before", GuitarChords(0, 3), GuitarChordNames(0, 3))
-        Assert.Equal({"GC1:0Cm7", "NC2:6(31/0) NC1:4(33/0)"}, {Codes(s, s.cptr), Codes(s, s.NextSlot(s.cptr))})
         ' G major up a tone is A major: every note a step higher, the chord Cm7 becomes Dm7.
         s.TransposeScore(2)
-        Assert.Equal("KS2:B KS1:B", Codes(s, ks))
-        Assert.Equal({"GC1:0Dm7", "NC2:6(32/0) NC1:4(34/0)"}, {Codes(s, s.cptr), Codes(s, NoteSlot(s, 1))})
+        Assert.Equal("0: KS2=B KS1=B", Dump(s, ks, 1))
+        Assert.Equal("0: GC1=0,302,D376D44 0: NC2=6,0,10000001,20 NC1=4,0,10000001,22", Dump(s, s.cptr, 2))
         ' Stave 1 up a semitone more is B flat major: D becomes E flat, the chord Ebm7, a longer name.
         Within(Sub() s.TransposeStave(1, 1))
-        Assert.Equal("KS2:B KS1:6", Codes(s, ks))
-        Assert.Equal({"GC1:0Ebm7", "NC2:6(32/0) NC1:4(35/0)"}, {Codes(s, s.cptr), Codes(s, NoteSlot(s, 1))})
+        Assert.Equal("0: KS2=B KS1=6", Dump(s, ks, 1))
+        Assert.Equal("0: GC1=0,303,376D6245,D 0: NC2=6,0,10000001,20 NC1=4,0,10000001,23", Dump(s, s.cptr, 2))
         ' Without keys: stave 2 (still A major) up a semitone, D to E flat, A to B flat.
         s.TransposeBlock(-1, -1, 2, 2, 1, False, -1)
-        Assert.Equal("KS2:B KS1:6", Codes(s, ks))
-        Assert.Equal("NC2:6(33/2)", Codes(s, NoteSlot(s, 1)).Split(" "c)(0))
-        Assert.Equal("NC2:6(30/2)", Codes(s, NoteSlot(s, 5)).Split(" "c)(0))
+        Assert.Equal("0: KS2=B KS1=6", Dump(s, ks, 1))
+        Assert.Equal("0: NC2=6,0,20000001,4221 NC1=4,0,10000001,23", Dump(s, NoteSlot(s, 1), 1))
+        Assert.Equal("0: NC2=6,0,20000001,421E NC1=6,0,10000001,27", Dump(s, NoteSlot(s, 5), 1))
         Dim d1 = s.GetStaveData1(1)
         s.cst = 1
         s.ChangeTransposeInterval(3)
@@ -145,7 +119,7 @@ Public Class EngineTests2
         Dim s = Load()
         s.sbptr = NoteSlot(s, 2) : s.ebptr = NoteSlot(s, 3) : s.sbst = 1 : s.ebst = 1
         s.ShiftBlock(2, 1, False)
-        Assert.Equal({"NC1:4(33/0)", "NC1:4(36/0)", "NC1:4(37/0)", "NC1:4(36/0)"}, {Codes(s, NoteSlot(s, 1)).Split(" "c)(1), Codes(s, NoteSlot(s, 2)), Codes(s, NoteSlot(s, 3)), Codes(s, NoteSlot(s, 4))})
+        Assert.Equal("0: NC2=6,0,10000001,1F NC1=4,0,10000001,21 96: NC1=4,0,10000001,24 192: NC1=4,0,10000001,25 288: NC1=4,0,10000001,24", Dump(s, NoteSlot(s, 1), 4))
         s.ModifyBlock(3, 11, 3, 3, 0)
         Assert.Equal("0 96 144 192 | 0", Beats(s))
         s.ModifyBlock(4, 3, 0, 3, 0)
@@ -154,13 +128,13 @@ Public Class EngineTests2
         Assert.Equal(0, s.SCD(NoteSlot(s, 4) + 5))
         s.cptr = NoteSlot(s, 1) : s.cst = 1 : s.cpos = 0
         s.ChangeNoteValue(5, False)
-        Assert.Equal("NC2:6(31/0) NC1:5(33/0)", Codes(s, NoteSlot(s, 1)))
+        Assert.Equal("0: NC2=6,0,10000001,1F NC1=5,0,10000001,21", Dump(s, NoteSlot(s, 1), 1))
         ' Clearing the two selected notes leaves the next one (F sharp) alone.
         s.ClearBlock(s.sbptr, s.ebptr, 1, 1, "Notes and rests")
-        Assert.Equal("NC1:4(36/0)", Codes(s, NoteSlot(s, 2)))
-        Assert.Equal("NC2:6(28/0) NC1:6(37/0)", Codes(s, NoteSlot(s, 3)))
+        Assert.Equal("192: NC1=4,0,10000001,24", Dump(s, NoteSlot(s, 2), 1))
+        Assert.Equal("0: NC2=6,0,10000001,1C NC1=6,0,10000001,25", Dump(s, NoteSlot(s, 3), 1))
         s.ClearScore()
-        Assert.Equal("CL2:5 CL1:1", Codes(s, s.NextSlot(4)))
+        Assert.Equal("0: CL2=5 CL1=1", Dump(s, 0, 1))
         Assert.True(s.EndOfScore(s.NextSlot(s.NextSlot(4))))
     End Sub
 
@@ -178,14 +152,19 @@ Public Class EngineTests2
         d.cptr = NoteSlot(d, 3) : d.cst = 2
         Assert.True(s.CopyBlock(NoteSlot(s, 3), NoteSlot(s, 4), 1, 1, 0, "Everything", True, 0))
         Assert.Equal("0 96 0 96 192 288 | 0", Beats(d))
-        Assert.Equal({"NC2:4(35/0)", "NC2:4(36/0)"}, {Codes(d, NoteSlot(d, 3)), Codes(d, NoteSlot(d, 4))})
+        Assert.Equal("0: NC2=4,0,10000001,23 96: NC2=4,0,10000001,24", Dump(d, NoteSlot(d, 3), 2))
         ' The words of the source's first note slot go in after the destination's first.
         Dim p = NoteSlot(s, 1), w(s.GetNibble(p + 1, 0) - 1) As Integer
         Array.Copy(s.SCD, p, w, 0, w.Length)
         d.cptr = NoteSlot(d, 1)
         d.InsertData(w, 2)
-        Assert.Equal(Codes(d, NoteSlot(d, 1)), Codes(d, NoteSlot(d, 2)))
+        Assert.Equal(Dump(d, NoteSlot(d, 1), 1), Dump(d, NoteSlot(d, 2), 1))
         Assert.Equal("0 0 96 0 96 192 288 | 0", Beats(d))
+        ' With the cursor at the destination's end, the source's bar 2 (both staves) goes on the end.
+        Dim last = d.PreviousSlot(d.EndOfScore())
+        d.cptr = d.EndOfScore() : d.cst = 1
+        Assert.True(s.CopyBlock(NoteSlot(s, 3), NoteSlot(s, 4), 1, 2, 0, "Everything", True, 0))
+        Assert.Equal("0: NC2=6,0,10000001,1C NC1=6,0,10000001,25 0: NC1=4,0,10000001,23 96: NC1=4,0,10000001,24 0:", Dump(d, last))
     End Sub
 
     ' Job 8
@@ -193,11 +172,11 @@ Public Class EngineTests2
     Public Sub StavesAreAddedMovedPutAndDeleted()
         Dim s = Blank(1, 5, 1), cl = s.NextSlot(4)
         Assert.Equal(3, s.SCD(7))
-        Assert.Equal("CL3:1 CL2:5 CL1:1", Codes(s, cl))
+        Assert.Equal("0: CL3=1 CL2=5 CL1=1", Dump(s, cl, 1))
         s.MoveStave(1)
         Assert.Equal("S2", StaveName(s, 1))
         Assert.Equal("S1", StaveName(s, 2))
-        Assert.Equal("CL3:1 CL1:5 CL2:1", Codes(s, s.NextSlot(4)))
+        Assert.Equal("0: CL3=1 CL1=5 CL2=1", Dump(s, 0, 1))
         ' New data for stave 3 while the cursor is on stave 1.
         STD = StaveDataOf(s, 3)
         STD.stname = "Flute and piccolo" : STD.stdata1 = STD.stdata1 Or &H2000000 : STD.stpitchmap(0) = &H1020304 : STD.stdata3 = &H500040 : STD.stdata2 = &H10203
@@ -214,9 +193,15 @@ Public Class EngineTests2
         Assert.Equal(2, s.SCD(7))
         Assert.Equal("S1", StaveName(s, 1))
         Assert.Equal("Flute and piccolo", StaveName(s, 2))
-        Assert.Equal("CL2:1 CL1:1", Codes(s, s.NextSlot(4)))
+        Assert.Equal("0: CL2=1 CL1=1", Dump(s, 0, 1))
         p = SD(s)
         Assert.Equal({&H600060, &H500040, 0}, {s.SCD(p + 7), s.SCD(p + 8), s.SCD(p + 9)})
+        ' Stave 31 below stave 30 takes the last bit of the first selection word, and an SD word.
+        s = Blank(Enumerable.Repeat(1, 30).ToArray())
+        SetNewStaves({PlainStave("S31", 1, 8)})
+        s.cst = 30
+        s.AddStaves(True, False)
+        Assert.Equal({31, 8 + 31}, {s.SCD(7), s.SCD(SD(s)) >> 24})
     End Sub
 
     ' Job 9

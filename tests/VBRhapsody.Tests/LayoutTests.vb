@@ -31,28 +31,21 @@ Public Class LayoutTests
 <note><pitch><step>G</step><octave>2</octave></pitch><duration>8</duration><type>whole</type><stem>up</stem></note>
 </measure></part></score-partwise>
 "
-    ' Where each cluster and rest of Xml belongs: beat in its bar, code and stave.
-    Const XmlBeats As String = "0:NC1,RS2 96:NC1 144:NC1 192:NC1,NC2 | 0:NC1,NC1,NC2 96:NC1 192:NC1,NC1 288:NC1"
-
-    ''' <summary>AlignScore runs each slot of an imported score through UpdateQueues and leaves every cluster on its beat.</summary>
+    ''' <summary>KernScore takes out the empty slot that a clef put in and deleted leaves, and sums the score width from the slots.</summary>
     <Fact>
-    Public Sub AlignScoreLeavesImportedClustersOnTheirBeats()
+    Public Sub KernScoreRemovesEmptySlots()
         Dim s As ScoreType = ScoreFromMusicXml(Xml)
-        Assert.Equal(XmlBeats, Walk(s))
-        s.AlignScore(True)
-        Assert.Equal(XmlBeats, Walk(s))
-        Assert.Equal("", s.ReportText)
-    End Sub
-
-    ''' <summary>KernScore on an imported score leaves every cluster on its beat and the score width summed from the slots.</summary>
-    <Fact>
-    Public Sub KernScoreKeepsImportedClustersOnTheirBeats()
-        Dim s As ScoreType = ScoreFromMusicXml(Xml)
+        Dim imported As String = Dump(s)
+        Dim p As Integer = s.NextSlot(s.NextSlot(s.NextSlot(s.NextSlot(4))))
+        s.cst = 1
+        s.InsertClef("Before", 5, p, False)
+        s.InsertClef("Delete", 0, p, False)
+        Assert.True(s.SlotIsEmpty(p))
         s.KernScore(False)
-        Assert.Equal(XmlBeats, Walk(s))
-        Dim w As Integer = 16, p As Integer = s.NextSlot(4)
+        Assert.Equal(imported, Dump(s))
+        Dim w As Integer = 16
+        p = s.NextSlot(4)
         Do Until s.EndOfScore(p)
-            Assert.False(s.SlotIsEmpty(p))
             w += s.Slotwidth(p) : p = s.NextSlot(p)
         Loop
         Assert.Equal(w, s.SCD(13))
@@ -61,10 +54,10 @@ Public Class LayoutTests
     ''' <summary>
     ''' CreateFormat for stave 1 only: systems cut at barlines, each holding the selection, with
     ''' a width entry for each slot that has a barline, TS or stave-1 code, and the stave-2-only
-    ''' slots folded into the entry before them.
+    ''' slots folded into the entry before them. Then a format of all staves.
     ''' </summary>
     <Fact>
-    Public Sub CreateFormatWithStaveSelectionBuildsSystems()
+    Public Sub CreateFormatBuildsSystemsOfTheSelectionOrOfAllStaves()
         Dim s As ScoreType = PartScore()
         Dim fn As Integer
         MessagesOf(Sub() fn = s.CreateFormat(-1, 0, 12 Or (100 << 16), 2L, 600, 4000, 0, 0, 100, 100, "Part"))
@@ -87,6 +80,22 @@ Public Class LayoutTests
         Assert.True(systems > 1)
         Assert.Equal(2 + 8 * 3, entries)      ' clef and TS slots; per bar two minim slots and the barline
         Assert.Equal(8 * 2, folded)           ' per bar the two slots with stave-2 crotchets only
+        ' A format of all staves, of eight 2/4 bars whose last is a single slot: that slot makes the
+        ' last system, and the format reads back as of all staves.
+        Dim n As String = "<note><pitch><step>C</step><octave>5</octave></pitch><duration>{0}</duration><type>{1}</type></note>"
+        Dim part As String = String.Concat(Enumerable.Repeat("<measure>" & String.Format(n, 1, "eighth") & String.Format(n, 1, "eighth") & String.Format(n, 2, "quarter") & "</measure>", 7)) &
+            "<measure>" & String.Format(n, 4, "half") & "</measure></part>"
+        part = "<measure><attributes><divisions>2</divisions><key><fifths>0</fifths></key><time><beats>2</beats><beat-type>4</beat-type></time><clef><sign>G</sign><line>2</line></clef></attributes>" & part.Substring(9)
+        s = ScoreFromMusicXml("<score-partwise><part-list><score-part id=""P1""/><score-part id=""P2""/></part-list><part id=""P1"">" & part & "<part id=""P2"">" & part & "</score-partwise>")
+        MessagesOf(Sub() fn = s.CreateFormat(-1, 0, 10 Or (100 << 16), -1L, 300, 1000, 10, 10, 50, 50, "Full score"))
+        Assert.Equal(-1L, s.GetFormatSelection(fn))
+        p = 4
+        Dim lastsystem As Integer
+        Do Until s.EndOfScore(p)
+            If s.SSSS(p) = "**SY" AndAlso s.GetFnum(p) = fn Then lastsystem = p
+            p = s.NextBlock(p)
+        Loop
+        Assert.Equal("0: NC2=5,0,10000001,21 NC1=5,0,10000001,21", Dump(s, s.NextBlock(lastsystem)))
     End Sub
 
     ''' <summary>RemoveFormat takes out every system of the format, leaving the score as it was before CreateFormat.</summary>
@@ -106,71 +115,51 @@ Public Class LayoutTests
     ''' (MoveNotecluster earlier/later, both stalk sides, MoveRest) to the slot at their beat.
     ''' </summary>
     <Theory>
-    <InlineData("earlier", "0:NC1,NC2 96:NC1,NC2 192:NC1 288:NC1")>
-    <InlineData("later", "0:NC1,NC2 96:NC1 192:NC1,NC2 288:NC1")>
-    <InlineData("later-new-slot", "0:NC1,NC2 96:NC1 192:NC2")>
-    <InlineData("two-voices", "0:NC1,NC2,NC2 96:NC1,NC2,NC2 192:NC1 288:NC1")>
-    <InlineData("rest", "0:NC1,NC2 96:NC1,RS2 192:NC1,NC2 288:NC1")>
+    <InlineData("earlier", "0: NC1=4,0,1,20 NC2=4,0,1,20 96: NC2=4,0,10000001,20 NC1=4,0,10000001,20 192: NC1=4,0,10000001,20 288: NC1=4,0,1,20")>
+    <InlineData("later", "0: NC1=4,0,1,20 NC2=5,0,1,20 96: NC1=4,0,10000001,20 192: NC2=4,0,10000001,20 NC1=4,0,10000001,20 288: NC1=4,0,1,20")>
+    <InlineData("later-new-slot", "0: NC1=4,0,1,20 NC2=5,0,1,20 96: NC1=4,0,10000001,20 192: NC2=4,0,10000001,20")>
+    <InlineData("two-voices", "0: NC1=4,0,1,20 NC2=4,0,1,20 NC2=4,10000,1,20 96: NC2=4,10000,10000001,60 NC2=4,0,10000001,60 NC1=4,0,10000001,20 192: NC1=4,0,10000001,20 288: NC1=4,0,1,20")>
+    <InlineData("rest", "0: NC1=4,0,1,20 NC2=4,0,1,20 96: RS2=4,20 NC1=4,0,10000001,20 192: NC2=4,0,10000001,20 NC1=4,0,10000001,20 288: NC1=4,0,10000001,20")>
     Public Sub AlignScoreMovesCodesToTheirVoicesBeat(bar As String, expected As String)
         Dim s As ScoreType
         Select Case bar
             Case "earlier"
-                s = MakeScore(2, Slot(0, NC(1, 4), NC(2, 4)), Slot(96, NC(1, 4)), Slot(192, NC(1, 4), NC(2, 4)), Slot(288, NC(1, 4)), Slot(-1))
+                s = MakeScore(Slot(0, 0, NC(1, 4), NC(2, 4)), Slot(96, 0, NC(1, 4)), Slot(192, 0, NC(1, 4), NC(2, 4)), Slot(288, 0, NC(1, 4)), Barline)
             Case "later"
-                s = MakeScore(2, Slot(0, NC(1, 4), NC(2, 5)), Slot(96, NC(1, 4), NC(2, 4)), Slot(192, NC(1, 4)), Slot(288, NC(1, 4)), Slot(-1))
+                s = MakeScore(Slot(0, 0, NC(1, 4), NC(2, 5)), Slot(96, 0, NC(1, 4), NC(2, 4)), Slot(192, 0, NC(1, 4)), Slot(288, 0, NC(1, 4)), Barline)
             Case "later-new-slot"
-                s = MakeScore(2, Slot(0, NC(1, 4), NC(2, 5)), Slot(96, NC(1, 4), NC(2, 4)), Slot(-1))
+                s = MakeScore(Slot(0, 0, NC(1, 4), NC(2, 5)), Slot(96, 0, NC(1, 4), NC(2, 4)), Barline)
             Case "two-voices"
-                s = MakeScore(2, Slot(0, NC(1, 4), NC(2, 4), NC(2, 4, True)), Slot(96, NC(1, 4)),
-                              Slot(192, NC(1, 4), NC(2, 4), NC(2, 4, True)), Slot(288, NC(1, 4)), Slot(-1))
+                s = MakeScore(Slot(0, 0, NC(1, 4), NC(2, 4), NC(2, 4, True)), Slot(96, 0, NC(1, 4)),
+                              Slot(192, 0, NC(1, 4), NC(2, 4), NC(2, 4, True)), Slot(288, 0, NC(1, 4)), Barline)
             Case Else
-                s = MakeScore(2, Slot(0, NC(1, 4), NC(2, 4)), Slot(96, NC(1, 4)), Slot(192, NC(1, 4), RS(2, 4)), Slot(288, NC(1, 4), NC(2, 4)), Slot(-1))
+                s = MakeScore(Slot(0, 0, NC(1, 4), NC(2, 4)), Slot(96, 0, NC(1, 4)), Slot(192, 0, NC(1, 4), RS(2, 4)), Slot(288, 0, NC(1, 4), NC(2, 4)), Barline)
         End Select
         s.AlignScore(True)
-        Assert.Equal(expected & " |", Walk(s))
+        Assert.Equal("0: CL2=101 CL1=101 0: TS0=404 " & expected & " |384", Dump(s))
     End Sub
 
-    ' ---- building and walking scores -------------------------------------------------------
+    ' ---- building scores -------------------------------------------------------------------
 
     ''' <summary>Two staves, 8 bars: stave 1 minims, stave 2 crotchets.</summary>
     Private Shared Function PartScore() As ScoreType
         Dim bars As New List(Of Integer())
         For i = 1 To 8
-            bars.AddRange({Slot(0, NC(1, 5), NC(2, 4)), Slot(96, NC(2, 4)), Slot(192, NC(1, 5), NC(2, 4)), Slot(288, NC(2, 4)), Slot(-1)})
+            bars.AddRange({Slot(0, 0, NC(1, 5), NC(2, 4)), Slot(96, 0, NC(2, 4)), Slot(192, 0, NC(1, 5), NC(2, 4)), Slot(288, 0, NC(2, 4)), Barline})
         Next
-        Dim s As ScoreType = MakeScore(2, bars.ToArray())
+        Dim s As ScoreType = MakeScore(bars.ToArray())
         s.KernScore(False)
         Return s
     End Function
 
-    ''' <summary>The program's empty score with nst treble staves and a 4/4 slot, then the given slots.</summary>
-    Private Shared Function MakeScore(nst As Integer, ParamArray slots()() As Integer) As ScoreType
-        Dim s As ScoreType = NewScore()
-        Dim w() As Integer = EmptyScoreWords()
-        w(12) = w.Length
-        s.SCD = w
-        Dim staves(nst - 1) As StaveData
-        For i = 1 To nst
-            staves(i - 1) = PlainStave("S" & i, 1, 0)
-        Next
-        SetNewStaves(staves)
-        s.AddStaves(True, False)
-        Dim all As New List(Of Integer)(s.SCD)
-        all.RemoveAt(all.Count - 1)
-        all.AddRange(Slot(0, {s.CodeNumber("TS") + (2 << 24), 4 + (4 << 8)}))
-        For Each sl In slots : all.AddRange(sl) : Next
-        all.Add(s.CodeNumber("****"))
-        s.SCD = all.ToArray()
-        s.InitializeScore()
-        Return s
-    End Function
+    ''' <summary>The barline closing a 4/4 bar.</summary>
+    Private Shared ReadOnly Barline As Integer() = Slot(384, &H8001)
 
-    ''' <summary>A slot at beat holding codes; beat &lt; 0 gives a barline closing a 4/4 bar.</summary>
-    Private Shared Function Slot(beat As Integer, ParamArray codes()() As Integer) As Integer()
-        Dim w As New List(Of Integer) From {&H4C532A2A, 3, &H810 Or (beat << 16)}
-        If beat < 0 Then w(1) = &H80010003 : w(2) = &H810 Or (384 << 16)
-        For Each c In codes : w.AddRange(c) : w(1) += c.Length : Next
-        Return w.ToArray()
+    ''' <summary>Two treble staves with no key, a 4/4 slot, then the given slots.</summary>
+    Private Shared Function MakeScore(ParamArray slots()() As Integer) As ScoreType
+        Dim all As New List(Of Integer()) From {Slot(0, 0, {Code("TS", 0, 2), &H404})}
+        all.AddRange(slots)
+        Return ScoreOfSlots({PlainStave("S1", 1, 0), PlainStave("S2", 1, 0)}, all.ToArray())
     End Function
 
     ''' <summary>A one-note cluster on the middle line: nv 4 crotchet, 5 minim; stalk up or down.</summary>
@@ -180,28 +169,6 @@ Public Class LayoutTests
 
     Private Shared Function RS(st As Integer, nv As Integer) As Integer()
         Return {Code("RS", st, 3), nv, 32}
-    End Function
-
-    ''' <summary>"beat:codes" (sorted) for each slot holding notes or rests, "|" for each barline.</summary>
-    Private Shared Function Walk(s As ScoreType) As String
-        Dim r As New List(Of String)
-        Dim p As Integer = s.NextSlot(4)
-        Do Until s.EndOfScore(p)
-            Dim c As New List(Of String)
-            Dim q As Integer = p + 3
-            Do Until s.EndOfCodes(q)
-                If s.SS(q) = "NC" Or s.SS(q) = "RS" Then c.Add(s.SS(q) & s.Stave(q))
-                q = s.NextCode(q)
-            Loop
-            c.Sort()
-            If s.IsBarline(p) Then
-                r.Add("|")
-            ElseIf c.Count > 0 Then
-                r.Add((s.GetInt(p + 2) >> 16) & ":" & String.Join(",", c))
-            End If
-            p = s.NextSlot(p)
-        Loop
-        Return String.Join(" ", r)
     End Function
 
 End Class

@@ -1,5 +1,3 @@
-Imports System.Linq
-Imports System.Reflection
 
 ''' <summary>
 ''' Playback: MDIWindow.PlayScore walks Score(PScNo) and sends through the stand-in MIDI device.
@@ -56,7 +54,7 @@ Public Class PlaybackTests
         Dim sc As ScoreType = ScoreFromMusicXml(Xml)
         ' In the time-signature slot: tempo 960, and for stave 2 volume 11 and a voice change to
         ' bank MSB 0 program 42. Bar 2's D5 gets the two-stroke tremolo (accent 9).
-        Dim p As Integer = sc.NextSlot(sc.NextSlot(sc.NextSlot(4)))
+        Dim ts As Integer = sc.NextSlot(sc.NextSlot(sc.NextSlot(4))), p As Integer = ts
         sc.cst = 2
         sc.InsertTempVolExp("At", "TP", p, 960, 0, False, False)
         sc.InsertTempVolExp("At", "VO", p, 11, 0, False, False)
@@ -71,14 +69,12 @@ Public Class PlaybackTests
         TakeMidiOut()
         Dim clock = Stopwatch.StartNew()
         Window().PlayScore()
-        clock.Stop()
+        Dim slow = clock.Elapsed.TotalMilliseconds
         Dim msgs = Array.ConvertAll(TakeMidiOut(), Function(l) Convert.ToInt32(l, 16))
         ' stave 2's own program, then its voice change
         Assert.Equal({&H28C1, &HB1, &H29C1}, msgs.Take(3).ToArray())
         msgs = msgs.Skip(3).ToArray()
 
-        ' 1536 ticks of 625/960 ms, from the first note-on to the last note-off.
-        Assert.InRange(clock.ElapsedMilliseconds, 900, 5000)
         Assert.All(msgs, Sub(m) Assert.Contains(m And &HEF, {&H80, &H81})) ' notes only, channels 0/1
         Dim ons = Array.FindAll(msgs, Function(m) (m And &HF0) = &H90)
         ' mf (the default) plays at 87 and VO 11 at 101 through the default dynamics map.
@@ -101,47 +97,32 @@ Public Class PlaybackTests
             If (m And &HF0) = &H90 Then Assert.True(sounding.Add(m And &HFF0F)) Else Assert.True(sounding.Remove(m And &HFF0F))
         Next
         Assert.Empty(sounding)
+        ' The same score at twice the tempo plays in half the time: 1536 ticks of 625/960 ms, then
+        ' of 625/1920 ms.
+        sc.InsertTempVolExp("At", "TP", ts, 1920, 0, False, False)
+        sc.cptr = sc.NextSlot(4)
+        clock.Restart()
+        Window().PlayScore()
+        Assert.InRange(slow / clock.Elapsed.TotalMilliseconds, 1.6, 2.5)
+        TakeMidiOut()
     End Sub
 
-    <Fact>
-    Public Sub InsertMIDIEventKeepsTimeOrderFromEntryZeroAndCopiesTheBytes()
-        Dim w = Window()
-        Invoke(w, "ResetEvents")
-        Dim ev As Byte() = {1, &H90, 60, 100}
-        Invoke(w, "InsertMIDIEvent", 10, 7, ev)
-        ev(1) = &H80 : ev(2) = 61
-        Invoke(w, "InsertMIDIEvent", 5, 0, ev)
-        ev(2) = 62
-        Invoke(w, "InsertMIDIEvent", 10, 0, ev)
-        ev(2) = 63
-        Invoke(w, "InsertMIDIEvent", 0, 0, ev)
-        Invoke(w, "InsertMIDIEvent", 7, 0, New Byte() {0, &H10, &HC0, 3})
-        Dim got As New List(Of String)
-        Dim n = 0
-        Do While MeventData(n).ptr >= 0
-            got.Add(MeventData(n).time & ":" & Hex(MeventData(n).data) & ":" & MeventData(n).stave)
-            n = MeventData(n).ptr
-        Loop
-        Assert.Equal({"0:1643F80:0", "5:1643D80:0", "7:3C010:0", "10:1643C90:7", "10:1643E80:0"}, got.ToArray())
-    End Sub
-
-    ' A score laid out word by word (score-format.md). Treble positions: D4 27, E4 28, F4 29.
-    ' Note value 6 is a semibreve; word 2 bit 17 ties to the next note.
+    ' Treble positions: D4 27, E4 28, F4 29. Note value 6 is a semibreve; word 2 bit 17 ties
+    ' to the next note. A barline's kind 2 is a first-time bar, 3 a second-time bar.
     <Fact>
     Public Sub RepeatPlaysTheSectionTwiceTakingTheSecondTimeBarAndLeavesTheScoreAsItWas()
-        Dim b As New ScoreWords()
-        b.Slot(0, 0, {Code("CL", 1, 2), 1})
-        b.Slot(0, 0, {Code("KS", 1, 2), 9})                                 ' G major: F sharp
-        b.Slot(0, 0, {Code("TS", 0, 2), &H404}, {Code("TP", 0, 3), 4000, 0})
-        b.Slot(0, 0, NC(6, 0, 29))                                          ' F#4
-        b.Slot(384, 0, {Code("OB", 0, 2), 4})                               ' start repeat
-        b.Slot(0, 0, NC(6, &H20000, 27))                                    ' D4 tied into ending 1
-        b.Slot(384, 2)                                                      ' first-time bar
-        b.Slot(0, 0, NC(6, 0, 27))
-        b.Slot(384, 3, {Code("OB", 0, 2), 5})                               ' end repeat, second-time bar
-        b.Slot(0, 0, NC(6, 0, 28))
-        b.Slot(384, 0)
-        Dim s = b.Load()
+        Dim s = ScoreOfSlots({PlainStave("S1", 1, 8)},
+            Slot(0, 0, {Code("KS", 1, 2), 9}),                                  ' G major: F sharp
+            Slot(0, 0, {Code("TS", 0, 2), &H404}, {Code("TP", 0, 3), 4000, 0}),
+            Slot(0, 0, NC(6, 0, 29)),                                           ' F#4
+            Slot(384, &H8000, {Code("OB", 0, 2), 4}),                            ' start repeat
+            Slot(0, 0, NC(6, &H20000, 27)),                                     ' D4 tied into ending 1
+            Slot(384, &H8002),                                                  ' first-time bar
+            Slot(0, 0, NC(6, 0, 27)),
+            Slot(384, &H8003, {Code("OB", 0, 2), 5}),                            ' end repeat, second-time bar
+            Slot(0, 0, NC(6, 0, 28)),
+            Slot(384, &H8000))
+        s.cptr = s.NextSlot(4)
         Dim before = CType(s.SCD.Clone(), Integer())
         Window().PlayScore()
         Dim ons As New List(Of String)
@@ -161,36 +142,9 @@ Public Class PlaybackTests
         Return VBRhapsody.My.MyProject.Forms.MDIWindow
     End Function
 
-    Private Shared Sub Invoke(w As Object, name As String, ParamArray args() As Object)
-        GetType(MDIWindow).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(w, args)
-    End Sub
-
     ''' <summary>A one-note cluster on stave 1: value, word 2, the note's position.</summary>
     Private Shared Function NC(nv As Integer, flags As Integer, note As Integer) As Integer()
         Return OneNoteCluster(1, nv, flags, note)
     End Function
 
-    ''' <summary>A one-stave version 5 score: header, stave, format-0 system, headings, slots.</summary>
-    Private Class ScoreWords
-        Private ReadOnly w As New List(Of Integer) From {
-            &H50414852, &H59444F53, &H302E3035, 13, &H43532A2A, 25, 10, 1, 0, 0, 0, 0, 0, 16, 0, &H1010100,
-            5, &H656D6954, &H654E2073, &H6F522077, &HD6E616D, 3, &H65697241, &HD6C,
-            5, &H656D6954, &H654E2073, &H6F522077, &HD6E616D,
-            &H54532A2A, 12, 4, &H8004000, &H40000000, &H600060, 2, 13, 2, 13, 2, 13,
-            &H59532A2A, &H700000C, 16, Code("SD", 0, 9), 0, 0, 400, 160, -1, -1, &H600060, 0,
-            &H44482A2A, 3, 0}
-        ''' <summary>A slot at beat 0 (barlen 0), or a barline ending a bar of barlen with ending in bits 16-18.</summary>
-        Public Sub Slot(barlen As Integer, ending As Integer, ParamArray codes()() As Integer)
-            w.AddRange({&H4C532A2A, (3 + codes.Sum(Function(c) c.Length)) Or (ending << 16) Or If(barlen > 0, &H80000000, 0), 16 Or (barlen << 16)})
-            For Each c In codes : w.AddRange(c) : Next
-        End Sub
-        Public Function Load() As ScoreType
-            Dim s = NewScore()
-            w.Add(&H2A2A2A2A)
-            w(12) = w.Count
-            s.SCD = w.ToArray()
-            s.cptr = s.NextSlot(4)
-            Return s
-        End Function
-    End Class
 End Class

@@ -35,6 +35,60 @@ Module Startup
         Return w
     End Function
 
+    ''' <summary>A new score with these staves and no music: the program's empty score (the Empty
+    ''' resource) with the staves added by AddStaves, as loadXMLfile starts a score.</summary>
+    Public Function ScoreWithStaves(ParamArray staves() As StaveData) As ScoreType
+        Dim s = NewScore()
+        s.CopyScoreData(EmptyScoreWords())
+        SetNewStaves(staves)
+        s.cst = 0
+        s.AddStaves(True, False)
+        Return s
+    End Function
+
+    ''' <summary>A score of these staves (ScoreWithStaves) whose music is these slots' words.</summary>
+    Public Function ScoreOfSlots(staves() As StaveData, ParamArray slots()() As Integer) As ScoreType
+        Dim s = ScoreWithStaves(staves)
+        Dim w As New List(Of Integer)(s.SCD)
+        w.RemoveAt(w.Count - 1)
+        For Each sl In slots : w.AddRange(sl) : Next
+        w.Add(s.CodeNumber("****"))
+        s.CopyScoreData(w.ToArray())
+        Return s
+    End Function
+
+    ''' <summary>The words of a slot at this beat holding these codes. flags is the top half of word
+    ''' 1: &amp;H8000 makes the slot a barline, its beat then the length of the bar it ends, and the
+    ''' bits below give the barline's kind (2 first-time bar, 3 second-time bar).</summary>
+    Public Function Slot(beat As Integer, flags As Integer, ParamArray codes()() As Integer) As Integer()
+        Dim w As New List(Of Integer) From {&H4C532A2A, 3 Or (flags << 16), &H810 Or (beat << 16)}
+        For Each c In codes : w.AddRange(c) : w(1) += c.Length : Next
+        Return w.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' The slots from first (the score's first slot when 0) to the end, or count of them: each as
+    ''' its beat and ":", or for a barline "|" and the length of the bar it ends, with "E" for an
+    ''' end bar; then its codes, each as name and stave and, after "=", its further words in hex.
+    ''' </summary>
+    Public Function Dump(s As ScoreType, Optional first As Integer = 0, Optional count As Integer = -1) As String
+        Dim r As New List(Of String), p = If(first = 0, s.NextSlot(4), first)
+        Do Until s.EndOfScore(p) Or count = 0
+            Dim t = If(s.IsBarline(p), "|" & s.GetNibble(p + 2, 1), s.GetNibble(p + 2, 1) & ":")
+            If (s.SCD(p + 1) And &H100000) <> 0 Then t &= "E"
+            Dim c = p + 3
+            Do Until s.EndOfCodes(c)
+                Dim words As New List(Of String)
+                For k = 1 To (s.SCD(c) >> 24) - 1 : words.Add(Hex(s.SCD(c + k))) : Next
+                t &= " " & s.SS(c) & s.Stave(c) & If(words.Count > 0, "=" & String.Join(",", words), "")
+                c = s.NextCode(c)
+            Loop
+            r.Add(t)
+            p = s.NextSlot(p) : count -= 1
+        Loop
+        Return String.Join(" ", r)
+    End Function
+
     ''' <summary>A stave as the MIDI reader and loadXMLfile start one (data words &amp;H8034000,
     ''' &amp;H40000000, &amp;H600060), with this name, clef and key and no abbreviation or voice.</summary>
     Public Function PlainStave(name As String, clef As Integer, key As Integer) As StaveData
@@ -76,7 +130,8 @@ Module Startup
         Return s
     End Function
 
-    ''' <summary>The first word of a code (score-format.md): its two-letter name, stave and length in words.</summary>
+    ''' <summary>The first word of a code: its two-letter name in the low two bytes, then its stave,
+    ''' then its length in words.</summary>
     Public Function Code(name As String, st As Integer, len As Integer) As Integer
         Return AscW(name(0)) Or (AscW(name(1)) << 8) Or (st << 16) Or (len << 24)
     End Function
