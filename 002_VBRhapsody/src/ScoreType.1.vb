@@ -5,7 +5,6 @@ Partial Public Class ScoreType
 
     Private Function Insert_cluster(ByVal action, ByVal slptr, ByVal st, ByVal cluster, ByVal f)
         Dim i, j, m, n, g, p, q, w As Integer
-        Dim flag As Boolean
 
         n = cluster(2) And 15 : g = (cluster(2) >> 4) And 15
         ' A length shorter than a 64th cannot be written; dropping it ends the callers' loops.
@@ -28,10 +27,7 @@ Partial Public Class ScoreType
                     p = 0
                 End If
             Case "Before", "After"
-                flag = (slptr = cptr)
-                If action = "After" Then slptr = NextSlot(slptr)
-                InsertSlot(slptr, 0, -1)
-                If flag Then cptr = slptr
+                slptr = NewSlot(action, slptr, 0, -1)
             Case "Next"
                 slptr = NextTimeSlot(slptr, st)
             Case Else
@@ -101,17 +97,12 @@ Partial Public Class ScoreType
     End Function
 
     Private Function insert_rest(ByVal action, ByVal f, ByRef rest, ByVal slptr, ByVal st, ByVal pos, ByVal annacrucis, ByVal dontprint)
-        Dim flag As Boolean
-
         If (rest > 0 And rest < 6) Or slptr = 0 Then rest = 0 : Return 0
         Select Case action
             Case "At"
                 If Not ScanSlotForSpaceToAddNote(slptr, st, 2, 0) Then Beep() : rest = 0 : Return 0
             Case "Before", "After"
-                flag = (slptr = cptr)
-                If action = "After" Then slptr = NextSlot(slptr)
-                InsertSlot(slptr, 0, -1)
-                If flag Then cptr = slptr
+                slptr = NewSlot(action, slptr, 0, -1)
             Case "Next"
                 slptr = NextTimeSlot(slptr, st)
             Case Else
@@ -120,6 +111,16 @@ Partial Public Class ScoreType
         If action <> "Next" And rest > 0 Then SetMicrobeats(slptr)
         ' pos is counted from the middle line
         NewRest(slptr, st, GetNibble(slptr + 2, 1), rest, 32 + pos, annacrucis, dontprint)
+        Return slptr
+    End Function
+
+    ' NewSlot - Inserts an empty slot before slptr or after it and returns it; the cursor moves
+    ' to it when it was on slptr
+    Private Function NewSlot(ByVal action, ByVal slptr, ByVal flags, ByVal time)
+        Dim flag As Boolean = (slptr = cptr)
+        If action = "After" Then slptr = NextSlot(slptr)
+        InsertSlot(slptr, flags, time)
+        If flag Then cptr = slptr
         Return slptr
     End Function
 
@@ -221,21 +222,16 @@ Partial Public Class ScoreType
     '                               Barlines
 
     Private Function InsertBar(ByVal action, ByVal bartype, ByVal slptr)
-        Dim flag As Boolean
-
         If slptr = 0 Or (action <> "Before" And action <> "After") Then Beep() : Return 0
-        flag = (slptr = cptr)
-        If action = "After" Then slptr = NextSlot(slptr)
         ' the barline carries the length of the bar it closes
-        SetMicrobeats(slptr)
-        InsertSlot(slptr, &H8000 Or (bartype And 7), microbeats)
-        If flag Then cptr = slptr
+        SetMicrobeats(If(action = "After", NextSlot(slptr), slptr))
+        slptr = NewSlot(action, slptr, &H8000 Or (bartype And 7), microbeats)
         TidySlot(slptr, -1, 0)
         Return slptr
     End Function
 
     Private Function InsertOtherBar(ByVal action, ByVal ob, ByVal slptr)
-        Dim p As Integer, flag As Boolean
+        Dim p As Integer
 
         If slptr = 0 Then Beep() : Return 0
         Select Case action
@@ -249,11 +245,8 @@ Partial Public Class ScoreType
                     PutBits(slptr + 1, &H100000, (ob = 3) And &H100000)
                 End If
             Case "Before", "After"
-                flag = (slptr = cptr)
-                If action = "After" Then slptr = NextSlot(slptr)
-                InsertSlot(slptr, 0, -1)
+                slptr = NewSlot(action, slptr, 0, -1)
                 NewOtherBar(slptr, ob)
-                If flag Then cptr = slptr
             Case Else
                 Beep() : Return 0
         End Select
