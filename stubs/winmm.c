@@ -79,8 +79,13 @@ int midiOutShortMsg(int handle, int msg)
 
 typedef struct {
     unsigned char *data;
-    int length, recorded, user, flags, reserved1, reserved2, offset;
-    int reserved3[4];
+    int length, recorded;
+    intptr_t user;
+    int flags;
+    void *next;
+    intptr_t reserved;
+    int offset;
+    intptr_t reserved3[8];
 } MIDIHDR;
 
 int midiOutPrepareHeader(int handle, MIDIHDR *hdr, int size) { hdr->flags |= 2; return 0; }

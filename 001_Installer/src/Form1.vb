@@ -61,6 +61,10 @@ Public Class Form1
 
         Dim folder As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
 
+        ' The folder in the box is the one installed into, whether chosen with "..." or typed.
+        folder2 = TextBox1.Text
+        If Not folder2.EndsWith("\") Then folder2 = folder2 & "\"
+
         ' Any failure skips the remaining steps and shows the error. Files copied before it stay
         ' in place.
         Try

@@ -94,7 +94,7 @@ Partial Public Class MDIWindow
         Dim quantize As Integer
         Dim notebeat As Integer
         Dim plength As Integer
-        Dim r As New Random()
+        Static r As New Random()
         Dim humanised As Integer
 
         Dim tdata As Integer = Score(PScNo).Stave(pptr)
@@ -204,9 +204,9 @@ Partial Public Class MDIWindow
                                 End If
 
                                 Dim qaccsave2, pitset2 As Integer
-                                qaccsave2 = qaccshift(tdata, qnn)
+                                qaccsave2 = qaccshift(tdata, nn And 63)
                                 pitset2 = CalcPitch(tdata, nn)
-                                qaccshift(tdata, qnn) = qaccsave2
+                                qaccshift(tdata, nn And 63) = qaccsave2
                                 BendPitch(tdata, SlotBeat + vel + glide, (pitset2 - notepitch(tdata)) * 4)
                             End If
                             ' vel grows by each absorbed cluster's length, so the first note
@@ -356,7 +356,7 @@ Partial Public Class MDIWindow
         For i = 1 To ng
             value = Score(PScNo).GetInt(bpos + i)
             pitch = CalcPitch(st, value)
-            SoundNote(st, Beat, gbeats, pitch, dyn)
+            SoundNote(st, Beat, delta, pitch, dyn)
             If gnflags And &H2 Then Beat += delta
         Next i
         If (gnflags And &H4) Then

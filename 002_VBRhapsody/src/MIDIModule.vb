@@ -165,6 +165,7 @@ Module MIDIModule
             If nError Then MsgBox(GetErrorText(nError))
             nError = UnPrepareHeader(Header)
             If nError Then MsgBox(GetErrorText(nError))
+            Marshal.FreeHGlobal(Header.DataPtr)
         End Sub
 
         Private Function PrepareHeader(ByRef data As MIDIHDR)
@@ -200,13 +201,13 @@ Module MIDIModule
         Dim DataPtr As IntPtr
         Dim BufferLength As Integer
         Dim BytesRecorded As Integer
-        Dim MhdrID As Integer
+        Dim MhdrID As IntPtr
         Dim Flags As Integer
-        Dim Reserved1 As Integer
-        Dim Reserved2 As Integer
+        Dim Reserved1 As IntPtr
+        Dim Reserved2 As IntPtr
         Dim CallbackOffset As Integer
 
-        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=4)> Public Reserved3() As Integer
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=8)> Public Reserved3() As IntPtr
     End Structure
 
     ''' <summary>

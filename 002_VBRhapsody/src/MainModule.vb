@@ -244,7 +244,7 @@ Module MainModule
             Case "B", "b"
                 n = n + 11
             Case Else
-
+                Return -1
         End Select
         ' Results above 127, the top of the MIDI note range, return -1. "G10" is 127 and "G#10" is
         ' rejected.

@@ -210,7 +210,7 @@ Partial Public Class ScoreType
         ' Bk is filled before f_sel is checked, so a rejected call still overwrites Bk.
         Bk(1) = f_opt
         Bk(2) = f_para
-        Bk(3) = f_sel And &HFFFFFFFF
+        Bk(3) = f_sel << 32 >> 32
         Bk(4) = f_sel >> 32
         Bk(5) = pw
         Bk(6) = ph
@@ -236,7 +236,7 @@ Partial Public Class ScoreType
         Application.DoEvents()
         If fn < 0 Then 'create a new format
             SetNextFormatParameters() 'get the next format
-            If nextformat > Maxformats Then MsgBox("Too many formats") : Return -1
+            If nextformat > Maxformats Then MsgBox("Too many formats") : MDIWindow.Cursor = Cursors.Default : MDIWindow.ProgressBar1.Hide() : Return -1
             fn = nextformat
         Else 'if changing an existing format delete the current format first
             ' The old FD data is not saved here, so Bk keeps the header just built above and

@@ -110,7 +110,9 @@ Partial Public Class ScoreType
 			available = ((nextpage * pagelen) + pagelen) - bmargin
 		Loop
 		
-		' nextpage has been advanced past the last filled page, so it equals the page count.
+		' After a filled page nextpage has been advanced past it, so it equals the page count. When no
+		' page was filled here it is still the last kept system's page index.
+		If Not itemfound Then nextpage = nextpage + 1
 		PutFormatNpages(fn, nextpage)
 		
 		ResetAllCanvases(fn)
@@ -519,10 +521,10 @@ Partial Public Class ScoreType
         nleading = 100
         If leading > 0 Then
             Do While leading > 0 And (nleading > 0)
-                ' Entries 1 to optibar - 1 change (entry 1 alone when the system holds one slot),
+                ' Entries 1 to optibar - 1 change (entry optibar alone when that is 0 or 1),
                 ' and repeated runs can differ. Each miss at the 255 limit, or at the byte 1 + 16
                 ' floor when shrinking, counts toward 100 before giving up with bit 1 or 2.
-                bkidx = rnd.Next(1, optibar)
+                bkidx = rnd.Next(Math.Min(1, optibar), optibar)
                 If GetByte(bkptr + bkidx, 0) + fract < 255 Then
                     Increment(bkptr + bkidx, fract)
                     leading = leading - fract
@@ -532,7 +534,7 @@ Partial Public Class ScoreType
             Loop
         Else
             Do While leading < 0 And (nleading > 0)
-                bkidx = rnd.Next(1, optibar)
+                bkidx = rnd.Next(Math.Min(1, optibar), optibar)
                 If (GetByte(bkptr + bkidx, 0) - fract) > (GetByte(bkptr + bkidx, 1) + 16) Then
                     Increment(bkptr + bkidx, -fract)
                     leading = leading + fract

@@ -38,6 +38,8 @@ Partial Public Class ScoreType
           Exit Do
         End If
       Loop
+      ' No slot up to the end has room for the clef.
+      If action = "Next" Then Beep() : Return 0
 
     End If
 
@@ -211,6 +213,8 @@ Partial Public Class ScoreType
           Exit Do
         End If
       Loop
+      ' No slot up to the end has room for the key signature.
+      If action = "Next" Then Beep() : Return False
 
     End If
 

@@ -17,6 +17,7 @@ Partial Public Class ScoreType
             Case "At"
                 If code <> 0 Then
                     PutInteger(code + 1, ts)
+                    SetMicrobeatsForTimeSig(ts)
 
                 Else
                     ' A time signature is only added to a slot with no note, rest, clef or key on
@@ -292,7 +293,7 @@ Partial Public Class ScoreType
         SetInfoAndLongCodeFlags(cptr)
         ExtendAndUpdate()
 
-        Return False
+        Return True
 
     End Function
 

@@ -285,7 +285,7 @@ Partial Public Class ScoreType
                             ' Keeps the code in 2..13; key 8 up 1 gives 15, stored as 3.
                             If basekey > 13 Then basekey = basekey - 12
                             ' The upper bits of the key word are kept.
-                            PutInteger(pos + 1, basekey Or (key(0, st) And (-256)))
+                            PutInteger(pos + 1, basekey Or (SCD(pos + 1) And (-256)))
                             key(1, st) = basekey
                         Else
                             key(1, st) = key(0, st)

@@ -72,11 +72,12 @@ Partial Public Class ScoreType
             End If
 
             If m <> 0 Then
-                ' Two accidentals less than 6 positions apart get 5 more offset. cl is reset so
-                ' that a third close accidental goes back to the base column instead of stacking
-                ' further.
+                ' Two accidentals less than 6 positions apart get 5 more offset, at most 15. cl is
+                ' reset so that a third close accidental goes back to the base column instead of
+                ' stacking further.
                 If Abs(j - cl) < 6 Then
                     tb += 5
+                    If tb > 15 Then tb = 15
                     cl = 99
                 Else
                     cl = j

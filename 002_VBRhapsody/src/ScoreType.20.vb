@@ -74,7 +74,7 @@ Partial Public Class ScoreType
             Case shift = newpitchacc - 2
                 Select Case True
                     Case newaccnum = 0 : accCode = 5
-                    Case newaccnum = 1 : accCode = 3
+                    Case newaccnum = 1 : accCode = 2
                     Case newaccnum = -1 : accCode = -1
                 End Select
             Case Else : accCode = -1
@@ -219,6 +219,7 @@ Partial Public Class ScoreType
                                 If SND.p1 > SND.p2 And bud And 2 Then AddOctave(i, SND.p1) : SND.p1 = 0
                                 If SND.p2 > SND.p1 And bud And 1 Then AddOctave(i, SND.p2) : SND.p2 = 0
                                 If SND.p1 > 0 And bud And 2 Then AddOctave(i, SND.p1) : SND.p1 = 0
+                                If SND.p2 > 0 And bud And 1 Then AddOctave(i, SND.p2) : SND.p2 = 0
 
                         End Select
 

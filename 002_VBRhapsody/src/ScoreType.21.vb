@@ -88,6 +88,7 @@ Partial Public Class ScoreType
 		Dim mmm As Integer
 		Dim ddd As Integer
 		Dim mzz As Boolean
+		Dim deleted As Boolean
 		Dim length As Integer
 		Dim mydat() As Object
 		
@@ -130,6 +131,7 @@ Partial Public Class ScoreType
 			
 			If eptr > sptr Then MDIWindow.ProgressBar1.Value = 100 * (axptr - sxptr) / (exptr - sxptr)
 			k = 0
+			deleted = False
 			Select Case SSSS(axptr) 'Check the type of note.
 				Case "**SL"
 					
@@ -198,6 +200,7 @@ Partial Public Class ScoreType
 						' k is cleared so that TidySlot never runs on a deleted slot.
 						MainModule.Score(DestScNo).DeleteSlot(MainModule.Score(DestScNo).bxptr)
 						k = 0
+						deleted = True
 					End If
 					
 					If k Then MainModule.Score(DestScNo).TidySlot(MainModule.Score(DestScNo).bxptr, -1, 0)
@@ -205,8 +208,9 @@ Partial Public Class ScoreType
 			
 			axptr = NextSlot(axptr)
 			
-			' When inserting, slots follow one by one; otherwise FindTs places bxptr by time.
-			If insert Then MainModule.Score(DestScNo).bxptr = MainModule.Score(DestScNo).NextSlot(MainModule.Score(DestScNo).bxptr)
+			' When inserting, slots follow one by one; otherwise FindTs places bxptr by time. After a
+			' deletion bxptr already holds the slot that followed.
+			If insert And Not deleted Then MainModule.Score(DestScNo).bxptr = MainModule.Score(DestScNo).NextSlot(MainModule.Score(DestScNo).bxptr)
 			
 		Loop
 		

@@ -252,7 +252,7 @@ Partial Public Class ScoreType
 
                             Case "SD"
                                 stinsy = GetLong(stsy + 5)
-                                stmask = (1 << st) - 1
+                                stmask = (1L << st) - 1
                                 ' Drops bit st from the stave mask. Bits below st stay and bits
                                 ' above it move down one, so with st = 2 the mask 0b10110 becomes
                                 ' 0b1010.
@@ -266,7 +266,7 @@ Partial Public Class ScoreType
 
                             Case "FD"
                                 stinsy = GetLong(stsy + 3)
-                                stmask = (1 << st) - 1
+                                stmask = (1L << st) - 1
                                 stinsy = (stinsy >> 1 And Not stmask) Or (stinsy And stmask)
                                 PutLong(stsy + 3, stinsy)
 
@@ -348,7 +348,7 @@ Partial Public Class ScoreType
                         If zstptr > 0 Then
                             If newst < 32 Then
                                 bstptr = (1L << newst) - 1
-                                PutInteger(zstptr + 6, (SCD(zstptr + 6) << 1) - (SCD(zstptr + 6) < 0))
+                                PutInteger(zstptr + 6, (SCD(zstptr + 6) << 1) - (SCD(zstptr + 5) < 0))
                                 ' Opens a gap at bit newst in the low mask word and sets that bit
                                 ' for the new stave. Bits from newst up move one place higher, so
                                 ' with newst = 2 the mask 0b101 becomes 0b1101.
@@ -481,13 +481,15 @@ Partial Public Class ScoreType
                         Select Case SS(z)
 
                             Case "SD"
+                                ' The two staves' data words change places with them.
+                                PutIntegers(z + 6 + st, 2, SCD(z + 7 + st), SCD(z + 6 + st), 0)
                                 stsy = GetLong(z + 5)
                                 ' Reads the mask bits for st and st + 1. Only 01 and 10 differ, so
                                 ' Xor 3 swaps them and leaves 00 or 11 unchanged.
                                 bardb = stsy >> st And 3
                                 If bardb = 1 Or bardb = 2 Then
                                     bardb = bardb Xor 3
-                                    stsy = (stsy And Not (3 << st)) Or (bardb << st)
+                                    stsy = (stsy And Not (3L << st)) Or (CLng(bardb) << st)
                                     PutLong(z + 5, stsy)
                                 End If
 
@@ -496,7 +498,7 @@ Partial Public Class ScoreType
                                 bardb = bwly >> st And 3
                                 If bardb = 1 Or bardb = 2 Then
                                     bardb = bardb Xor 3
-                                    bwly = (bwly And Not (3 << st)) Or (bardb << st)
+                                    bwly = (bwly And Not (3L << st)) Or (CLng(bardb) << st)
                                     PutLong(z + 3, bwly)
                                 End If
 

@@ -342,6 +342,7 @@ Partial Public Class ScoreType
         Application.DoEvents()
 
         'read XML again to copy clef data stored...
+        XMLReader.Close()
         XMLReader = New Xml.XmlTextReader(tempfile)
 
         ' Every stave starts with clef state 1 before the second pass.

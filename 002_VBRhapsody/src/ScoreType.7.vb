@@ -211,7 +211,6 @@ Partial Public Class ScoreType
 
         ' The extension test ignores case, so ".VBR" is not doubled.
         If LCase(Right(filename, 4)) <> ".vbr" Then filename = filename & ".vbr"
-        If flag Then SavedFilename = filename
         Dim i As Integer
         fs = New FileStream(filename, FileMode.Create, FileAccess.Write)
         bw = New BinaryWriter(fs)
@@ -221,10 +220,13 @@ Partial Public Class ScoreType
             For i = 0 To SCD.Length - 1
                 bw.Write(SCD(i))
             Next
+            bw.Close()
         Catch e As IOException
+            ' The score stays modified under its old name, so the failed file does not look saved.
             MsgBox(e.Message)
+            Exit Sub
         End Try
-        bw.Close()
+        If flag Then SavedFilename = filename
         Modified = False
         If flag Then Name = IO.Path.GetFileNameWithoutExtension(SavedFilename)
         RaiseEvent UpdateThisScore(ThisScNo)

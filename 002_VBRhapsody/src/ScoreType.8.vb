@@ -36,13 +36,14 @@ Partial Public Class ScoreType
 
     ' PutLong - stores a long in the score data
     Sub PutLong(ByVal ptr, ByVal value)
-        PutInteger(ptr, value And &HFFFFFFFF)
+        ' The low 32 bits, as the signed word that holds them.
+        PutInteger(ptr, value << 32 >> 32)
         PutInteger(ptr + 1, value >> 32)
     End Sub
 
     ' GetLong - returns a long from the score data
     Function GetLong(ByVal ptr) As Long
-        Return SCD(ptr) Or SCD(ptr + 1) << 32
+        Return (SCD(ptr) And &HFFFFFFFFL) Or (CLng(SCD(ptr + 1)) << 32)
     End Function
 
     ' PutString - converts text to score data ints at ptr

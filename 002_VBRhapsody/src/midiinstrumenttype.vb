@@ -88,7 +88,7 @@ Public Class MIDIInstrumentType
 
 
     Public Function GetInstrumentNames(ByRef VC)
-        Dim h, k As Integer
+        Dim h, k, g As Integer
         Dim n() As String = {}
         Dim c As Integer = 0
         Dim Insname As String
@@ -103,9 +103,9 @@ Public Class MIDIInstrumentType
 
         If VC.withgroups Then
             h = InStr(h, tonesfile, "GROUP " & VC.groupname)
-            ' With groups, the instruments end at the next GROUP or at the text end.
-            k = InStr(h + 1, tonesfile, "GROUP")
-            If k = 0 Then k = Len(tonesfile)
+            ' With groups, the instruments end at the next GROUP or at the section end.
+            g = InStr(h + 1, tonesfile, "GROUP")
+            If g > 0 And g < k Then k = g
         Else
             h = h
         End If
@@ -548,14 +548,14 @@ Public Class MIDIInstrumentType
             If (msb = msbnum And lsb = lsbnum) Then
                 j = ch
                 ch = InStr(j, keymaps, "K" & Mid(Str(pitch), 2))
-                If ch = 0 Then Return "<key not listed>"
+                If ch = 0 Or ch > k Then Return "<key not listed>"
                 PCString = Mid(keymaps, ch, InStr(ch, keymaps, Chr(13)) - ch)
                 j = 0
                 Do : j += 1 : Loop Until Mid(PCString, j, 1) = " "
                 Do : j += 1 : Loop Until Mid(PCString, j, 1) <> " "
                 ch = InStr(j, PCString, ":")
                 If ch <> 0 Then
-                    KeyNameString = Mid(PCString, j, ch - j - 1).TrimEnd
+                    KeyNameString = Mid(PCString, j, ch - j).TrimEnd
                 Else
                     KeyNameString = Mid(PCString, j).TrimEnd
                     ch = InStr(PCString, "#")

@@ -197,7 +197,7 @@ Partial Public Class ScoreType
               repid = SCD(cdptr + 1)
               PROCdelete_entry(slptr, cdptr)
               'delete associated repeat and strings
-              PROCscan_for_id(a + 256, repid, slptr, cdptr, repslptr, repcdptr)
+              PROCscan_for_id(CodeNumber(a) + 256, repid, slptr, cdptr, repslptr, repcdptr)
               PROCdelete_entry(slptr, cdptr)
               Return True
             End If
@@ -245,7 +245,7 @@ Partial Public Class ScoreType
     n = 0 : x = 0
     Do
       cdptr = slptr + 3
-      If EndOfScore(slptr) Then
+      If Not EndOfScore(slptr) Then
         n = n + 1 : x = x + Slotwidth(slptr)
         Do While SS(cdptr) <> "**"
           If (GetNibble(cdptr, 0) = q) And (SCD(cdptr + 1) = id) Then Exit Sub

@@ -99,9 +99,12 @@ Public Class Form1Tests
         Put("src/VBRhapsody.exe")
         SetSource(tmp & "/src")
         ChooseFolder(tmp)
+        ' A folder typed over the chosen one is the one installed into.
+        f.TextBox1.Text = tmp & "/typed"
 
         f.Button1.PerformClick()
 
+        Assert.True(File.Exists(tmp & "/typed/VBRhapsody.exe"))
         Assert.StartsWith("ERROR: ", f.TextBox2.Text)
         Assert.Contains("VBRhapsody Help.chm", f.TextBox2.Text)
         Assert.Equal(Color.Red, f.TextBox2.BackColor)

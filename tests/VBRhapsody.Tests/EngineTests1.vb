@@ -37,6 +37,11 @@ Public Class EngineTests1
         s.SaveScore(Path.Combine(Dir, "a"), True)
         Assert.Equal(Path.Combine(Dir, "a.vbr"), s.SavedFilename)
         Assert.Equal("a", s.Name)
+        ' A write that fails (a full disk) is shown, and the score stays modified under its old name.
+        Process.Start("ln", "-s /dev/full """ & Path.Combine(Dir, "full.vbr") & """").WaitForExit()
+        s.Modified = True
+        Assert.NotEqual("", MessagesOf(Sub() s.SaveScore(Path.Combine(Dir, "full"), True)))
+        Assert.Equal({"True", Path.Combine(Dir, "a.vbr")}, {s.Modified.ToString(), s.SavedFilename})
         Dim bytes = File.ReadAllBytes(s.SavedFilename)
         Assert.Equal(w.Length * 4, bytes.Length)
         Assert.Equal(w(w.Length - 1), BitConverter.ToInt32(bytes, bytes.Length - 4))

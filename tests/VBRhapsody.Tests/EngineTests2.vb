@@ -54,10 +54,10 @@ Public Class EngineTests2
         Return String.Join(" ", r)
     End Function
 
-    ''' <summary>The SD code of the first system of format 0.</summary>
-    Friend Shared Function SD(s As ScoreType) As Integer
+    ''' <summary>The SD code of the first system of format fn.</summary>
+    Friend Shared Function SD(s As ScoreType, Optional fn As Integer = 0) As Integer
         Dim p = 4
-        Do : p = s.NextBlock(p) : Loop Until s.SSSS(p) = "**SY"
+        Do : p = s.NextBlock(p) : Loop Until s.SSSS(p) = "**SY" AndAlso s.GetFnum(p) = fn
         Return s.ScanSlotForCode(p, -1, "SD")
     End Function
 
@@ -111,6 +111,11 @@ Public Class EngineTests2
         s.cst = 1
         s.ChangeTransposeInterval(3)
         Assert.Equal(d1 + &H300, s.GetStaveData1(1))
+        ' A key change keeps the key it follows (byte 1) when transposed with keys.
+        s.cst = 2
+        s.InsertKeySig("Before", 9, NoteSlot(s, 5), False)
+        s.TransposeScore(2)
+        Assert.Equal("0: KS2=B0B", Dump(s, s.PreviousSlot(NoteSlot(s, 5)), 1))
     End Sub
 
     ' Job 7
@@ -123,6 +128,11 @@ Public Class EngineTests2
         s.ModifyBlock(3, 11, 3, 3, 0)
         Assert.Equal("0 96 144 192 | 0", Beats(s))
         s.ModifyBlock(4, 3, 0, 3, 0)
+        ' An octave for the second note only, when the first note's code comes later in the slot.
+        Dim two = ScoreOfSlots({PlainStave("S1", 1, 8)}, Slot(0, 0, OneNoteCluster(1, 4, &H10000, &H21), OneNoteCluster(1, 4, 0, &H25)))
+        two.sbptr = NoteSlot(two, 1) : two.ebptr = two.sbptr : two.sbst = 1 : two.ebst = 1
+        two.ModifyBlock(3, 12, 0, 1, 0)
+        Assert.Equal("0: NC1=4,10000,2,1A,21 NC1=4,0,1,25", Dump(two, two.sbptr, 1))
         s.ReTailBlock(s.sbptr, s.ebptr, 1, 1, 2)
         Assert.Equal(&H10003, s.SCD(NoteSlot(s, 3) + 5))
         Assert.Equal(0, s.SCD(NoteSlot(s, 4) + 5))
@@ -165,6 +175,11 @@ Public Class EngineTests2
         d.cptr = d.EndOfScore() : d.cst = 1
         Assert.True(s.CopyBlock(NoteSlot(s, 3), NoteSlot(s, 4), 1, 2, 0, "Everything", True, 0))
         Assert.Equal("0: NC2=6,0,10000001,1C NC1=6,0,10000001,25 0: NC1=4,0,10000001,23 96: NC1=4,0,10000001,24 0:", Dump(d, last))
+        ' Inserting source stave 2, whose slots of stave 1 alone are left out, keeps the slots in order.
+        d = Load()
+        d.cptr = NoteSlot(d, 3) : d.cst = 1
+        Assert.True(s.CopyBlock(NoteSlot(s, 1), NoteSlot(s, 5), 2, 2, 0, "Everything", True, 0))
+        Assert.Equal("0: NC1=6,0,10000001,1F |192 |192 0: NC1=6,0,10000001,1C 192: NC1=4,0,10000001,23", Dump(d, d.NextSlot(NoteSlot(d, 2)), 5))
     End Sub
 
     ' Job 8
@@ -189,6 +204,10 @@ Public Class EngineTests2
         Assert.Equal(&H500040, d.stdata3)
         Dim p = SD(s)
         Assert.Equal({&H600060, &H600060, &H500040}, {s.SCD(p + 7), s.SCD(p + 8), s.SCD(p + 9)})
+        ' Moving stave 2 down takes its SD word along; moving it back restores them.
+        s.MoveStave(2)
+        Assert.Equal({&H500040, &H600060}, {s.SCD(p + 8), s.SCD(p + 9)})
+        s.MoveStave(2)
         s.DeleteStave(1)
         Assert.Equal(2, s.SCD(7))
         Assert.Equal("S1", StaveName(s, 1))
@@ -202,6 +221,19 @@ Public Class EngineTests2
         s.cst = 30
         s.AddStaves(True, False)
         Assert.Equal({31, 8 + 31}, {s.SCD(7), s.SCD(SD(s)) >> 24})
+        ' A format of staves 2 and 31 keeps its 64-bit selection: a new first stave carries stave
+        ' 31 into the second word, and moving and deleting staves there take the bits along.
+        Dim fn = 0, sel = (1L << 31) Or 4L
+        MessagesOf(Sub() fn = s.CreateFormat(-1, 0, 12 Or (100 << 16), sel, 600, 4000, 0, 0, 100, 100, "High"))
+        Assert.Equal(sel, s.GetFormatSelection(fn))
+        SetNewStaves({PlainStave("S0", 1, 8)})
+        s.cst = 0
+        s.AddStaves(True, False)
+        Assert.Equal((1L << 32) Or 10L, s.GetLong(SD(s, fn) + 5))
+        s.MoveStave(31)
+        Assert.Equal((1L << 31) Or 10L, s.GetLong(SD(s, fn) + 5))
+        s.DeleteStave(32)
+        Assert.Equal((1L << 31) Or 10L, s.GetLong(SD(s, fn) + 5))
     End Sub
 
     ' Job 9
@@ -236,6 +268,8 @@ Public Class EngineTests2
             Assert.Equal(300, s.SCD(s.ScanSlotForCode(p, -1, "SD") + 3))
             MessagesOf(Sub() s.ReformatSystem(p, 0, 0, 0, 0, 4))
             Assert.Equal({0, 2}, hits)
+            ' Repaginating from the last system keeps the page count.
+            Assert.Equal(&H664010C, s.GetFormatParas(1))
             Assert.Equal(15, s.RemoveSystem(p, True))
             Assert.Equal(0, s.GetFormats().Count)
         Finally

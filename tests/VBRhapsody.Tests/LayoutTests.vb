@@ -51,6 +51,16 @@ Public Class LayoutTests
         Assert.Equal(w, s.SCD(13))
     End Sub
 
+    ''' <summary>Tidying a slot offsets the second of two close accidentals by 5 more, at most 15:
+    ''' bits 12-15 of the note word, with nothing above them.</summary>
+    <Fact>
+    Public Sub CloseAccidentalsAreOffsetWithinTheirField()
+        Dim s = ScoreOfSlots({PlainStave("S1", 1, 8)}, Slot(0, 0, {Code("NC", 1, 6), 4, 0, 2, &HD21, &HD23}))
+        s.KernScore(False)
+        Dim nc = s.NextSlot(s.NextSlot(s.NextSlot(4))) + 3
+        Assert.Equal({15, 15}, {s.SCD(nc + 4) >> 12, s.SCD(nc + 5) >> 12})
+    End Sub
+
     ''' <summary>
     ''' CreateFormat for stave 1 only: systems cut at barlines, each holding the selection, with
     ''' a width entry for each slot that has a barline, TS or stave-1 code, and the stave-2-only

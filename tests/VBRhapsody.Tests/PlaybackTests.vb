@@ -137,6 +137,27 @@ Public Class PlaybackTests
         Assert.Equal(0, Window().repeat_ptr + Window().repeatbar_ptr + Window().psptr)
     End Sub
 
+    ' A cluster with two grace notes played in turn (word 3: one head, two extra, grace flag 2):
+    ' each grace note ends before the next begins, so neither sounds into the main note.
+    <Fact>
+    Public Sub GraceNotesInTurnEachEndBeforeTheNext()
+        Dim s = ScoreOfSlots({PlainStave("S1", 1, 8)},
+            Slot(0, 0, {Code("TS", 0, 2), &H404}, {Code("TP", 0, 3), 4000, 0}),
+            Slot(0, 0, NC(4, 0, 27)),
+            Slot(96, 0, {Code("NC", 1, 7), 4, 0, &H221, 28, 29, 30}),               ' E4, graces F4 G4
+            Slot(384, &H8000))
+        s.cptr = s.NextSlot(4)
+        Window().PlayScore()
+        Dim graces As New List(Of String)
+        Dim n = 0
+        Do While MeventData(n).ptr >= 0
+            Dim pitch = (MeventData(n).data >> 8) And &H7F
+            If pitch = 65 Or pitch = 67 Then graces.Add(MeventData(n).time & If((MeventData(n).data And &HF0) = &H90, " on ", " off ") & pitch)
+            n = MeventData(n).ptr
+        Loop
+        Assert.Equal({"86 on 65", "90 off 65", "91 on 67", "95 off 67"}, graces)
+    End Sub
+
     Private Shared Function Window() As MDIWindow
         Start()
         Return VBRhapsody.My.MyProject.Forms.MDIWindow

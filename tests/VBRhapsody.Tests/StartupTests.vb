@@ -72,6 +72,13 @@ Public Class WindowTests
         Assert.Equal({"XG Voices", "Strings", "Viola"}, {back.sectionname, back.groupname, back.instrumentname})
         Assert.True(ins.GetWithKeymapFlag(New VoiceChangeData With {.sectionname = "Drum Kits"}))
         Assert.Equal({"Room Kick", "Acoustic Bass Drum", "Bass Drum 1"}, {ins.GetDrumName(&H800109, 35), ins.GetDrumName(&H800101, 35), ins.GetDrumName(&H800109, 36)})
+        ' Text of its own: a group followed by another section, a key name right before its ":",
+        ' and a key that only a later kit lists.
+        Dim own As New MIDIInstrumentType With {
+            .tonesfile = String.Join(vbCrLf, "SECTION A", "WITHGROUPS TRUE", "GROUP G", "#1 One", "SECTION B", "#2 Two", ""),
+            .keymaps = String.Join(vbCrLf, "SECTION K1", "MSB 127", "K35 Kick:#9,Room Kick", "SECTION K2", "MSB 127", "K36 Snare", "")}
+        Assert.Equal({"One"}, own.GetInstrumentNames(New VoiceChangeData With {.sectionname = "A", .groupname = "G"}))
+        Assert.Equal({"Kick", "<key not listed>"}, {own.GetDrumName(&H800101, 35), own.GetDrumName(&H800101, 36)})
     End Sub
 
     <Fact>
