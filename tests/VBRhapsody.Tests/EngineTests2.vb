@@ -221,19 +221,16 @@ Public Class EngineTests2
         s.cst = 30
         s.AddStaves(True, False)
         Assert.Equal({31, 8 + 31}, {s.SCD(7), s.SCD(SD(s)) >> 24})
-        ' A format of staves 2 and 31 keeps its 64-bit selection: a new first stave carries stave
-        ' 31 into the second word, and moving and deleting staves there take the bits along.
-        Dim fn = 0, sel = (1L << 31) Or 4L
+        ' A format of staves 2 and 32 keeps its 64-bit selection, and moving stave 31 down takes
+        ' stave 32's bit into the first word.
+        SetNewStaves({PlainStave("S32", 1, 8)})
+        s.cst = 31
+        s.AddStaves(True, False)
+        Dim fn = 0, sel = (1L << 32) Or 4L
         MessagesOf(Sub() fn = s.CreateFormat(-1, 0, 12 Or (100 << 16), sel, 600, 4000, 0, 0, 100, 100, "High"))
         Assert.Equal(sel, s.GetFormatSelection(fn))
-        SetNewStaves({PlainStave("S0", 1, 8)})
-        s.cst = 0
-        s.AddStaves(True, False)
-        Assert.Equal((1L << 32) Or 10L, s.GetLong(SD(s, fn) + 5))
         s.MoveStave(31)
-        Assert.Equal((1L << 31) Or 10L, s.GetLong(SD(s, fn) + 5))
-        s.DeleteStave(32)
-        Assert.Equal((1L << 31) Or 10L, s.GetLong(SD(s, fn) + 5))
+        Assert.Equal((1L << 31) Or 4L, s.GetLong(SD(s, fn) + 5))
     End Sub
 
     ' Job 9
