@@ -126,11 +126,9 @@ Public Class PlaybackTests
         Dim before = CType(s.SCD.Clone(), Integer())
         Window().PlayScore()
         Dim ons As New List(Of String)
-        Dim n = 0
-        Do While MeventData(n).ptr >= 0
-            If (MeventData(n).data And &HF0) = &H90 Then ons.Add(MeventData(n).time & ":" & ((MeventData(n).data >> 8) And &H7F))
-            n = MeventData(n).ptr
-        Loop
+        For Each e In Played()
+            If (e.data And &HF0) = &H90 Then ons.Add(e.time & ":" & ((e.data >> 8) And &H7F))
+        Next
         Assert.Equal({"0:66", "384:62", "1152:62", "1536:64"}, ons.ToArray())
         Assert.Equal(before, s.SCD)                                         ' no absorbed-cluster mark left
         Assert.False(IgnoreUNDO)
@@ -149,14 +147,22 @@ Public Class PlaybackTests
         s.cptr = s.NextSlot(4)
         Window().PlayScore()
         Dim graces As New List(Of String)
-        Dim n = 0
-        Do While MeventData(n).ptr >= 0
-            Dim pitch = (MeventData(n).data >> 8) And &H7F
-            If pitch = 65 Or pitch = 67 Then graces.Add(MeventData(n).time & If((MeventData(n).data And &HF0) = &H90, " on ", " off ") & pitch)
-            n = MeventData(n).ptr
-        Loop
+        For Each e In Played()
+            Dim pitch = (e.data >> 8) And &H7F
+            If pitch = 65 Or pitch = 67 Then graces.Add(e.time & If((e.data And &HF0) = &H90, " on ", " off ") & pitch)
+        Next
         Assert.Equal({"86 on 65", "90 off 65", "91 on 67", "95 off 67"}, graces)
     End Sub
+
+    ''' <summary>The events PlayScore queued, in time order along their chain.</summary>
+    Private Shared Function Played() As List(Of MEVENT)
+        Dim events As New List(Of MEVENT), n = 0
+        Do While MeventData(n).ptr >= 0
+            events.Add(MeventData(n))
+            n = MeventData(n).ptr
+        Loop
+        Return events
+    End Function
 
     Private Shared Function Window() As MDIWindow
         Start()
