@@ -14,10 +14,10 @@ Public Class Form1
     Dim FontName2 As String = "Monotype Corsiva"
     Dim FontFileName2 As String = "MtCorsva.ttf"
 
-    Dim folder1 As String = ""
+    Dim sourceFolder As String = ""
 
     'folder where program will be installed to. Must change for different programs
-    Dim folder2 As String = "C:\Program Files\VBRhapsody\"
+    Dim installFolder As String = "C:\Program Files\VBRhapsody\"
 
     'this code added following to enable installing font. 20/3
     Public Declare Function AddFontResource Lib "gdi32" Alias "AddFontResource" (ByVal lpFileName As String) As Integer
@@ -35,52 +35,52 @@ Public Class Form1
             Exit Sub
         End If
 
-        Dim user As String = System.Environment.GetEnvironmentVariable("windir") & "\fonts\"
+        Dim fontsFolder As String = System.Environment.GetEnvironmentVariable("windir") & "\fonts\"
 
-        Dim sTarget As String = user & FontFileName
+        Dim sTarget As String = fontsFolder & FontFileName
 
         ' The font file must sit beside the installer. Any copy already in the fonts folder is
         ' overwritten.
-        System.IO.File.Copy(folder1 & FontFileName, sTarget, True)
+        System.IO.File.Copy(sourceFolder & FontFileName, sTarget, True)
 
-        Dim I As Integer = AddFontResource(sTarget)
+        AddFontResource(sTarget)
 
         ' Broadcasts WM_FONTCHANGE (0x1D) to all top-level windows (HWND_BROADCAST, &HFFFF) so
         ' running programs reload their font lists.
-        I = SendMessage(&HFFFF, 29, 0, 0)
+        SendMessage(&HFFFF, 29, 0, 0)
         'To register font name, call WriteProfileString function. The 
         'first parameter is the font name, which you can derive from 
         'PrivateFontCollection class. The second parameter is the font 
         'file name.
-        I = WriteProfileString("fonts", fontName & " (TrueType)", FontFileName)
+        WriteProfileString("fonts", fontName & " (TrueType)", FontFileName)
         ' If using Monotype Corsiva font instead then replace fontName above with the name of the desired font
         ' e.g . "Monotype Corsiva".
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
 
-        Dim folder As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
+        Dim desktopFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
 
         ' The folder in the box is the one installed into, whether chosen with "..." or typed.
-        folder2 = TextBox1.Text
-        If Not folder2.EndsWith("\") Then folder2 = folder2 & "\"
+        installFolder = TextBox1.Text
+        If Not installFolder.EndsWith("\") Then installFolder = installFolder & "\"
 
         ' Any failure skips the remaining steps and shows the error. Files copied before it stay
         ' in place.
         Try
 
-            If Not System.IO.Directory.Exists(folder2) Then
-                System.IO.Directory.CreateDirectory(folder2)
+            If Not System.IO.Directory.Exists(installFolder) Then
+                System.IO.Directory.CreateDirectory(installFolder)
             End If
-            System.IO.File.Copy(folder1 & Executable, folder2 & Executable, True)
-            System.IO.File.Copy(folder1 & Help, folder2 & Help, True)
+            System.IO.File.Copy(sourceFolder & Executable, installFolder & Executable, True)
+            System.IO.File.Copy(sourceFolder & Help, installFolder & Help, True)
 
-            ' With the flag True, MIDI and Blank scores are skipped when they already exist, so
+            ' With skipIfExists True, MIDI and Blank scores are skipped when they already exist, so
             ' files there survive a reinstall. The two False folders are always copied over.
-            CopyDirectory(ResourceFolder1, folder1, folder2, True)
-            CopyDirectory(ResourceFolder2, folder1, folder2, True)
-            CopyDirectory(ResourceFolder3, folder1, folder2, False)
-            CopyDirectory(ResourceFolder4, folder1, folder2, False)
+            CopyDirectory(ResourceFolder1, sourceFolder, installFolder, True)
+            CopyDirectory(ResourceFolder2, sourceFolder, installFolder, True)
+            CopyDirectory(ResourceFolder3, sourceFolder, installFolder, False)
+            CopyDirectory(ResourceFolder4, sourceFolder, installFolder, False)
 
             ' An empty file name skips that font.
             If Not FontFileName1 = "" Then
@@ -94,7 +94,7 @@ Public Class Form1
 
             If CheckBox1.Checked Then
                 ' Window style 1 opens a normal window. The icon is taken from the executable.
-                Create_ShortCut(folder2 & Executable, folder, ProgramName, folder2, 1, 0)
+                Create_ShortCut(installFolder & Executable, desktopFolder, ProgramName, installFolder, 1, 0)
             End If
 
 
@@ -105,7 +105,7 @@ Public Class Form1
             ' The program is started only after the success message, so an exception there never
             ' leaves the box green.
             If CheckBox2.Checked Then
-                System.Diagnostics.Process.Start(folder2 & Executable)
+                System.Diagnostics.Process.Start(installFolder & Executable)
             End If
 
         Catch
@@ -121,11 +121,10 @@ Public Class Form1
     Private Function FontExists(ByVal fontname)
         Dim f As FontFamily
         Dim fonts As New System.Drawing.Text.InstalledFontCollection
-        Dim PrivateFonts() As FontFamily = fonts.Families
 
         ' Loop through the collection of the fonts looking for the specified
         ' font.  The loop exits as soon as the specified font is found
-        For Each f In PrivateFonts
+        For Each f In fonts.Families
             If f.Name = fontname Then
                 Return True ' Match found
             End If
@@ -141,23 +140,23 @@ Public Class Form1
     Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
 
         If FolderBrowserDialog1.ShowDialog() = DialogResult.OK Then
-            folder2 = FolderBrowserDialog1.SelectedPath & "\"
+            installFolder = FolderBrowserDialog1.SelectedPath & "\"
 
             ' Keeps every install inside a VBRhapsody subfolder of the chosen path.
-            If Not (folder2.EndsWith("VBRhapsody\")) Then
-                folder2 = folder2 & "VBRhapsody\"
+            If Not (installFolder.EndsWith("VBRhapsody\")) Then
+                installFolder = installFolder & "VBRhapsody\"
             End If
-            TextBox1.Text = folder2
+            TextBox1.Text = installFolder
         End If
 
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Label2.Text = ProgramName
-        TextBox1.Text = folder2
+        TextBox1.Text = installFolder
         ' The source files are read from the folder the installer runs from. This is empty until
         ' the form loads.
-        folder1 = Application.StartupPath & "\"
+        sourceFolder = Application.StartupPath & "\"
         TextBox2.Text = ""
     End Sub
 
@@ -179,7 +178,7 @@ Public Class Form1
     ''' Names are joined without a separator, so src and dest must already end in "\". An empty
     ''' folder name copies nothing.
     ''' </summary>
-    Private Sub CopyDirectory(ByVal folder, ByVal src, ByVal dest, ByVal flag)
+    Private Sub CopyDirectory(ByVal folder, ByVal src, ByVal dest, ByVal skipIfExists)
         If folder = "" Then
             Exit Sub
         End If
@@ -187,7 +186,7 @@ Public Class Form1
         src = src & folder
         dest = dest & folder
 
-        If flag = True Then
+        If skipIfExists = True Then
             If System.IO.Directory.Exists(dest) = True Then
                 Exit Sub
             End If

@@ -32,7 +32,7 @@ Public Class Form1Tests
 
     ' Where the installer reads its files: its own folder, set when the form loads.
     Private Sub SetSource(ByVal folder As String)
-        GetType(Form1).GetField("folder1", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, folder & "\")
+        GetType(Form1).GetField("sourceFolder", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, folder & "\")
     End Sub
 
     Private Sub Put(ByVal name As String, Optional ByVal text As String = "x")
