@@ -87,35 +87,35 @@ Partial Public Class MDIWindow
     Private Sub PlayNotecluster()
 
         Dim i, beatadjust, beatstep, value As Integer
-        Dim ld, vel, nn, rpt As Integer
-        Dim upd, rd, len, rpl, baseptr, x As Integer
+        Dim ld, notelen, nn, rpt As Integer
+        Dim upd, rd, barpos, rpl, baseptr, x As Integer
         Dim gconvert As Integer
-        Dim trackext, rptd As Boolean
+        Dim absorbed, rptd As Boolean
         Dim quantize As Integer
         Dim notebeat As Integer
         Dim plength As Integer
         Static r As New Random()
         Dim humanised As Integer
 
-        Dim tdata As Integer = Score(PScNo).Stave(pptr)
+        Dim st As Integer = Score(PScNo).Stave(pptr)
         Dim nv As Integer = Score(PScNo).GetInt(pptr + 1)
-        vel = Getnv(nv)
+        notelen = Getnv(nv)
 
         gconvert = Score(PScNo).GetInt(pptr + 2)
         nn = -1
         ' A set high bit means an earlier cluster already absorbed this one and played its length.
         ' Clear the bit and only run CalcPitch so the accidentals kept in qaccshift stay current;
         ' nothing sounds.
-        trackext = ((nv And &H80000000) <> 0)
+        absorbed = ((nv And &H80000000) <> 0)
 
-        If trackext Then
+        If absorbed Then
             Score(PScNo).ClearBits(pptr + 1, &H80000000)
             rpl = 1
             upd = Score(PScNo).GetByte(pptr + 3, 0) And &HF
             Do
                 value = Score(PScNo).GetInt(pptr + 3 + rpl)
                 If (((value >> 18) And 7) < 6) Then
-                    nn = CalcPitch(tdata, value)
+                    nn = CalcPitch(st, value)
                 End If
                 rpl += 1
             Loop Until rpl > upd
@@ -128,26 +128,26 @@ Partial Public Class MDIWindow
 
 
         If saving_midi And (midiformat = 1) Then
-            If tdata <> track Then Exit Sub
+            If st <> track Then Exit Sub
         End If
         ' VB evaluates * before <<, so this is (level * dynamic) << 2: level 2 and dynamic 20 give
         ' 160. Zero means the stave is silent.
-        ld = ((stdata(tdata) >> 26) And 3) * dynamic(tdata) << 2
+        ld = ((stdata(st) >> 26) And 3) * dynamic(st) << 2
         If ld = 0 Then Exit Sub
 
         rd = ((gconvert >> 8) And &HF) + 1
         rpt = (gconvert >> 12) And 3
         rptd = ((gconvert And &H10000) <> 0)
 
-        ' True only when gconvert has &H40000 and both playopt and stdata(tdata) have &H20,
+        ' True only when gconvert has &H40000 and both playopt and stdata(st) have &H20,
         ' because only then does the Or equal &H40020.
-        Dim gcstring As Boolean = (((gconvert And &H40000) Or (playopt And stdata(tdata) And &H20)) = &H40020)
+        Dim slurred As Boolean = (((gconvert And &H40000) Or (playopt And stdata(st) And &H20)) = &H40020)
         Dim gv As Integer
-        Dim linebreak As Boolean = (((gconvert And &H20000) <> 0) Or ((gconvert And &H1F) = 15))
-        Dim tiein As Boolean = Score(PScNo).GetInt(pptr + 3) And &H80000
+        Dim tied As Boolean = (((gconvert And &H20000) <> 0) Or ((gconvert And &H1F) = 15))
+        Dim tiein As Integer = Score(PScNo).GetInt(pptr + 3) And &H80000
         Dim gflags As Integer = (Score(PScNo).GetByte(pptr + 3, 1) And &HF)
-        If pitchbent(tdata) Then BendPitch(tdata, SlotBeat, 0)
-        If (linebreak Or gcstring) Then
+        If pitchbent(st) Then BendPitch(st, SlotBeat, 0)
+        If (tied Or slurred) Then
             rpl = 1
             upd = Score(PScNo).GetByte(pptr + 3, 0) And &HF
             Do
@@ -157,35 +157,34 @@ Partial Public Class MDIWindow
                 End If
                 rpl += 1
             Loop Until rpl > upd
-            notepitch(tdata) = CalcPitch(tdata, nn)
+            notepitch(st) = CalcPitch(st, nn)
             Dim qnn = (nn And &H3F)
             Dim bp As Integer
             bp = Score(PScNo).NextSlot(psptr)
             baseptr = bp + 3
-            Do While (linebreak Or gcstring) And (Not Score(PScNo).EndOfScore(bp))
+            Do While (tied Or slurred) And (Not Score(PScNo).EndOfScore(bp))
                 Do While Not Score(PScNo).EndOfCodes(baseptr)
-                    If (Score(PScNo).SS(baseptr) = "NC") And (Score(PScNo).GetByte(baseptr, 2) = tdata) Then
-                        Dim strname, gconvertx As Integer
-                        strname = Score(PScNo).GetInt(baseptr + 2)
-                        gconvertx = Score(PScNo).GetInt(baseptr + 3)
+                    If (Score(PScNo).SS(baseptr) = "NC") And (Score(PScNo).GetByte(baseptr, 2) = st) Then
+                        Dim gconvertx, tieinx As Integer
+                        gconvertx = Score(PScNo).GetInt(baseptr + 2)
+                        tieinx = Score(PScNo).GetInt(baseptr + 3)
                         upd = Score(PScNo).GetByte(baseptr + 3, 0) And &HF
                         rpl = 1
                         Dim qnnx As Integer = -1
-                        If (linebreak Or gcstring) Then
+                        If (tied Or slurred) Then
                             Do
                                 nn = Score(PScNo).GetInt(baseptr + 3 + rpl)
                                 If (nn >> 18 And 7) < 6 Then
-                                    If linebreak And ((nn And &H3F) = qnn) Then qnnx = qnn
-                                    If gcstring Then qnnx = (nn And &H3F)
+                                    If tied And ((nn And &H3F) = qnn) Then qnnx = qnn
+                                    If slurred Then qnnx = (nn And &H3F)
                                 End If
                                 rpl += 1
                             Loop Until (rpl > upd) Or (qnnx >= 0)
                         End If
-                        ' CInt(True) is -1, so And &H80000 gives &H80000 for True and 0 for False.
                         ' A later cluster joins only when its &H80000 bit matches this cluster's.
-                        If ((qnnx = qnn) Or (gcstring)) And ((gconvertx And &H80000) = (CInt(tiein) And &H80000)) Then
+                        If ((qnnx = qnn) Or (slurred)) And ((tieinx And &H80000) = tiein) Then
                             Dim mx As Integer
-                            If gcstring And (qnnx >= 0) Then
+                            If slurred And (qnnx >= 0) Then
                                 mx = (Score(PScNo).GetByte(baseptr + 3, 0) >> 4) And &HF
                                 Dim glide As Integer = 0
                                 If (mx > 0) Then
@@ -195,32 +194,32 @@ Partial Public Class MDIWindow
                                     ' CalcPitch stores any accidental of the bend target in
                                     ' qaccshift, so restore it to keep the target from changing
                                     ' later notes.
-                                    qaccsave = qaccshift(tdata, snv And 63)
-                                    pitset = CalcPitch(tdata, snv)
-                                    qaccshift(tdata, snv And 63) = qaccsave
+                                    qaccsave = qaccshift(st, snv And 63)
+                                    pitset = CalcPitch(st, snv)
+                                    qaccshift(st, snv And 63) = qaccsave
                                     ' The first bend lands where the length joined so far ends.
                                     ' The target note's bend follows 16 ticks later.
-                                    BendPitch(tdata, SlotBeat + vel, (pitset - notepitch(tdata)) * 4)
+                                    BendPitch(st, SlotBeat + notelen, (pitset - notepitch(st)) * 4)
                                 End If
 
                                 Dim qaccsave2, pitset2 As Integer
-                                qaccsave2 = qaccshift(tdata, nn And 63)
-                                pitset2 = CalcPitch(tdata, nn)
-                                qaccshift(tdata, nn And 63) = qaccsave2
-                                BendPitch(tdata, SlotBeat + vel + glide, (pitset2 - notepitch(tdata)) * 4)
+                                qaccsave2 = qaccshift(st, nn And 63)
+                                pitset2 = CalcPitch(st, nn)
+                                qaccshift(st, nn And 63) = qaccsave2
+                                BendPitch(st, SlotBeat + notelen + glide, (pitset2 - notepitch(st)) * 4)
                             End If
-                            ' vel grows by each absorbed cluster's length, so the first note
+                            ' notelen grows by each absorbed cluster's length, so the first note
                             ' sounds through the whole joined span. SetBits marks the absorbed
                             ' cluster so it is skipped on its own turn.
-                            vel += Getnv(Score(PScNo).GetInt(baseptr + 1))
-                            If (qnnx = qnn) Or (gcstring) Then
+                            notelen += Getnv(Score(PScNo).GetInt(baseptr + 1))
+                            If (qnnx = qnn) Or (slurred) Then
                                 Score(PScNo).SetBits(baseptr + 1, &H80000000)
                             End If
                             ' Keep scanning only while the absorbed cluster carries the
                             ' continuation bits itself.
-                            linebreak = ((strname And &H20000) > 0)
-                            gcstring = (gcstring And linebreak)
-                            If (gcstring = False) Then gcstring = (((strname And &H40000) Or (playopt And stdata(tdata) And &H20)) = &H40020)
+                            tied = ((gconvertx And &H20000) > 0)
+                            slurred = (slurred And tied)
+                            If (slurred = False) Then slurred = (((gconvertx And &H40000) Or (playopt And stdata(st) And &H20)) = &H40020)
                         End If
                     End If
                     baseptr = Score(PScNo).NextCode(baseptr)
@@ -230,7 +229,7 @@ Partial Public Class MDIWindow
             Loop
         End If
         Dim pv As Integer
-        pv = vel
+        pv = notelen
         ' For 1 to 6, the trills entry holds a length percentage in its high byte and a dynamic
         ' percentage in its low byte: 50 halves 96 ticks to 48. Case 7 raises the dynamic by a
         ' quarter, 64 to 80.
@@ -262,21 +261,21 @@ Partial Public Class MDIWindow
                     beatstep = -beatstep
             End Select
         End If
-        len = notebeat - BarBeat
+        barpos = notebeat - BarBeat
         ' A note half a beat in with at least 48 ticks is delayed and shortened by 16. A note on
         ' the beat whose length mod 96 is 48 gains 16, so an even pair of 48s plays as 64 and 32.
         If (playopt And &H100) Then
-            If (((len Mod 96) = 48) And (pv >= 48)) Then
+            If (((barpos Mod 96) = 48) And (pv >= 48)) Then
                 notebeat += 16
                 pv -= 16
             End If
-            If (((len Mod 96) < 2) And ((pv Mod 96) = 48)) Then
+            If (((barpos Mod 96) < 2) And ((pv Mod 96) = 48)) Then
                 pv += 16
             End If
         End If
         gv = ((Score(PScNo).GetByte(pptr + 3, 0) >> 4) And &HF)
         If gv > 0 Then
-            PlayGraceNote(tdata, notebeat, pv, ld, nqual, gv, gflags)
+            PlayGraceNote(st, notebeat, pv, ld, nqual, gv, gflags)
         End If
         upd = Score(PScNo).GetByte(pptr + 3, 0) And &HF
         i = 1
@@ -287,7 +286,7 @@ Partial Public Class MDIWindow
             value = Score(PScNo).GetInt(pptr + 3 + i)
             If (((value >> 18) And 7) < 6) Then
                 rpl = nn
-                nn = CalcPitch(tdata, value)
+                nn = CalcPitch(st, value)
                 ' Only the last main note is trilled. rpl holds the previous pitch, or -1 when
                 ' there was none.
                 If (i = nqual) And (qstring > 7) And (qstring <> 11) Then
@@ -300,7 +299,7 @@ Partial Public Class MDIWindow
                     If quantize Then
                         humanised = r.Next(quantize + 1) \ 10
                     End If
-                    SoundNote(tdata, notebeat + beatadjust + humanised, plength - beatadjust - humanised, nn, ld)
+                    SoundNote(st, notebeat + beatadjust + humanised, plength - beatadjust - humanised, nn, ld)
                 End If
             End If
             ' rd is never 0, so this always runs; with no spread beatstep stays 0.
@@ -327,7 +326,7 @@ Partial Public Class MDIWindow
         End If
     End Function
 
-    Private Sub PlayGraceNote(ByVal st, ByRef notebeat, ByRef plength, ByVal dyn, ByVal nn, ByVal ng, ByVal gnflags)
+    Private Sub PlayGraceNote(ByVal st, ByRef notebeat, ByRef plength, ByVal dyn, ByVal nmain, ByVal ng, ByVal gnflags)
         Dim i, value, delta, Beat, bpos, pitch As Integer
         If (gnflags And &H2) Then
             bpos = ng
@@ -351,8 +350,8 @@ Partial Public Class MDIWindow
         Else
             Beat = notebeat - gbeats
         End If
-        ' Grace notes are stored after the main notes, and nn is the main note count.
-        bpos = pptr + 3 + nn
+        ' Grace notes are stored after the main notes, and nmain is the main note count.
+        bpos = pptr + 3 + nmain
         For i = 1 To ng
             value = Score(PScNo).GetInt(bpos + i)
             pitch = CalcPitch(st, value)
