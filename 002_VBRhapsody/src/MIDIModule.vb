@@ -47,11 +47,11 @@ Module MIDIModule
         Public DeviceHandle As Integer
         Public Info As MIDIINCAPS
 
-        Private Delegate Function Fptr(ByVal a As Integer, _
-                               ByVal b As Integer, _
-                               ByVal c As Integer, _
-                               ByVal d As Integer, _
-                               ByVal e As Integer) As Boolean
+        Private Delegate Function Fptr(ByVal DeviceHandle As Integer, _
+                               ByVal MidiMsg As Integer, _
+                               ByVal Instance As Integer, _
+                               ByVal Param1 As Integer, _
+                               ByVal Param2 As Integer) As Boolean
 
         ''' <summary>
         ''' Held in a field so the delegate stays reachable for as long as this port object does,
@@ -110,12 +110,12 @@ Module MIDIModule
         Public Info As MIDIOUTCAPS
 
         ''' <summary>
-        ''' Callback 0 with flags 0 opens the port with no notifications. The result is the winmm
-        ''' code, where 0 means success.
+        ''' Callback 0 with CALLBACK_NULL opens the port with no notifications. The result is the
+        ''' winmm code, where 0 means success.
         ''' </summary>
         Public Function OpenMidiPort(ByVal DeviceId) As Object
             API.midiOutGetDevCaps(DeviceId, Info, Marshal.SizeOf(Info))
-            Return API.midiOutOpen(DeviceHandle, DeviceId, 0, 0, 0)
+            Return API.midiOutOpen(DeviceHandle, DeviceId, 0, 0, CALLBACK_NULL)
         End Function
 
         ''' <summary>

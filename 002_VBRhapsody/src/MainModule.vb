@@ -343,14 +343,14 @@ Module MainModule
                 Else
                     ' The instrument stays in the list with tonesfile and keymaps unset.
                     ' Keymaps.txt is only read when Tones.txt exists.
-                    Dim str = MsgBox("The tones file for device " & instrument & "does not exist")
+                    MsgBox("The tones file for device " & instrument & "does not exist")
                 End If
             Next
             ' Port settings are matched by instrument name, so this must run after the instrument
             ' list is built.
             LoadMIDISettings()
         Catch ex As IOException
-            Dim str = MsgBox(ex.Message)
+            MsgBox(ex.Message)
         End Try
     End Sub
 
