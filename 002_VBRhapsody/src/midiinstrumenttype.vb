@@ -211,11 +211,11 @@ Public Class MIDIInstrumentType
     ''' </summary>
     Public Function GetVCvalues(ByRef VCD)
 
-        Dim p, d1data, grp, ins As Integer
+        Dim p, sectionend, grp, ins As Integer
         Dim styleofs As Integer
         Dim style As Integer = 1
         Dim stylelist As String
-        Dim stylechar As String
+        Dim entryname As String
 
         ' Stores 0, which SetVCValues reads back as "<No change>" because the program change byte
         ' is 0.
@@ -230,15 +230,15 @@ Public Class MIDIInstrumentType
             MsgBox("Section not found")
             Return False
         End If
-        d1data = InStr(p + 1, tonesfile, "SECTION")
-        If d1data = 0 Then d1data = Len(tonesfile)
+        sectionend = InStr(p + 1, tonesfile, "SECTION")
+        If sectionend = 0 Then sectionend = Len(tonesfile)
         VCD.stdata2 = 0
         grp = InStr(p, tonesfile, "MSB")
-        If (grp > 0 And grp < d1data) Then _
+        If (grp > 0 And grp < sectionend) Then _
             VCD.stdata2 = VCD.stdata2 And Not &HFF0000 Or (Val(Mid(tonesfile, grp + 4)) + 1) << 16
 
         grp = InStr(p, tonesfile, "LSB")
-        If (grp > 0 And grp < d1data) Then _
+        If (grp > 0 And grp < sectionend) Then _
             VCD.stdata2 = VCD.stdata2 And Not &HFF00 Or (Val(Mid(tonesfile, grp + 4)) + 1) << 8
 
         If VCD.WithGroups Then
@@ -254,11 +254,11 @@ Public Class MIDIInstrumentType
             Do : grp += 1 : Loop Until Mid(tonesfile, grp, 1) = vbCr
         End If
 
-        If (grp > 0 And grp < d1data) Then
+        If (grp > 0 And grp < sectionend) Then
             'grab the instrument
             ins = InStr(grp, tonesfile, VCD.instrumentname)
-            ' A match past d1data belongs to a later section.
-            If ins = 0 Or ins > d1data Or VCD.instrumentname = "" Then
+            ' A match past sectionend belongs to a later section.
+            If ins = 0 Or ins > sectionend Or VCD.instrumentname = "" Then
                 MsgBox("Make sure you have entered a valid instrument")
                 Return False
             End If
@@ -285,8 +285,8 @@ Public Class MIDIInstrumentType
                     Do While Len(stylelist) > 1
                         styleofs = Val(stylelist)
                         stylelist = stylelist.Substring(stylelist.IndexOf(",") + 1)
-                        stylechar = stylelist.Substring(0, stylelist.IndexOf(";"))
-                        If stylechar = VCD.stylename Then
+                        entryname = stylelist.Substring(0, stylelist.IndexOf(";"))
+                        If entryname = VCD.stylename Then
                             stylelist = ""
                             style = styleofs
                         Else
@@ -327,7 +327,7 @@ Public Class MIDIInstrumentType
     ''' byte match stavedata2, then fills VC with its names.
     ''' </summary>
     Public Sub SetVCValues(ByVal stavedata2, ByRef VC)
-        Dim section, group, smsb, slsb, a, b, grpend As Integer
+        Dim section, ofs, smsb, slsb, sectionend, grpstart, grpend As Integer
         VC.sectionname = ""
         VC.groupname = ""
         VC.instrumentname = ""
@@ -359,72 +359,72 @@ Public Class MIDIInstrumentType
         Do
             section = InStr(section + 1, tonesfile, "SECTION ")
             If section = 0 Then Exit Do
-            group = InStr(section, tonesfile, vbCr)
-            VC.sectionname = Mid(tonesfile, section + 8, group - section - 8)
+            ofs = InStr(section, tonesfile, vbCr)
+            VC.sectionname = Mid(tonesfile, section + 8, ofs - section - 8)
 
-            a = InStr(section + 1, tonesfile, "SECTION")
-            If a = 0 Then a = Len(tonesfile)
+            sectionend = InStr(section + 1, tonesfile, "SECTION")
+            If sectionend = 0 Then sectionend = Len(tonesfile)
 
-            group = InStr(section, tonesfile, "WITHGROUPS")
+            ofs = InStr(section, tonesfile, "WITHGROUPS")
             VC.WithGroups = False
-            If group > section And group < a Then
-                VC.WithGroups = Mid(tonesfile, group + 11, 4) = "TRUE"
+            If ofs > section And ofs < sectionend Then
+                VC.WithGroups = Mid(tonesfile, ofs + 11, 4) = "TRUE"
             End If
-            group = InStr(section, tonesfile, "WITHSTYLES")
+            ofs = InStr(section, tonesfile, "WITHSTYLES")
             VC.WithStyles = False
-            If group > section And group < a Then
-                VC.WithStyles = Mid(tonesfile, group + 11, 4) = "TRUE"
+            If ofs > section And ofs < sectionend Then
+                VC.WithStyles = Mid(tonesfile, ofs + 11, 4) = "TRUE"
             End If
-            group = InStr(section, tonesfile, "WITHKEYMAP")
+            ofs = InStr(section, tonesfile, "WITHKEYMAP")
             VC.WithKeymap = False
-            If group > section And group < a Then
-                VC.WithKeymap = Mid(tonesfile, group + 11, 4) = "TRUE"
+            If ofs > section And ofs < sectionend Then
+                VC.WithKeymap = Mid(tonesfile, ofs + 11, 4) = "TRUE"
             End If
 
-            group = InStr(section, tonesfile, "MSB")
+            ofs = InStr(section, tonesfile, "MSB")
             smsb = 1
-            If group > section And group < a Then
-                smsb = Val(Mid(tonesfile, group + 4)) + 1
+            If ofs > section And ofs < sectionend Then
+                smsb = Val(Mid(tonesfile, ofs + 4)) + 1
             End If
 
-            group = InStr(section, tonesfile, "LSB")
+            ofs = InStr(section, tonesfile, "LSB")
             slsb = 1
-            If group > section And group < a Then
-                slsb = Val(Mid(tonesfile, group + 4)) + 1
+            If ofs > section And ofs < sectionend Then
+                slsb = Val(Mid(tonesfile, ofs + 4)) + 1
             End If
 
-            b = section
+            grpstart = section
             VC.groupname = "<None>"
 
             'this part of the routine gets the instrument
 
             If VC.WithGroups Then
                 Do
-                    b = InStr(b + 1, tonesfile, "GROUP ")
-                    If b > 0 Then
-                        group = InStr(b, tonesfile, Chr(13))
-                        VC.groupname = Mid(tonesfile, b + 6, group - b - 6)
+                    grpstart = InStr(grpstart + 1, tonesfile, "GROUP ")
+                    If grpstart > 0 Then
+                        ofs = InStr(grpstart, tonesfile, Chr(13))
+                        VC.groupname = Mid(tonesfile, grpstart + 6, ofs - grpstart - 6)
                         ' A group's instruments end at the next GROUP line or at the section end,
                         ' whichever comes first.
-                        grpend = InStr(b + 1, tonesfile, "GROUP ")
+                        grpend = InStr(grpstart + 1, tonesfile, "GROUP ")
                         If grpend = 0 Then grpend = Len(tonesfile)
-                        If grpend > a Then grpend = a
+                        If grpend > sectionend Then grpend = sectionend
                         ' Str puts a leading space before a positive number and Mid(..., 2) drops
                         ' it, giving for example "#12".
-                        group = InStr(b, tonesfile, "#" & Mid(Str(VC.stdata2 And 255), 2))
-                        If group > b And group < grpend Then
+                        ofs = InStr(grpstart, tonesfile, "#" & Mid(Str(VC.stdata2 And 255), 2))
+                        If ofs > grpstart And ofs < grpend Then
                             If smsb = ((VC.stdata2 >> 16) And &HFF) AndAlso _
-                                FindLSB(Mid(tonesfile, group, InStr(group, tonesfile, Chr(13)) - group), VC) Then Exit Sub
+                                FindLSB(Mid(tonesfile, ofs, InStr(ofs, tonesfile, Chr(13)) - ofs), VC) Then Exit Sub
 
                         End If
                     End If
-                Loop Until b = 0
+                Loop Until grpstart = 0
 
             Else
-                group = InStr(section + 1, tonesfile, "#" & Mid(Str(VC.stdata2 And 255), 2))
-                If group > section And group < a Then
+                ofs = InStr(section + 1, tonesfile, "#" & Mid(Str(VC.stdata2 And 255), 2))
+                If ofs > section And ofs < sectionend Then
                     If smsb = ((VC.stdata2 >> 16) And &HFF) AndAlso _
-                        FindLSB(Mid(tonesfile, group, InStr(group, tonesfile, Chr(13)) - group), VC) Then Exit Sub
+                        FindLSB(Mid(tonesfile, ofs, InStr(ofs, tonesfile, Chr(13)) - ofs), VC) Then Exit Sub
 
                 End If
             End If
