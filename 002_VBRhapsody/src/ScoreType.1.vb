@@ -3,7 +3,7 @@ Partial Public Class ScoreType
     '****************************************************************************************
     '                               Notes and rests
 
-    Private Function Insert_cluster(ByVal action, ByVal slptr, ByVal st, ByVal cluster, ByVal f)
+    Private Function Insert_cluster(ByVal action, ByVal slptr, ByVal st, ByVal cluster, ByVal addonly)
         Dim i, j, m, n, g, p, q, w As Integer
 
         n = cluster(2) And 15 : g = (cluster(2) >> 4) And 15
@@ -23,7 +23,7 @@ Partial Public Class ScoreType
                 Loop
                 If EndOfCodes(p) Then
                     ' f: only add to a cluster already there
-                    If f Or Not ScanSlotForSpaceToAddNote(slptr, st, 2, 0) Then Beep() : cluster(0) = 0 : Return 0
+                    If addonly Or Not ScanSlotForSpaceToAddNote(slptr, st, 2, 0) Then Beep() : cluster(0) = 0 : Return 0
                     p = 0
                 End If
             Case "Before", "After"

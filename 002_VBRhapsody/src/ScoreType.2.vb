@@ -8,29 +8,29 @@ Imports System.Drawing.Printing
 Partial Public Class ScoreType
 
     Private Sub SetAccidentalOffsets(ByVal ptr) ' From Rhapsody code - Accid_Offset
-        Dim c, p, j, st, m, q, v, inc, skip, q1 As Integer
+        Dim c, p, j, lastnote, m, q, v, firstnote, stepdir, q1 As Integer
 
         ' VB's True is -1, so negating the comparison gives v = 1 when bit &H10000 is set and 0
         ' otherwise.
         v = -((SCD(ptr + 2) And &H10000) <> 0)
-        inc = 1
-        st = SCD(ptr + 3) And &HF
-        If st = 0 Then Return
+        firstnote = 1
+        lastnote = SCD(ptr + 3) And &HF
+        If lastnote = 0 Then Return
 
         Dim tb, ul, cl As Integer
         ul = 0
         tb = 0
         q1 = ((SCD(ptr + 3) >> 22) And &HF) << 2
 
-        ' When v is set the notes are walked from index st down to 1, so "adjacent" below means
-        ' adjacent in that reversed order.
-        If v Then Swap(inc, st)
-        If st < inc Then skip = -1 Else skip = 1
+        ' When v is set the notes are walked from index lastnote down to 1, so "adjacent" below
+        ' means adjacent in that reversed order.
+        If v Then Swap(firstnote, lastnote)
+        If lastnote < firstnote Then stepdir = -1 Else stepdir = 1
         q = 99
         cl = 99
         ClearBits(ptr + 3, &H200000)
 
-        For p = inc To st Step skip
+        For p = firstnote To lastnote Step stepdir
             c = SCD(ptr + 3 + p)
             j = c And &H3F
             m = (c >> 8) And &H7
@@ -61,7 +61,7 @@ Partial Public Class ScoreType
             ' A note one step from the previous note in walk order is marked with bit 128.
             ' Resetting q to 99 means only every other note of a run of steps is marked, and type
             ' 6 never marks or starts a run.
-            If (j = q + skip) And ((c >> 18) And 7) <> 6 Then
+            If (j = q + stepdir) And ((c >> 18) And 7) <> 6 Then
                 c = c Or 128
                 q = 99
                 SetBits(ptr + 3, &H200000)
@@ -95,7 +95,7 @@ Partial Public Class ScoreType
         ' This second pass runs only in the reversed walk when at least one note was marked. It
         ' pushes every offset 6 further, still capped at 15.
         If ((SCD(ptr + 2) And &H10000) > 0) And ((SCD(ptr + 3) And &H200000) > 0) Then
-            For p = inc To st Step skip
+            For p = firstnote To lastnote Step stepdir
                 c = SCD(ptr + 3 + p)
                 tb = ((c >> 12) And &HF) + 6
                 If tb > 15 Then tb = 15
@@ -154,9 +154,9 @@ Partial Public Class ScoreType
     ''' </summary>
     Private Sub CalculateSlotWidth(ByVal slptr, ByVal selection, ByVal k, ByRef f, ByRef w) ' From Rhapsody code - FindSlotwidth
         Dim slcode As String, selected As Boolean
-        Dim st, endwidth, l, p, i, eslot, minwidth, m As Integer
-        Dim maxwidth, tw, inv As Integer
-        Dim Temp As Integer
+        Dim st, endwidth, l, p, gcseen, eslot, minwidth, m As Integer
+        Dim maxwidth, tw, ncseen As Integer
+        Dim scoreoptions As Integer
         Dim ptr As Integer
         Dim TextString As String
 
@@ -164,14 +164,14 @@ Partial Public Class ScoreType
         If SSSS(slptr) <> "**SL" Then Exit Sub
         If SCD(slptr + 1) = 3 Then Exit Sub
 
-        Temp = SCD(11)
+        scoreoptions = SCD(11)
 
         f = 0 ' short space field
         maxwidth = 0
         eslot = 999
         ptr = slptr + 3
-        inv = 0
-        i = 0
+        ncseen = 0
+        gcseen = 0
 
         slcode = SS(ptr)
 
@@ -181,11 +181,9 @@ Partial Public Class ScoreType
             Select Case slcode
                 Case "TS", "CL", "KS", "GD", "OB", "TP", "VO", "EX", "EM"
                     SetBits(slptr + 1, &H20000000)
-                    GoTo 500
                 Case "HP", "PM", "OC", "PD", "TX", "VC"
                     SetBits(slptr + 1, &H40000000)
             End Select
-500:
             st = Stave(ptr)
 
             If selection And (1 << st) Then
@@ -197,7 +195,7 @@ Partial Public Class ScoreType
                     Case "NC"
                         endwidth = 0
                         minwidth = 999
-                        inv = -1
+                        ncseen = -1
                         CalculateFrontBackWidths(ptr, f, endwidth, minwidth)
                         If k And 1 Then
                             l = NextSlotwidth(slptr, st, "")
@@ -222,7 +220,7 @@ Partial Public Class ScoreType
                     Case "RS"
 
                         If (SCD(ptr + 2) And 128) = 0 Then
-                            Select Case SCD(ptr + 1) And 7 And 7
+                            Select Case SCD(ptr + 1) And 7
                                 Case 3 : eslot = Least(eslot, 40)
                                 Case 4 : eslot = Least(eslot, 48)
                                 Case 5 : eslot = Least(eslot, 64)
@@ -276,7 +274,7 @@ Partial Public Class ScoreType
                         f = Most(f, 16)
                         maxwidth = Most(maxwidth, 32)
                     Case "GC"
-                        i = -1
+                        gcseen = -1
                 End Select
             End If
 
@@ -328,7 +326,7 @@ Partial Public Class ScoreType
 
                 Case "TS"
                     selected = True
-                    If (temp And 1024) Or IsBarline(slptr) Then
+                    If (scoreoptions And 1024) Or IsBarline(slptr) Then
                         maxwidth = Most(maxwidth, 8) ' barline
                     ElseIf GetByte(ptr + 1, 0) > 9 Or
                         GetByte(ptr + 1, 1) > 9 Then
@@ -348,7 +346,7 @@ Partial Public Class ScoreType
         End While
 
         ' The 128 back space applies only when a GC was seen and no NC was measured.
-        If (inv = 0) And i Then maxwidth = Most(maxwidth, 128) ' expand space after slot
+        If (ncseen = 0) And gcseen Then maxwidth = Most(maxwidth, 128) ' expand space after slot
 
         If IsBarline(slptr) Then
             f = Most(f, 8)

@@ -156,7 +156,6 @@ Partial Public Class ScoreType
 
     Private XMLReader As XmlTextReader 'An XML reader used whenever scores are imported from MusicXML files
 
-    Private sta
     Public Event UpdateThisScore(ByVal scoreno As Integer)
     'This event can be raised in subprocedures to update the score currently being operated upon
 
@@ -288,23 +287,23 @@ Partial Public Class ScoreType
         InitializeScore()
     End Sub
     Public Sub LoadScore(ByVal filename)
-        Dim m As New FileStream(filename, FileMode.Open, FileAccess.Read)
-        Dim n As BinaryReader = New BinaryReader(m)
+        Dim fs As New FileStream(filename, FileMode.Open, FileAccess.Read)
+        Dim reader As BinaryReader = New BinaryReader(fs)
         ' Only whole 32-bit words are read. A file length not divisible by four loses its last 1
         ' to 3 bytes.
-        Dim i As Integer = m.Length >> 2
-        ReDim SCD(i - 1)
-        For j = 0 To i - 1
-            SCD(j) = n.ReadInt32
+        Dim nwords As Integer = fs.Length >> 2
+        ReDim SCD(nwords - 1)
+        For j = 0 To nwords - 1
+            SCD(j) = reader.ReadInt32
         Next
-        n.Close()
-        m.Close()
+        reader.Close()
+        fs.Close()
         SavedFilename = filename
         InitializeScore()
         UND.Reset(cptr)
     End Sub
     Public Sub InitializeScore()
-        Dim slotlen, currentstave, slptr As Integer
+        Dim slotlen, numberStaves, slptr As Integer
         Dim fnd As Boolean = False
         ' The first two words must carry the Rhapsody signature. Anything else is rejected before
         ' any other field is read.
@@ -319,7 +318,7 @@ Partial Public Class ScoreType
         sbptr = 0
         ebptr = 0
         SCD(12) = SCD.Length 'Fix the end of store pointer in case prior versions were incorrect.
-        currentstave = SCD(7) 'Get the total stave number in the score
+        numberStaves = SCD(7) 'Get the total stave number in the score
         RecalculateScoreWidth() 'Expand the screen to full width for the score
         ResetUndoBuffer()
         Modified = False
@@ -372,16 +371,16 @@ Partial Public Class ScoreType
                 Case "**SL"
                     slotlen += Slotwidth(slptr)
                 Case "**SY"
-                    Dim x2 As Integer = ScanSlotForCode(slptr, -1, "SD")
-                    If x2 > 0 Then SCD(x2 + 4) = Math.Abs(SCD(x2 + 4))
+                    Dim sdptr As Integer = ScanSlotForCode(slptr, -1, "SD")
+                    If sdptr > 0 Then SCD(sdptr + 4) = Math.Abs(SCD(sdptr + 4))
                     If (SCD(slptr + 1) >> 16 And &HFF) = 0 Then
                         SCD(slptr + 2) = 16
-                        If x2 > 0 Then SCD(x2 + 3) = 400
-                        If x2 > 0 Then SCD(x2 + 4) = 160
-                    ElseIf x2 > 0 Then
+                        If sdptr > 0 Then SCD(sdptr + 3) = 400
+                        If sdptr > 0 Then SCD(sdptr + 4) = 160
+                    ElseIf sdptr > 0 Then
                         ' An SD code whose top byte equals 7 plus the stave count leads to all
                         ' formatting being removed below.
-                        If SCD(x2) >> 24 = 7 + currentstave Then fnd = True
+                        If SCD(sdptr) >> 24 = 7 + numberStaves Then fnd = True
                     End If
             End Select
             slptr = NextBlock(slptr)
@@ -430,7 +429,7 @@ Partial Public Class ScoreType
         MDIWindow.ProgressBar1.Hide()
     End Sub
     Private Sub TidySlot(ByVal slptr, ByVal selection, ByVal k)
-        Dim st, slw, oldwidth, lowbit As Integer
+        Dim st, frontwidth, oldwidth, newwidth As Integer
         If SSSS(slptr) <> "**SL" Then Exit Sub
         If SS(slptr + 3) = "**" And SCD(slptr + 1) > 0 Then Exit Sub  'anal slots
         ' When the value-2 bit of k is set, note tidying is skipped and only the slot width is
@@ -443,51 +442,51 @@ Partial Public Class ScoreType
                 TidyRests(slptr, st)
             Next
         End If
-        CalculateSlotWidth(slptr, selection, k, slw, lowbit)
+        CalculateSlotWidth(slptr, selection, k, frontwidth, newwidth)
         ' The old width is read before the header word is rewritten. The difference keeps the
         ' score width in word 13 in step, e.g. a slot going from 40 to 36 takes 4 off the total.
         oldwidth = Slotwidth(slptr)
-        ' The top 16 bits of the header word are kept. slw goes into byte 1 and lowbit into byte
-        ' 0, the byte that RecalculateScoreWidth adds up.
-        PutInteger(slptr + 2, (SCD(slptr + 2) And &HFFFF0000) Or (slw << 8) Or lowbit)
-        Increment(13, lowbit - oldwidth)
+        ' The top 16 bits of the header word are kept. frontwidth goes into byte 1 and newwidth
+        ' into byte 0, the byte that RecalculateScoreWidth adds up.
+        PutInteger(slptr + 2, (SCD(slptr + 2) And &HFFFF0000) Or (frontwidth << 8) Or newwidth)
+        Increment(13, newwidth - oldwidth)
     End Sub
     Private Sub TidyNotes(ByVal slptr, ByVal st, ByVal altkey)
-        Dim a1, a2, tdat, cdat, px1 As Integer
-        cdat = SCD(11)
+        Dim value1, value2, shift1, scoreoptions, shift2 As Integer
+        scoreoptions = SCD(11)
         SND = GetFullNoteData(slptr, st, 0, altkey, 0)
         ' The old shift fields are cleared first because SetBits only adds bits.
         If SND.p1 <> 0 Then ClearBits(SND.p1 + 2, &HE00000)
         If SND.p2 <> 0 Then ClearBits(SND.p2 + 2, &HE00000)
         If SND.p1 <> 0 Then ClearBits(SND.p1 + 3, &H3C00000)
         If SND.p2 <> 0 Then ClearBits(SND.p2 + 3, &H3C00000)
-        tdat = 0
-        px1 = 0
-        ' When there are notes on both p1 and p2, tdat is the shift for p1 and px1 the shift for
-        ' p2. Both go into the four-bit field at bit 22.
+        shift1 = 0
+        shift2 = 0
+        ' When there are notes on both p1 and p2, shift1 is the shift for p1 and shift2 the shift
+        ' for p2. Both go into the four-bit field at bit 22.
         If SND.p1 > 0 And SND.p2 > 0 Then
             If SND.bpos = SND.tpos + 1 Then
-                px1 = 6
+                shift2 = 6
             End If
-            ' Later tests override earlier ones: equal accidental nibbles give 0, and a 6 on both
+            ' Later tests override earlier ones: equal note-value nibbles give 0, and a 6 on both
             ' gives 3.
             If SND.tpos = SND.bpos Then
-                a1 = SCD(SND.p1 + 1) And &HF
-                a2 = SCD(SND.p2 + 1) And &HF
+                value1 = SCD(SND.p1 + 1) And &HF
+                value2 = SCD(SND.p2 + 1) And &HF
                 ' Option bits in word 11 choose the layout: &H10 here, &H20 below.
-                If (cdat And &H10) = 0 Then px1 = 6
-                If a1 = a2 Then px1 = 0
-                If a1 = 6 And a2 = 6 Then px1 = 3
+                If (scoreoptions And &H10) = 0 Then shift2 = 6
+                If value1 = value2 Then shift2 = 0
+                If value1 = 6 And value2 = 6 Then shift2 = 3
             End If
             If SND.tpos > SND.bpos Then
-                If (cdat And &H20) Then
-                    tdat = 4
+                If (scoreoptions And &H20) Then
+                    shift1 = 4
                 Else
-                    px1 = 8
+                    shift2 = 8
                 End If
             End If
-            SetBits(SND.p1 + 3, tdat << 22)
-            SetBits(SND.p2 + 3, px1 << 22)
+            SetBits(SND.p1 + 3, shift1 << 22)
+            SetBits(SND.p2 + 3, shift2 << 22)
             ReverseTies(SND.p1)
             ReverseTies(SND.p2)
         Else
@@ -525,14 +524,14 @@ Partial Public Class ScoreType
             SetBits(ptr + noteptr, &H40)
         Next
     End Sub
-    Private Sub ReverseUDTies(ByVal ptr, ByVal f)
+    Private Sub ReverseUDTies(ByVal ptr, ByVal first)
         Dim noteptr As Integer
         If ptr = 0 Then Exit Sub
         ResetTies(ptr)
         Dim n As Integer = SCD(ptr + 3) And &HF
         ' A single note keeps its cleared tie.
         If n < 2 Then Exit Sub
-        If f Then
+        If first Then
             noteptr = 4
         Else
             noteptr = 3 + n
