@@ -8,22 +8,22 @@ Partial Public Class ScoreType
     ''' with no previous key gives 16 * (1 + 3) = 64.
     ''' </summary>
     Private Function KeySigWidth(ByVal k)
-        Dim maxAlts As Integer
+        Dim prevkey As Integer
         Dim n As Integer
-        maxAlts = (k >> 8 And 255)
+        prevkey = (k >> 8 And 255)
         k = k And 255
         n = 1
         ' A previous byte of 0 or 255 means there is no earlier key, so it is treated as the same
         ' key.
-        If maxAlts = 0 Or maxAlts = 255 Then maxAlts = k
+        If prevkey = 0 Or prevkey = 255 Then prevkey = k
         ' A change that crosses 8 (e.g. previous 10, new 6) counts the old symbols being
         ' cancelled: n = 1 + 2 + 2 = 5, width 80.
-        If maxAlts > 8 And k < 8 Or k > 8 And maxAlts < 8 Then
-            n = n + System.Math.Abs(maxAlts - 8)
-        ElseIf maxAlts > k And k >= 8 Then
-            k = maxAlts
-        ElseIf maxAlts < k And k <= 8 Then
-            k = maxAlts
+        If prevkey > 8 And k < 8 Or k > 8 And prevkey < 8 Then
+            n = n + System.Math.Abs(prevkey - 8)
+        ElseIf prevkey > k And k >= 8 Then
+            k = prevkey
+        ElseIf prevkey < k And k <= 8 Then
+            k = prevkey
         End If
         n = n + System.Math.Abs(k - 8)
         KeySigWidth = 16 * n
@@ -79,40 +79,40 @@ Partial Public Class ScoreType
     ''' The number of heads is at most 15, and heads are read from SCD(ptr + 4) onward.
     ''' </summary>
     Private Sub CalculateFrontBackWidths(ByVal ptr, ByRef f, ByRef g, ByRef h)
-        Dim shiftN As Integer               ' microbeat shift of note
-        Dim slot2 As Integer                ' head code, stem flag, highset
-        Dim slot3 As Integer                ' first note code
+        Dim noteValue As Integer            ' note value: type and dots
+        Dim codeWord2 As Integer            ' head code, stem flag, highset
+        Dim codeWord3 As Integer            ' first note code
         Dim rs As Integer                   ' shift of rightmost head
         Dim headCode As Integer                    ' head code
         Dim nOfHeads As Integer             ' number of noteheads
         Dim headShift As Integer            ' head shift
-        Dim slotNo As Integer
+        Dim headNo As Integer
         Dim stemFlag As Integer
         Dim backWidth As Integer
 
         'This subroutine returns the width to beform notehead or after the notehead before the accidental of a notehead as a width larger than or equal to any potentially colliding barline, accidental, or head shift.
 
-        shiftN = SCD(ptr + 1)
-        slot2 = SCD(ptr + 2)
-        slot3 = SCD(ptr + 3)
+        noteValue = SCD(ptr + 1)
+        codeWord2 = SCD(ptr + 2)
+        codeWord3 = SCD(ptr + 3)
         ' The 4-bit field at bit 22 is scaled by 4, e.g. a field value of 3 gives a shift of 12.
-        headShift = (slot3 >> 22 And 15) << 2
-        nOfHeads = slot3 And 15
-        headCode = (slot3 >> 4) And 15
-        stemFlag = slot3 And 512 'stem flag true if stem on right
+        headShift = (codeWord3 >> 22 And 15) << 2
+        nOfHeads = codeWord3 And 15
+        headCode = (codeWord3 >> 4) And 15
+        stemFlag = codeWord3 And 512 'stem flag true if stem on right
         backWidth = 0
-        For slotNo = 1 To nOfHeads
-            rs = (SCD(ptr + 3 + slotNo) >> 12) And 15       'the head shift of each note in sequence
+        For headNo = 1 To nOfHeads
+            rs = (SCD(ptr + 3 + headNo) >> 12) And 15       'the head shift of each note in sequence
             ' backWidth starts at 0, so a head to the left of the shift never makes it negative.
             backWidth = Most(backWidth, 4 * rs - headShift - 8)
-        Next slotNo
+        Next headNo
         If stemFlag <> 0 Then
             backWidth = backWidth + 16 * headCode
         Else
             backWidth = backWidth + 16 * System.Math.Sign(headCode)
         End If
-        If (slot2 And &HF00) <> 0 Then backWidth = backWidth + 16
-        Select Case shiftN And 7
+        If (codeWord2 And &HF00) <> 0 Then backWidth = backWidth + 16
+        Select Case noteValue And 7
             Case 3
                 h = Least(h, 40 + headShift)
             Case 4
@@ -126,8 +126,8 @@ Partial Public Class ScoreType
             Case Else
                 h = Least(h, 32 + headShift)
         End Select
-        If ((slot2 And &H10000) = 0) And ((slot3 And &H200000) <> 0) Then
-            Select Case (shiftN >> 3) And 3
+        If ((codeWord2 And &H10000) = 0) And ((codeWord3 And &H200000) <> 0) Then
+            Select Case (noteValue >> 3) And 3
                 Case 0
                     g = Most(g, 56 + headShift)
                 Case 1
@@ -138,7 +138,7 @@ Partial Public Class ScoreType
                     g = Most(g, 80 + headShift)
             End Select
         Else
-            Select Case (shiftN >> 3) And 3
+            Select Case (noteValue >> 3) And 3
                 Case 0
                     g = Most(g, 32 + headShift)
                 Case 1
@@ -194,28 +194,28 @@ Partial Public Class ScoreType
         Dim ptr As Integer
         Dim staveNo As Integer
         Dim numberStaves As Integer
-        Dim systemNo As Integer
-        Dim systemptr As Integer
+        Dim stBlockNo As Integer
+        Dim sdptr As Integer
         Dim deltaTimes(64) As Integer
 
         ptr = 4                                         'Initial ptr to score type slot
         numberStaves = SCD(7)                           'get number of staves from score type slot
-        systemNo = 0
+        stBlockNo = 0
         ReportText = ""
 
         Do ' store off initial values of delta times in system
             ptr = NextBlock(ptr)
             If SSSS(ptr) = "**ST" Then
-                systemNo = systemNo + 1 'increase system count
-                deltaTimes(systemNo) = SCD(ptr + 5)
+                stBlockNo = stBlockNo + 1 'increase stave block count
+                deltaTimes(stBlockNo) = SCD(ptr + 5)
             End If
             'Exit loop when reach first score block at top of score
         Loop While Not (IsSystemBlock(ptr) And (GetByte(ptr + 1, 2) = 0))
 
-        systemptr = ScanSlotForCode(ptr, -1, "SD")
+        sdptr = ScanSlotForCode(ptr, -1, "SD")
 
         For staveNo = 1 To numberStaves
-            PutInteger(systemptr + 6 + staveNo, deltaTimes(staveNo))
+            PutInteger(sdptr + 6 + staveNo, deltaTimes(staveNo))
         Next
 
         ptr = 4
@@ -412,29 +412,29 @@ Partial Public Class ScoreType
     Private Sub ChangeString(ByVal slptr, ByVal cdptr, ByVal ptr, ByVal text)
         'This procedure alters the length of the string, adjusting the length of the slot which contains it, and optionally the slot of the next higher code 
         'The lptr field points to the start of the slot containing the null terminated string The slptr field points to the slot indicated by the string The cdptr field points to the next code in the first slot containing the address The cdptr will frequently be zero
-        'The original slot containing string at the address ptr  has length length1. 
-        'The new slot containing string at the address ptr has length length2. 
-        'The final length of the slot at slptr when the name is required to be resized has length finallength. These quantitites are all increased by 8 bytes for the null terminated string's slot length, pointer code and also length. For clarity they are divded by 4. Each quantity is therefore a number of integers. The number of integers increased in length is the quantity finallength minus the quantity length1. It is about 0 or 1 for pointers.
+        'The original slot containing string at the address ptr  has length oldLength. 
+        'The new slot containing string at the address ptr has length newLength. 
+        'The slot at slptr changes in length by lengthChange when the name is required to be resized. These quantitites are all increased by 8 bytes for the null terminated string's slot length, pointer code and also length. For clarity they are divded by 4. Each quantity is therefore a number of integers. The number of integers increased in length is the quantity newLength minus the quantity oldLength. It is about 0 or 1 for pointers.
 
-        Dim length1 As Integer
-        Dim length2 As Integer
-        Dim finalLength As Integer
+        Dim oldLength As Integer
+        Dim newLength As Integer
+        Dim lengthChange As Integer
 
-        length1 = SCD(ptr)
+        oldLength = SCD(ptr)
         ' "Times New Roman" (15 characters) gives 23 \ 4 = 5 integers and "<Unknown>" gives 17 \ 4
         ' = 4.
-        length2 = (Len(text) + 8) \ 4
-        ' This is the change in size, not a final size: negative when the new name is shorter, and
-        ' the same amount is added to the enclosing block and code lengths below.
-        finalLength = length2 - length1
+        newLength = (Len(text) + 8) \ 4
+        ' Negative when the new name is shorter. The same amount is added to the enclosing block
+        ' and code lengths below.
+        lengthChange = newLength - oldLength
         ' Following data is moved before the new string is written, so a longer name does not
         ' overwrite the next slot.
-        MoveData(ptr, finalLength)
-        SCD(ptr) = length2
+        MoveData(ptr, lengthChange)
+        SCD(ptr) = newLength
         PutString(ptr + 1, text)
-        SCD(slptr + 1) = SCD(slptr + 1) + finalLength
+        SCD(slptr + 1) = SCD(slptr + 1) + lengthChange
         If cdptr > 0 Then
-            PutByte(cdptr, 3, GetByte(cdptr, 3) + finalLength)
+            PutByte(cdptr, 3, GetByte(cdptr, 3) + lengthChange)
         End If
 
     End Sub

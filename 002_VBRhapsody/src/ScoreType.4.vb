@@ -10,7 +10,7 @@ Partial Public Class ScoreType
         Dim thistime, nsstime() As Integer
         Dim note, thisnote As Integer
         Dim i, j, k, n As Integer
-        Dim count1, count2 As Integer
+        Dim evptr, eventcount As Integer
         Dim lasttime As Integer
         Dim output As String
 
@@ -23,13 +23,13 @@ Partial Public Class ScoreType
         n = 0
         output = ""
         lasttime = 0
-        count2 = 0
+        eventcount = 0
         MDIWindow.ProgressBar1.Show()
         MDIWindow.ProgressBar1.Value = 0
 
         ' Index 0 is unused, and staves are numbered from 1.
         ReDim nsstime(NewStaves(0).stdata1)
-        Dim nochannel(NewStaves(0).stdata1) As Integer
+        Dim pendingprogram(NewStaves(0).stdata1) As Integer
         n = 0
         aptr(0) = NextSlot(4)
         ' Until a time signature event arrives, one bar is a 4/4 bar of 384.
@@ -38,10 +38,10 @@ Partial Public Class ScoreType
 
         ' Events are chained in time order through ptr, and a negative ptr ends the list. With
         ' firstbarsonly set, the loop stops after 201 events.
-        Do Until (MeventData(n).ptr < 0 Or (firstbarsonly = True And count2 > 200))
+        Do Until (MeventData(n).ptr < 0 Or (firstbarsonly = True And eventcount > 200))
 
-            MDIWindow.ProgressBar1.Value = CInt((100 * count2) / nevents)
-            count2 = count2 + 1
+            MDIWindow.ProgressBar1.Value = CInt((100 * eventcount) / nevents)
+            eventcount = eventcount + 1
 
             Application.DoEvents()
 
@@ -93,17 +93,17 @@ Partial Public Class ScoreType
             aptr(j) = i
             ' Each stave starts timing at the pickup length.
             nsstime(j) = annacrucis
-            nochannel(j) = 0
+            pendingprogram(j) = 0
             ScanScoreUpto(aptr(j), j, True)
         Next
 
         'put all CHORD notes in order...
         n = 0
-        count2 = 0
-        Do Until (MeventData(n).ptr < 0 Or (firstbarsonly = True And count2 > 200))
+        eventcount = 0
+        Do Until (MeventData(n).ptr < 0 Or (firstbarsonly = True And eventcount > 200))
 
-            MDIWindow.ProgressBar1.Value = CInt((100 * count2) / nevents)
-            count2 = count2 + 1
+            MDIWindow.ProgressBar1.Value = CInt((100 * eventcount) / nevents)
+            eventcount = eventcount + 1
 
             Application.DoEvents()
 
@@ -128,14 +128,14 @@ Partial Public Class ScoreType
                         cluster(2) = 1 ' (mcount) 	-	number of mnotes to follow
                         cluster(3) = (note << 16)
 
-                        count1 = MeventData(n).ptr
+                        evptr = MeventData(n).ptr
                         ' Gathers every note-on at the same time on this stave into one chord. The
                         ' insertion pass keeps cluster(3) onward in ascending pitch order.
                         ' Absorbed events are set to stave 0, so this loop skips them later.
-                        Do Until (MeventData(count1).time <> thistime)
-                            If MeventData(count1).time = thistime And MeventData(count1).stave = cst And (MeventData(count1).data And &HF0S) = &H90S Then
-                                thisnote = (MeventData(count1).data And &H7F00S) << 16
-                                MeventData(count1).stave = 0
+                        Do Until (MeventData(evptr).time <> thistime)
+                            If MeventData(evptr).time = thistime And MeventData(evptr).stave = cst And (MeventData(evptr).data And &HF0S) = &H90S Then
+                                thisnote = (MeventData(evptr).data And &H7F00S) << 16
+                                MeventData(evptr).stave = 0
                                 For k = 1 To cluster(2)
                                     If cluster(k + 2) > thisnote Then
                                         j = cluster(k + 2)
@@ -146,27 +146,27 @@ Partial Public Class ScoreType
                                 cluster(k + 2) = thisnote
                                 cluster(2) = cluster(2) + 1
                             End If
-                            count1 = MeventData(count1).ptr
+                            evptr = MeventData(evptr).ptr
                         Loop
 
 
                         ' note lengths SHOULD be simply differences between note on and note off ... 
 
-                        Dim noteoff1, noteoff2 As Integer
-                        noteoff1 = 0
-                        noteoff2 = 0
-                        ' Scans forward until the next note-on on this stave. noteoff1 keeps the
-                        ' last matching note-off seen, and noteoff2 is the gap to that next
+                        Dim notelength, gaptonext As Integer
+                        notelength = 0
+                        gaptonext = 0
+                        ' Scans forward until the next note-on on this stave. notelength keeps the
+                        ' last matching note-off seen, and gaptonext is the gap to that next
                         ' note-on. Both stay 0 if the list ends first.
-                        Do Until (MeventData(count1).ptr < 0 Or noteoff2 <> 0)
+                        Do Until (MeventData(evptr).ptr < 0 Or gaptonext <> 0)
                             ' Matches a note-off status with the same pitch.
-                            If (MeventData(count1).stave = cst And (MeventData(count1).data And &H7FF0S) = (note Or &H80S)) Then
-                                noteoff1 = MeventData(count1).time - MeventData(n).time
+                            If (MeventData(evptr).stave = cst And (MeventData(evptr).data And &H7FF0S) = (note Or &H80S)) Then
+                                notelength = MeventData(evptr).time - MeventData(n).time
                             End If
-                            If (MeventData(count1).stave = cst And (MeventData(count1).data And &HF0S) = &H90S) Then
-                                noteoff2 = MeventData(count1).time - MeventData(n).time
+                            If (MeventData(evptr).stave = cst And (MeventData(evptr).data And &HF0S) = &H90S) Then
+                                gaptonext = MeventData(evptr).time - MeventData(n).time
                             End If
-                            count1 = MeventData(count1).ptr
+                            evptr = MeventData(evptr).ptr
                         Loop
 
                         ' With a next note-on on this stave, the gap to it is the reference. A
@@ -177,22 +177,22 @@ Partial Public Class ScoreType
                         ' later also becomes 96.
                         Select Case True
 
-                            Case noteoff2 = 0
-                            Case noteoff1 = 0
-                                noteoff1 = noteoff2
-                            Case noteoff1 <= noteoff2 >> 1
-                            Case noteoff1 <= (noteoff2 >> 1) + (noteoff2 >> 2)
-                                noteoff1 = noteoff2
+                            Case gaptonext = 0
+                            Case notelength = 0
+                                notelength = gaptonext
+                            Case notelength <= gaptonext >> 1
+                            Case notelength <= (gaptonext >> 1) + (gaptonext >> 2)
+                                notelength = gaptonext
                                 cluster(1) = (cluster(1) And &HFFFFFFE0) Or 1
                             Case Else
-                                noteoff1 = noteoff2
+                                notelength = gaptonext
                         End Select
 
                         ' A zero length leaves cluster(0) at 0 and does not advance nsstime, so no
                         ' rest is measured from this note's end.
-                        If noteoff1 > 0 Then
-                            cluster(0) = noteoff1
-                            nsstime(cst) = MeventData(n).time + noteoff1
+                        If notelength > 0 Then
+                            cluster(0) = notelength
+                            nsstime(cst) = MeventData(n).time + notelength
                         End If
 
                         i = Insert_cluster("Next", aptr(cst), cst, cluster, False)
@@ -203,8 +203,8 @@ Partial Public Class ScoreType
                         End If
                         ' A pending program change is written once, after the next note, then
                         ' cleared.
-                        If nochannel(cst) <> 0 Then InsertVoiceChange("At", aptr(cst), nochannel(cst), "")
-                        nochannel(cst) = 0
+                        If pendingprogram(cst) <> 0 Then InsertVoiceChange("At", aptr(cst), pendingprogram(cst), "")
+                        pendingprogram(cst) = 0
 
                         ' This loop ends only once Insert_cluster brings cluster(0) to zero or
                         ' below. A failed first insert zeroes it above so the loop is skipped.
@@ -216,7 +216,7 @@ Partial Public Class ScoreType
                     Case &HC0S
                         ' The low byte takes the program number, and it is applied after the
                         ' stave's next note.
-                        nochannel(cst) = (nochannel(cst) And &HFFFFFF00) Or (MeventData(n).data >> 8)
+                        pendingprogram(cst) = (pendingprogram(cst) And &HFFFFFF00) Or (MeventData(n).data >> 8)
                     Case &H30S
                         i = aptr(cst)
                         Do While ScanSlotForSpaceToAddKeysig(i, cst) = False
@@ -240,16 +240,15 @@ Partial Public Class ScoreType
 
     End Sub
 
-    'uses cst
-    Private Sub InsertRests(ByVal restlength As Object, ByRef cptr As Object, ByVal cst As Object)
+    Private Sub InsertRests(ByVal restlength As Object, ByRef slptr As Object, ByVal st As Object)
 
         Dim i As Integer
 
         ' The loop stops early when insert_rest returns 0.
         Do While restlength > 0
-            i = insert_rest("Next", False, restlength, cptr, cst, 0, False, True)
+            i = insert_rest("Next", False, restlength, slptr, st, 0, False, True)
             If i = 0 Then Exit Sub
-            cptr = i
+            slptr = i
         Loop
 
     End Sub
@@ -327,11 +326,11 @@ Partial Public Class ScoreType
             Select Case XMLReader.NodeType
                 Case Xml.XmlNodeType.XmlDeclaration
                 Case Xml.XmlNodeType.Element
-                    ReadXmlElement1()
+                    ReadXmlStaveElement()
             End Select
         Loop
 
-        CopyStuff()
+        CopyFirstStaffData()
         'copy/add staves and scan score up to insert timesig at the end...
         cst = 0
         AddStaves(True, False)
@@ -359,7 +358,7 @@ Partial Public Class ScoreType
             Select Case XMLReader.NodeType
                 Case Xml.XmlNodeType.XmlDeclaration
                 Case Xml.XmlNodeType.Element
-                    ReadXmlElement2()
+                    ReadXmlMusicElement()
             End Select
         Loop
 
@@ -375,7 +374,7 @@ Partial Public Class ScoreType
 
     End Sub
 
-    Private Sub ReadXmlElement1()
+    Private Sub ReadXmlStaveElement()
 
         Dim j, k, m, n As Integer
         Dim isempty As Boolean
@@ -417,7 +416,7 @@ Partial Public Class ScoreType
 
             Select Case XMLReader.NodeType
                 Case Xml.XmlNodeType.Element
-                    ReadXmlElement1()
+                    ReadXmlStaveElement()
                 Case Xml.XmlNodeType.Text
                     XMLvalue = XMLReader.Value
                 Case Xml.XmlNodeType.EndElement

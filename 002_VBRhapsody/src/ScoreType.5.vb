@@ -3,7 +3,7 @@ Partial Public Class ScoreType
 
 
 
-    Private Sub ReadXmlElement2()
+    Private Sub ReadXmlMusicElement()
         ' Node has a fixed size, so nesting deeper than its upper bound is rejected rather than
         ' indexing past the array.
         If XMLReader.Depth > Node.GetUpperBound(0) Then
@@ -169,7 +169,7 @@ Partial Public Class ScoreType
             XMLReader.Read()
             Select Case XMLReader.NodeType
                 Case Xml.XmlNodeType.Element
-                    ReadXmlElement2()
+                    ReadXmlMusicElement()
 
                 Case Xml.XmlNodeType.Text
                     XMLvalue = XMLReader.Value
@@ -180,7 +180,7 @@ Partial Public Class ScoreType
                     ElseIf XMLReader.Name = Node(XMLReader.Depth) Then
 
 
-                        Dim thiscode, thispitch, dynpos, stno As Integer
+                        Dim thiscode, barsign, dynpos, stno As Integer
                         Select Case Node(1)
                             Case "part"
 
@@ -355,8 +355,8 @@ Partial Public Class ScoreType
                                                                 PutBits(cptr + 1, &H70000, XMLbartype << 16)
                                                                 XMLbartype = 0
                                                             End If
-                                                            thispitch = DecodeOtherBarline()
-                                                            If thispitch > 0 Then  'insert a repeat or other bar sign
+                                                            barsign = DecodeOtherBarline()
+                                                            If barsign > 0 Then  'insert a repeat or other bar sign
                                                                 ' If the slot already holds an OB code or is a
                                                                 ' barline, the sign goes into that slot. Otherwise a
                                                                 ' new slot is added after it, and XMLobinserted
@@ -370,7 +370,7 @@ Partial Public Class ScoreType
                                                                     XMLobinserted = True
 
                                                                 End If
-                                                                cptr = InsertOtherBar(XMLaction, thispitch, cptr)
+                                                                cptr = InsertOtherBar(XMLaction, barsign, cptr)
                                                             End If
 
                                                             ' Whatever happened above, the next note is inserted
@@ -499,7 +499,7 @@ Partial Public Class ScoreType
         End If
         NewStaves(st).stdata2 = &H40000000
         NewStaves(st).stdata3 = &H600060
-        ' -1 marks a clef or key as not yet set; CopyStuff gives an unset key the value 8 on staff
+        ' -1 marks a clef or key as not yet set; CopyFirstStaffData gives an unset key the value 8 on staff
         ' 1.
         NewStaves(st).stclef = -1
         NewStaves(st).stkey = -1
@@ -510,13 +510,13 @@ Partial Public Class ScoreType
 
     End Sub
 
-    Private Sub CopyStuff()
+    Private Sub CopyFirstStaffData()
         Dim i, j, k As Integer
         For i = 1 To NewStaves(0).stdata1
             ' Staff 1 of each part must come before that part's other staves. The later staves
             ' copy its stdata1 with the &H1000000 bit set, and its key. A staff before any staff 1
             ' gets 0 for both.
-            If GetStaffID(NewStaves(i).stid) = 1 Then
+            If GetStaffNo(NewStaves(i).stid) = 1 Then
                 If NewStaves(i).stkey = -1 Then NewStaves(i).stkey = 8
                 j = NewStaves(i).stdata1
                 k = NewStaves(i).stkey
@@ -534,7 +534,7 @@ Partial Public Class ScoreType
         Return ID.Substring(0, pos)
     End Function
 
-    Private Function GetStaffID(ByVal ID As String) As Object
+    Private Function GetStaffNo(ByVal ID As String) As Object
         Dim pos As Integer
         pos = ID.IndexOf("/")
         ' For example, "P1/2" gives 2. An ID without "/" is read whole by Val.

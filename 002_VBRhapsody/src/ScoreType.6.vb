@@ -64,12 +64,12 @@ Partial Public Class ScoreType
 
     Private Function ResetBar2(ByRef ptr, ByVal align) As Object
         Dim maxslices As Integer = SCD(7)
-        Dim a, i, length1 As Integer
-        length1 = StartOfBar(ptr) '*
+        Dim a, i, barstart As Integer
+        barstart = StartOfBar(ptr) '*
         'Reset the microbeats queue, etc
         ResetQueues()
         warning = ""
-        ptr = length1
+        ptr = barstart
         'Go through the bar looking up the microbeat queues
         'and check for overlapping beats. If move is needed,
         'then shift notes along to newly-created slot
@@ -82,7 +82,7 @@ Partial Public Class ScoreType
                 If Not UpdateQueues(ptr, align) And align Then
                     ' Rewinds the ByRef pointer to the start of the bar, so that a caller looping
                     ' on a False result retries the same bar.
-                    ptr = length1
+                    ptr = barstart
                     Return False
                 End If
                 ' Stores the running beat position in the slot's nibble at offset 2. Forward and
@@ -113,7 +113,7 @@ Partial Public Class ScoreType
                 If a > 0 And a < microbeats Then warning = warning & "   Not enough notes on stave" & Str(i) & vbCrLf
             Next i
         End If
-        If warning <> "" Then ReportText = ReportText & "Bar No:" & Str(BarNo(length1)) & vbCrLf & warning
+        If warning <> "" Then ReportText = ReportText & "Bar No:" & Str(BarNo(barstart)) & vbCrLf & warning
         Return True
     End Function
 
@@ -133,12 +133,12 @@ Partial Public Class ScoreType
         'This routine is called by ResetBar2 to check each bar for
         'time signature block and to set the microbeats value for the
         'set of slots following it
-        Dim index, beats, baseunit As Integer
-        index = ScanSlotForCode(slptr, 0, "TS")
-        If index <> 0 Then
+        Dim tsptr, beats, baseunit As Integer
+        tsptr = ScanSlotForCode(slptr, 0, "TS")
+        If tsptr <> 0 Then
             ' The low byte holds the beat count and the next byte holds the base unit.
-            beats = SCD(index + 1) And 255
-            baseunit = (SCD(index + 1) >> 8) And 255
+            beats = SCD(tsptr + 1) And 255
+            baseunit = (SCD(tsptr + 1) >> 8) And 255
             If baseunit = 0 Then baseunit = 1
             ' A whole note is 384 microbeats, and integer division is used. For example, 3/4 gives
             ' 384*3\4 = 288. A base unit of 0 is forced to 1 to avoid dividing by zero.
@@ -152,8 +152,8 @@ Partial Public Class ScoreType
     End Sub
 
     Private Sub SetMicrobeats(ByVal ptr)
-        Dim beats, index, count As Integer
-        index = FirstSystemBlockPtr()
+        Dim tsptr, blptr, count As Integer
+        blptr = FirstSystemBlockPtr()
         count = 0
         Dim maxslices As Integer = SCD(7)
         For i As Integer = 0 To maxslices
@@ -163,11 +163,11 @@ Partial Public Class ScoreType
             grouplen = 192
         Next
         Do
-            beats = ScanSlotForCode(index, 0, "TS")
-            If beats <> 0 Then SetMicrobeatsForTimeSig(SCD(beats + 1))
-            index = NextBlock(index)
+            tsptr = ScanSlotForCode(blptr, 0, "TS")
+            If tsptr <> 0 Then SetMicrobeatsForTimeSig(SCD(tsptr + 1))
+            blptr = NextBlock(blptr)
             count = count + 1
-        Loop Until (ptr > 0 And index >= ptr) Or (ptr = 0 And count > 5) Or EndOfScore(index)
+        Loop Until (ptr > 0 And blptr >= ptr) Or (ptr = 0 And count > 5) Or EndOfScore(blptr)
     End Sub
 
     Private Sub SetMicrobeatsForTimeSig(ByVal b)

@@ -13,15 +13,15 @@ Partial Public Class ScoreType
   End Function
 
   Private Function NewCluster(ByVal slptr, ByVal st, ByVal beat, ByVal cluster)
-    Dim pcode As Integer, ncode(), offsetbegin As Integer
-    Dim ncodelength As Integer, newptr As Integer, i As Integer
-    Dim lower As Integer, upper As Integer, j As Integer
+    Dim codelength As Integer, ncode(), padcount As Integer
+    Dim notecount As Integer, newptr As Integer, i As Integer
+    Dim highest As Integer, lowest As Integer, j As Integer
     'highest note and naturality come from cluster, but new value is from this cluster
-    ncodelength = cluster(2) And 15 'number of notes
-    offsetbegin = (cluster(2) >> 4) And 15 'number of padding notes
-    pcode = offsetbegin + ncodelength + 4      'total length
-    ReDim ncode(pcode - 1)
-    ncode(0) = CodeByte("NC", st, pcode)
+    notecount = cluster(2) And 15 'number of notes
+    padcount = (cluster(2) >> 4) And 15 'number of padding notes
+    codelength = padcount + notecount + 4      'total length
+    ReDim ncode(codelength - 1)
+    ncode(0) = CodeByte("NC", st, codelength)
     ncode(2) = cluster(1) And 1048575
     ncode(3) = cluster(2)
     'work out note value, and copy note values
@@ -30,7 +30,7 @@ Partial Public Class ScoreType
       ncode(1) = cluster(0) And &H7FFFFFFF 'longest note tied before cluster; just put rest value in (this should be in the first slot of a bar)
       cluster(0) = 0 'so the pointer can be used again
     Else
-      If ncodelength > 0 Then
+      If notecount > 0 Then
         ncode(1) = GetBestNoteValue(cluster(0), beat, st)
         If ncode(1) = -1 Then
           MsgBox("Unable to code note length")
@@ -51,27 +51,26 @@ Partial Public Class ScoreType
       If cluster(0) > 0 Then ncode(2) = ncode(2) Or (1 << 17)
     End If
     'get lowest note, and find absolute range, and set padding notes
-    lower = -100: upper = 100
-    For i = 1 To ncodelength + offsetbegin
+    highest = -100: lowest = 100
+    For i = 1 To notecount + padcount
       ncode(3 + i) = cluster(i + 2) And 16777215
-      If i <= ncodelength Then
+      If i <= notecount Then
         j = cluster(i + 2) And 255
-        ' lower ends as the highest note byte and upper as the lowest. Padding notes are copied
-        ' but not counted here.
-        If j > lower Then lower = j
-        If j < upper Then upper = j
+        ' Padding notes are copied but not counted here.
+        If j > highest Then highest = j
+        If j < lowest Then lowest = j
       End If
     Next i
     If cluster(1) < 0 Then
       ncode(2) = ncode(2) And (Not (1 << 16))
       ' In VB, True And 1 is 1, so bit 16 is set only when the highest plus lowest note byte
       ' exceeds 64. With no notes, -100 and 100 sum to 0 and the bit stays clear.
-      ncode(2) = ncode(2) Or ((((lower + upper) > 64) And 1) << 16) ' bit value depends on position of highest pad note
+      ncode(2) = ncode(2) Or ((((highest + lowest) > 64) And 1) << 16) ' bit value depends on position of highest pad note
     End If
     newptr = slptr + 3
-    MoveData(newptr, pcode)
-    Increment(slptr + 1, pcode)
-    PutIntegers(newptr, pcode, ncode)
+    MoveData(newptr, codelength)
+    Increment(slptr + 1, codelength)
+    PutIntegers(newptr, codelength, ncode)
     Return newptr
   End Function
 
@@ -176,7 +175,7 @@ Partial Public Class ScoreType
     ' also ensure that STOP symbol not copied back
     ' careful; this may leave a slot empty
     Dim cdptr As Integer, a As String, p As Integer
-    Dim repid As Integer, repcdptr As Integer, repslptr As Integer
+    Dim repid As Integer, width As Integer, nslots As Integer
     If EndOfScore(slptr) Then Return 0
     cdptr = slptr + 3
     Do While SS(cdptr) <> "**"
@@ -197,7 +196,7 @@ Partial Public Class ScoreType
               repid = SCD(cdptr + 1)
               PROCdelete_entry(slptr, cdptr)
               'delete associated repeat and strings
-              PROCscan_for_id(CodeNumber(a) + 256, repid, slptr, cdptr, repslptr, repcdptr)
+              PROCscan_for_id(CodeNumber(a) + 256, repid, slptr, cdptr, nslots, width)
               PROCdelete_entry(slptr, cdptr)
               Return True
             End If
