@@ -10,15 +10,15 @@ Partial Public Class ScoreType
     Private Function UpdateQueues(ByVal ptr As Object, ByVal align As Object) As Boolean
 
         Dim qy, qn, qq, qb, ql As Integer
-        Dim qx, qy1 As Integer
-        Dim b2 As Boolean
-        Dim p1, p2, p3 As Integer
-        Dim NotesPlayed As Boolean
+        Dim qx, ncptr As Integer
+        Dim slotused As Boolean
+        Dim len1, len2, len3 As Integer
+        Dim notesmoved As Boolean
 
         UpdateQueues = False
 
         qq = SCD(7)
-        b2 = False
+        slotused = False
         For qy = 1 To qq
 
             SND = GetFullNoteData(ptr, qy, 0, 0, 0)
@@ -26,17 +26,17 @@ Partial Public Class ScoreType
             ' 1 is tolerated before anything is reported or moved.
             qn = queue(qy, 0) + queue(qy, 2) - queue(0, 0)   'Note 1
             qb = queue(qy, 1) + queue(qy, 2) - queue(0, 0)   'Note 2
-            p1 = 0 : p2 = 0 : p3 = 0
+            len1 = 0 : len2 = 0 : len3 = 0
             If SND.p1 Then
-                p1 = CalculateNoteLength(SCD(SND.p1 + 1))  'Note 1
+                len1 = CalculateNoteLength(SCD(SND.p1 + 1))  'Note 1
                 ClearBits(SND.p1 + 2, &HE00000)
             End If
             If SND.p2 Then
-                p2 = CalculateNoteLength(SCD(SND.p2 + 1))  'Note 2
+                len2 = CalculateNoteLength(SCD(SND.p2 + 1))  'Note 2
                 ClearBits(SND.p2 + 2, &HE00000)
             End If
             If SND.p3 Then
-                p3 = CalculateNoteLength(SCD(SND.p3 + 1))  'Rest
+                len3 = CalculateNoteLength(SCD(SND.p3 + 1))  'Rest
             End If
 
             ' Only the first true case runs, so the order matters. Gaps (below -1) are checked
@@ -44,16 +44,16 @@ Partial Public Class ScoreType
             Select Case True
                 Case qn < -1 And qb < -1 And (SND.p1 > 0 Or SND.p2 > 0)
                     If align Then
-                        NotesPlayed = False
+                        notesmoved = False
                         axptr = ptr
                         bxptr = SND.p2
                         If SND.p1 Then
-                            NotesPlayed = MoveNotecluster(qy, ptr, SND.p1, True, False, align) > 0
+                            notesmoved = MoveNotecluster(qy, ptr, SND.p1, True, False, align) > 0
                         End If
                         If SND.p2 Then
-                            NotesPlayed = NotesPlayed Or MoveNotecluster(qy, axptr, bxptr, True, False, align) > 0
+                            notesmoved = notesmoved Or MoveNotecluster(qy, axptr, bxptr, True, False, align) > 0
                         End If
-                        If NotesPlayed Then Exit Function
+                        If notesmoved Then Exit Function
                     Else
                         warning = warning & "   Possible missing note or rest on stave" & Str(qy) & vbCrLf
                     End If
@@ -63,17 +63,17 @@ Partial Public Class ScoreType
                 ' voice 2).
                 Case qn < -1 And SND.p1 > 0 Or qb < -1 And SND.p2 > 0
                     If align Then
-                        If qn < -1 Then qy1 = SND.p1 Else qy1 = SND.p2
-                        NotesPlayed = MoveNotecluster(qy, ptr, qy1, True, False, align) > 0
-                        If NotesPlayed Then Exit Function
+                        If qn < -1 Then ncptr = SND.p1 Else ncptr = SND.p2
+                        notesmoved = MoveNotecluster(qy, ptr, ncptr, True, False, align) > 0
+                        If notesmoved Then Exit Function
                     Else
                         warning = warning & "   Possible missing note or rest on stave" & Str(qy) & vbCrLf
                     End If
                 Case qn > 1 And SND.p1 > 0 Or qb > 1 And SND.p2 > 0
-                    If qn > 1 And SND.p1 Then qy1 = SND.p1 Else qy1 = SND.p2
+                    If qn > 1 And SND.p1 Then ncptr = SND.p1 Else ncptr = SND.p2
                     If align Then
-                        NotesPlayed = MoveNotecluster(qy, ptr, qy1, False, True, align) > 0
-                        If NotesPlayed Then Exit Function
+                        notesmoved = MoveNotecluster(qy, ptr, ncptr, False, True, align) > 0
+                        If notesmoved Then Exit Function
                     Else
                         warning = warning & "   Possible misaligned note on stave" & Str(qy) & vbCrLf
                     End If
@@ -82,47 +82,47 @@ Partial Public Class ScoreType
             ' This second pass advances the queue for this stave using the lengths read above.
             Select Case True
                 Case SND.p3 > 0 AndAlso GetBit(SND.p3 + 2, 6)
-                    b2 = True
+                    slotused = True
                     For qx = 1 To qq
-                        queue(qx, 2) = p3
+                        queue(qx, 2) = len3
                     Next
                 ' A lone rest fills whichever voice is behind. When both voices are level it goes
                 ' into the shared offset instead.
                 Case SND.p1 = 0 And SND.p2 = 0 And SND.p3 > 0
-                    b2 = True
+                    slotused = True
                     Select Case True
                         Case queue(qy, 0) < queue(qy, 1)
-                            queue(qy, 0) += p3
-                            b2 = True
+                            queue(qy, 0) += len3
+                            slotused = True
                         Case queue(qy, 1) < queue(qy, 0)
-                            queue(qy, 1) += p3
-                            b2 = True
+                            queue(qy, 1) += len3
+                            slotused = True
                         Case Else
-                            queue(qy, 2) += p3
+                            queue(qy, 2) += len3
                     End Select
                 Case SND.p1 > 0 And SND.p3 > 0
-                    b2 = True
+                    slotused = True
                     queue(qy, 0) += queue(qy, 2)
                     queue(qy, 1) += queue(qy, 2)
                     queue(qy, 2) = 0
-                    queue(qy, 0) = queue(0, 0) + p1
-                    queue(qy, 1) = queue(0, 0) + p3
+                    queue(qy, 0) = queue(0, 0) + len1
+                    queue(qy, 1) = queue(0, 0) + len3
                 Case SND.p2 > 0 And SND.p3 > 0
-                    b2 = True
+                    slotused = True
                     queue(qy, 0) += queue(qy, 2)
                     queue(qy, 1) += queue(qy, 2)
                     queue(qy, 2) = 0
-                    queue(qy, 1) = queue(0, 0) + p2
-                    queue(qy, 0) = queue(0, 0) + p3
+                    queue(qy, 1) = queue(0, 0) + len2
+                    queue(qy, 0) = queue(0, 0) + len3
                 Case SND.p1 > 0 And SND.p2 > 0
-                    b2 = True
+                    slotused = True
                     queue(qy, 0) += queue(qy, 2)
                     queue(qy, 1) += queue(qy, 2)
                     queue(qy, 2) = 0
-                    queue(qy, 0) = queue(0, 0) + p1
-                    queue(qy, 1) = queue(0, 0) + p2
+                    queue(qy, 0) = queue(0, 0) + len1
+                    queue(qy, 1) = queue(0, 0) + len2
                 Case SND.p1 > 0
-                    b2 = True
+                    slotused = True
                     queue(qy, 0) += queue(qy, 2)
                     queue(qy, 1) += queue(qy, 2)
                     queue(qy, 2) = 0
@@ -130,20 +130,20 @@ Partial Public Class ScoreType
                     ' This must be tested before voice 1 is moved on below. A voice 2 that was
                     ' level with voice 1 then follows it.
                     If queue(qy, 1) = queue(qy, 0) Then
-                        queue(qy, 1) = queue(0, 0) + p1
+                        queue(qy, 1) = queue(0, 0) + len1
                     End If
-                    queue(qy, 0) = queue(0, 0) + p1
+                    queue(qy, 0) = queue(0, 0) + len1
 
                 Case SND.p2 > 0
-                    b2 = True
+                    slotused = True
                     queue(qy, 1) += queue(qy, 2)
                     queue(qy, 0) += queue(qy, 2)
                     queue(qy, 2) = 0
                     If queue(0, 0) < queue(qy, 1) Then queue(0, 0) = queue(qy, 1)
                     If queue(qy, 0) = queue(qy, 1) Then
-                        queue(qy, 0) = queue(0, 0) + p2
+                        queue(qy, 0) = queue(0, 0) + len2
                     End If
-                    queue(qy, 1) = queue(0, 0) + p2
+                    queue(qy, 1) = queue(0, 0) + len2
                 Case SND.p1 = 0 And SND.p2 = 0 And SND.p3 = 0
 
                 Case Else
@@ -151,7 +151,7 @@ Partial Public Class ScoreType
             End Select
         Next
         ' No stave had anything in this slot, so queue(0,1) is left as it was.
-        If b2 = False Then Return True
+        If slotused = False Then Return True
         ' This finds the earliest voice end strictly after the common position. Example: position
         ' 48 with ends 72 and 60 gives 60. Ends of 9999 or more are ignored.
         ql = 9999
@@ -174,19 +174,19 @@ Partial Public Class ScoreType
     ''' </summary>
     Private Function CalculateNoteLength(ByVal nv As Object) As Object
         Dim x, tc, tn As Integer
-        Dim x1 As Double
+        Dim length As Double
 
         x = 6 << (nv And 7)
         x = x + x - (x >> (nv >> 3 And 3))
-        x1 = x   'Convert to Double to avoid overflow problems
+        length = x   'Convert to Double to avoid overflow problems
         ' Bit 5 marks a tuplet, which scales the length by bits 12-15 over bits 8-11. Example: 24
         ' * 2 / 3 = 16. A zero in either field leaves the length unscaled.
         If nv And 32 Then
             tn = nv >> 8 And 15
             tc = nv >> 12 And 15
-            If tn > 0 And tc > 0 Then x1 = x1 * tc / tn
+            If tn > 0 And tc > 0 Then length = length * tc / tn
         End If
-        Return x1
+        Return length
 
     End Function
 
@@ -197,7 +197,7 @@ Partial Public Class ScoreType
 
     End Sub
 
-    Public Sub SaveScore(ByVal filename As Object, ByVal flag As Object)     'Purpose of flag is to retain or not the Saved Filename
+    Public Sub SaveScore(ByVal filename As Object, ByVal keepName As Object)     'Purpose of keepName is to retain or not the Saved Filename
 
         Dim fs As FileStream, bw As BinaryWriter
 
@@ -226,9 +226,9 @@ Partial Public Class ScoreType
             MsgBox(e.Message)
             Exit Sub
         End Try
-        If flag Then SavedFilename = filename
+        If keepName Then SavedFilename = filename
         Modified = False
-        If flag Then Name = IO.Path.GetFileNameWithoutExtension(SavedFilename)
+        If keepName Then Name = IO.Path.GetFileNameWithoutExtension(SavedFilename)
         RaiseEvent UpdateThisScore(ThisScNo)
 
     End Sub

@@ -6,17 +6,17 @@ Partial Public Class ScoreType
     Sub PutIntegers(ByVal ptr, ByVal n, ByVal values)
         ' The undo record is a header int, the address, n old ints, then n new ints: 2 + 2n
         ' entries in all.
-        Dim ptrs(1 + 2 * n) 'space for a fake instruction (add redo information)'
+        Dim change(1 + 2 * n) 'space for a fake instruction (add redo information)'
         ' The high byte tags the record as a put (inserts use &H2000000, deletes &H3000000); the
         ' low part is the count n.
-        ptrs(0) = 16777216 + n
-        ptrs(1) = ptr
+        change(0) = 16777216 + n
+        change(1) = ptr
         For i As Integer = 0 To n - 1
-            ptrs(2 + i) = SCD(ptr + i)
-            ptrs(2 + i + n) = values(i) 'new int is stored after old ints'
+            change(2 + i) = SCD(ptr + i)
+            change(2 + i + n) = values(i) 'new int is stored after old ints'
             SCD(ptr + i) = values(i)     'store new int'
         Next
-        UND.AddChange(ptrs)
+        UND.AddChange(change)
     End Sub
 
     ' PutIntegers - puts the first n of three or four integers given one by one in the score data
@@ -134,11 +134,11 @@ Partial Public Class ScoreType
 
     ' PreviousBlock - Returns the address of the previous block
     Function PreviousBlock(ByVal p)
-        Dim gg As Integer = p
+        Dim startptr As Integer = p
         Do
             p = p - 1
             If p = 0 Then Return 0
-        Loop Until SS(p) = "**" AndAlso (p + GetNibble(p + 1, 0) = gg)
+        Loop Until SS(p) = "**" AndAlso (p + GetNibble(p + 1, 0) = startptr)
         Return p
     End Function
 
@@ -184,12 +184,12 @@ Partial Public Class ScoreType
 
     'This method moves data in the score up or down by n ints
     Sub MoveData(ByVal ptr, ByVal n)
-        Dim p, n1 As Integer
+        Dim p, oldlen As Integer
         p = ptr
         ' On delete, a pointer exactly at ptr keeps its value, since the data after the deleted
         ' range slides down to it.
         If n < 0 Then p += 1    'Code being deleted
-        n1 = SCD.Length
+        oldlen = SCD.Length
         If cptr >= p Then cptr += n
         If oldsysptr >= p Then oldsysptr += n
         If sbptr >= p Then sbptr += n
@@ -209,30 +209,30 @@ Partial Public Class ScoreType
             If aptr(i) >= p Then aptr(i) += n
         Next
         If n > 0 Then   'Code Inserted'
-            ReDim Preserve SCD(n1 + n - 1)
+            ReDim Preserve SCD(oldlen + n - 1)
             ' Copying from the top down keeps the overlapping range from being overwritten before
             ' it is moved.
-            For i As Integer = n1 - 1 To ptr Step -1
+            For i As Integer = oldlen - 1 To ptr Step -1
                 SCD(i + n) = SCD(i)
             Next
             ' Only count and address are recorded; callers fill the gap through PutInteger or
             ' PutIntegers, which records the values.
-            Dim ptrs() As Object = {&H2000000 + n, ptr}
-            UND.AddChange(ptrs)
+            Dim change() As Object = {&H2000000 + n, ptr}
+            UND.AddChange(change)
         ElseIf n < 0 Then
             n = -n
-            Dim ptrs(1 + n)
-            ptrs(0) = &H3000000 + n
-            ptrs(1) = ptr
+            Dim change(1 + n)
+            change(0) = &H3000000 + n
+            change(1) = ptr
             ' Old ints are saved before being overwritten so the delete can be undone.
             For i As Integer = 0 To n - 1
-                ptrs(2 + i) = SCD(ptr + i)
+                change(2 + i) = SCD(ptr + i)
             Next
-            UND.AddChange(ptrs)
-            For i As Integer = ptr + n To n1 - 1
+            UND.AddChange(change)
+            For i As Integer = ptr + n To oldlen - 1
                 SCD(i - n) = SCD(i)
             Next
-            ReDim Preserve SCD(n1 - n - 1)
+            ReDim Preserve SCD(oldlen - n - 1)
         End If
         PutInteger(12, SCD.Length)
     End Sub
@@ -240,12 +240,12 @@ Partial Public Class ScoreType
     ' InsertSlot - Inserts a time slot
     Private Sub InsertSlot(ByVal slptr, ByVal flags, ByVal time)
         Dim hold(2) As Integer
-        Dim n = &H10    'length of time slot'
+        Dim width = &H10    'width of time slot'
         If time < 0 Then
             ' Underneath End Signs is invalid for time slots, if they exist
-            Dim aptr As Integer = slptr
-            If EndOfScore(aptr) Then aptr = PreviousSlot(aptr)
-            time = GetNibble(aptr + 2, 1)
+            Dim timeslot As Integer = slptr
+            If EndOfScore(timeslot) Then timeslot = PreviousSlot(timeslot)
+            time = GetNibble(timeslot + 2, 1)
         End If
 
         MoveData(slptr, 3) 'insert 3 ints'
@@ -254,9 +254,9 @@ Partial Public Class ScoreType
         ' The low part of the second int is the slot length in ints; a new slot has no codes, so
         ' it is 3.
         hold(1) = 3 Or flags << 16
-        hold(2) = n Or &H800 Or time << 16
-        Call PutIntegers(slptr, 3, hold)
-        Increment(13, n)         'increment FIRST BACKUP BYTE'
+        hold(2) = width Or &H800 Or time << 16
+        PutIntegers(slptr, 3, hold)
+        Increment(13, width)         'increment FIRST BACKUP BYTE'
     End Sub
 
     ' DeleteSlot - Deletes a time slot
@@ -279,12 +279,12 @@ Partial Public Class ScoreType
     ' MoveCode - Moves a code from one slot to another
     Sub MoveCode(ByVal slptr, ByVal cdptr, ByVal slptr2) 'moves code at cdptr from slot slptr to slot slptr2'
         Dim n As Integer
-        Dim a As Integer
+        Dim destptr As Integer
         n = GetByte(cdptr, 3)
-        a = slptr2 + 3
+        destptr = slptr2 + 3
         ' The copy goes in as the first code after the destination header, and the slot length
         ' grows to match.
-        MoveData(a, n)
+        MoveData(destptr, n)
         Increment(slptr2 + 1, n)
         ' Inserting before the source slot shifts it up by n.
         If slptr2 < slptr Then
@@ -292,7 +292,7 @@ Partial Public Class ScoreType
             cdptr += n
         End If
         For i = 0 To n - 1
-            PutInteger(a + i, GetInt(cdptr + i))
+            PutInteger(destptr + i, GetInt(cdptr + i))
         Next
         MoveData(cdptr, -n)
         Increment(slptr + 1, -n)

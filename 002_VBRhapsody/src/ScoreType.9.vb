@@ -214,8 +214,8 @@ Partial Public Class ScoreType
         ' downstalk: bit &H10000 selects the stalk side
         ' indices = code pointers; if zero, then no note with matching criteria
         Dim dis As Integer = 99 ' Whatever positive number you like here
-        Dim pptr1, pptr2 As Integer
-        Dim qptr3, qptr4, qptr5, ypos As Integer
+        Dim cdptr, nupties As Integer
+        Dim tieptr, t, nties, ypos As Integer
         Dim fndat As New SlotNoteData
 
         With fndat
@@ -224,114 +224,114 @@ Partial Public Class ScoreType
             .tpos = -32 : .bpos = 32
         End With
 
-        pptr1 = slptr + 3
+        cdptr = slptr + 3
         If SSSS(slptr) <> "**SL" Then Return fndat
         ' Assume slptr points to a SL code in the first slot
-        Do Until SS(pptr1) = "**"
-            Select Case SS(pptr1)
+        Do Until SS(cdptr) = "**"
+            Select Case SS(cdptr)
                 Case "NC"
-                    If Stave(pptr1) = st Then
-                        If ((SCD(pptr1 + 3) Xor alt) And &H80000) = 0 Then ' Ignore dots
+                    If Stave(cdptr) = st Then
+                        If ((SCD(cdptr + 3) Xor alt) And &H80000) = 0 Then ' Ignore dots
                             ' Low nibble counts ties and the next nibble counts up-ties, whose
-                            ' words follow: &H23 means ties at pptr1+4 to +6 and up-ties at +7 and
+                            ' words follow: &H23 means ties at cdptr+4 to +6 and up-ties at +7 and
                             ' +8.
-                            qptr5 = SCD(pptr1 + 3) And &HF ' number of ties
-                            pptr2 = SCD(pptr1 + 3) >> 4 And &HF
+                            nties = SCD(cdptr + 3) And &HF ' number of ties
+                            nupties = SCD(cdptr + 3) >> 4 And &HF
 
-                            If (SCD(pptr1 + 2) And 65536) = (downstalk And 65536) Then
+                            If (SCD(cdptr + 2) And 65536) = (downstalk And 65536) Then
                                 ' Downties
                                 If fndat.p1 = 0 Then
-                                    fndat.p1 = pptr1
+                                    fndat.p1 = cdptr
 
-                                    If qptr5 > 0 Then
-                                        For qptr4 = 1 To qptr5
-                                            qptr3 = pptr1 + 3 + qptr4
-                                            ypos = GetPos(qptr3) ' downward positions
-                                            If ypos = pos Then fndat.q1 = qptr3
+                                    If nties > 0 Then
+                                        For t = 1 To nties
+                                            tieptr = cdptr + 3 + t
+                                            ypos = GetPos(tieptr) ' downward positions
+                                            If ypos = pos Then fndat.q1 = tieptr
                                             If Abs(ypos - pos) < dis Then
                                                 dis = Abs(ypos - pos)
-                                                fndat.q4 = qptr3
-                                                fndat.p4 = pptr1
+                                                fndat.q4 = tieptr
+                                                fndat.p4 = cdptr
                                             End If
-                                            If ypos >= pos And fndat.q3 = 0 Then fndat.q3 = qptr3
+                                            If ypos >= pos And fndat.q3 = 0 Then fndat.q3 = tieptr
                                         Next
                                     End If
 
                                     If fndat.q3 = 0 Then
                                         ' With no tie at or above pos, q3 points just past the
-                                        ' last tie: three ties give pptr1+7.
-                                        fndat.q3 = pptr1 + 4 + qptr5
+                                        ' last tie: three ties give cdptr+7.
+                                        fndat.q3 = cdptr + 4 + nties
                                     End If
                                 End If
 
                             ElseIf fndat.p2 = 0 Then
                                 ' Down stalk, but up-ties
-                                fndat.p2 = pptr1
+                                fndat.p2 = cdptr
                                 fndat.q2 = 0
 
-                                If qptr5 > 0 Then
-                                    For qptr4 = 1 To qptr5
-                                        qptr3 = pptr1 + 3 + qptr4
-                                        ypos = GetPos(qptr3) ' downward positions
-                                        If ypos = pos Then fndat.q2 = qptr3
+                                If nties > 0 Then
+                                    For t = 1 To nties
+                                        tieptr = cdptr + 3 + t
+                                        ypos = GetPos(tieptr) ' downward positions
+                                        If ypos = pos Then fndat.q2 = tieptr
                                         If Abs(ypos - pos) < dis Then
                                             dis = Abs(ypos - pos)
-                                            fndat.q4 = qptr3
-                                            fndat.p4 = pptr1
+                                            fndat.q4 = tieptr
+                                            fndat.p4 = cdptr
                                         End If
                                     Next
                                 End If
                             End If
 
                             ' Upties
-                            If pptr2 > 0 Then
-                                For qptr4 = qptr5 + 1 To qptr5 + pptr2
-                                    qptr3 = pptr1 + 3 + qptr4
-                                    ypos = GetPos(qptr3) ' downward positions
-                                    If ypos = pos Then fndat.q5 = qptr3
+                            If nupties > 0 Then
+                                For t = nties + 1 To nties + nupties
+                                    tieptr = cdptr + 3 + t
+                                    ypos = GetPos(tieptr) ' downward positions
+                                    If ypos = pos Then fndat.q5 = tieptr
                                 Next
                             End If
 
                             ' Do the lines at the end
-                            If SCD(pptr1 + 2) And 65536 Then
+                            If SCD(cdptr + 2) And 65536 Then
                                 ' DownTies
-                                fndat.tpos = GetPos(pptr1 + 3 + qptr5)
-                                fndat.apos = GetPos(pptr1 + 4)
+                                fndat.tpos = GetPos(cdptr + 3 + nties)
+                                fndat.apos = GetPos(cdptr + 4)
                             Else
                                 ' UpTies
-                                fndat.bpos = GetPos(pptr1 + 4)
-                                fndat.apos = GetPos(pptr1 + 3 + qptr5)
+                                fndat.bpos = GetPos(cdptr + 4)
+                                fndat.apos = GetPos(cdptr + 3 + nties)
                             End If
                         End If
                     End If
             End Select
             ' Byte 3 is the code's length; a zero there is thrown as corrupt data rather than
             ' stepped over.
-            If SCD(pptr1) >> 24 = 0 Then Throw New Exception("Corrupt code")
-            pptr1 = NextCode(pptr1)
+            If SCD(cdptr) >> 24 = 0 Then Throw New Exception("Corrupt code")
+            cdptr = NextCode(cdptr)
         Loop
 
         ' Now let's add to that a nearby rest into p3/5
-        pptr1 = slptr + 3
-        Do Until SS(pptr1) = "**"
-            If SS(pptr1) = "RS" And Stave(pptr1) = st Then
-                fndat.p3 = pptr1
-                ypos = GetPos(pptr1 + 2) ' downward positions
+        cdptr = slptr + 3
+        Do Until SS(cdptr) = "**"
+            If SS(cdptr) = "RS" And Stave(cdptr) = st Then
+                fndat.p3 = cdptr
+                ypos = GetPos(cdptr + 2) ' downward positions
                 ' Compared against the nearest tie distance from the first pass, which is not
                 ' updated here; p3 ends as the last rest on this stave.
                 If Abs(ypos - pos) < dis Then fndat.p5 = fndat.p3
             End If
-            pptr1 = NextCode(pptr1)
+            cdptr = NextCode(cdptr)
         Loop
 
         Return fndat
     End Function
 
-    Public Function GetShortNoteData(ByVal slptr, ByVal st, ByVal d, ByVal alt, ByVal pos)
+    Public Function GetShortNoteData(ByVal slptr, ByVal st, ByVal downstalk, ByVal alt, ByVal pos)
         ' As GetFullNoteData but filling up only the following elements
         '  this makes the call shorter and faster for drawing and deleting functions:
         ' Start codes:
-        '    .p1 = note on the stalk side given in d
+        '    .p1 = note on the stalk side given in downstalk
         '    .p2 = note on the other stalk side
         '    .p3 = rest
         ' Details:
@@ -342,7 +342,7 @@ Partial Public Class ScoreType
         ' Code word pointers:
         '    .q1 = code word in .p1 if pos matches this code
         '    .q2 = code word in .p2 if pos matches this code
-        Dim pptr1, pptr2, qptr3, qptr4, ypos As Integer
+        Dim cdptr, tieptr, nties, t, ypos As Integer
         Dim fndat As New SlotNoteData
 
         With fndat
@@ -353,54 +353,54 @@ Partial Public Class ScoreType
 
         ' Assume slptr points to a SL code in the first slot
         If SSSS(slptr) <> "**SL" Then Return fndat
-        pptr1 = slptr + 3
-        Do Until SS(pptr1) = "**"
-            If SS(pptr1) = "RS" And Stave(pptr1) = st Then
-                fndat.p3 = pptr1
+        cdptr = slptr + 3
+        Do Until SS(cdptr) = "**"
+            If SS(cdptr) = "RS" And Stave(cdptr) = st Then
+                fndat.p3 = cdptr
                 fndat.stalklen = 3 << 4 ' It's a short RS
             End If
             ' Tested separately from the RS check, so an NC after a rest overwrites the rest's
             ' stalklen; slot order matters.
-            If SS(pptr1) = "NC" And Stave(pptr1) = st Then
-                If ((SCD(pptr1 + 3) Xor alt) And &H80000) = 0 Then ' Ignore dots
-                    qptr3 = SCD(pptr1 + 3) And &HF ' number of ties
-                    If (SCD(pptr1 + 2) And 65536) = (d And 65536) Then
+            If SS(cdptr) = "NC" And Stave(cdptr) = st Then
+                If ((SCD(cdptr + 3) Xor alt) And &H80000) = 0 Then ' Ignore dots
+                    nties = SCD(cdptr + 3) And &HF ' number of ties
+                    If (SCD(cdptr + 2) And 65536) = (downstalk And 65536) Then
                         ' Downties
-                        fndat.notevalue = SCD(pptr1 + 1)
-                        fndat.noteflags = SCD(pptr1 + 2)
+                        fndat.notevalue = SCD(cdptr + 1)
+                        fndat.noteflags = SCD(cdptr + 2)
                         ' The byte is scaled by 4, so 12 gives 48, the same as the short-rest
                         ' value 3 << 4.
-                        fndat.stalklen = GetByte(pptr1 + 2, 3) << 2
-                        fndat.cloffset = SCD(pptr1 + 3) >> 22 And &HF
-                        fndat.tpos = GetPos(pptr1 + 3 + qptr3) ' upward position
-                        fndat.bpos = GetPos(pptr1 + 4) ' downward position
+                        fndat.stalklen = GetByte(cdptr + 2, 3) << 2
+                        fndat.cloffset = SCD(cdptr + 3) >> 22 And &HF
+                        fndat.tpos = GetPos(cdptr + 3 + nties) ' upward position
+                        fndat.bpos = GetPos(cdptr + 4) ' downward position
                         ' Start outside the -32 to 31 range so the first counted tie replaces
                         ' both; they stay -99 and 99 if no tie has the field below 6.
                         fndat.tpos2 = -99
                         fndat.bpos2 = 99
-                        fndat.p1 = pptr1
-                        For qptr4 = 1 To qptr3
-                            pptr2 = pptr1 + 3 + qptr4
-                            ypos = GetPos(pptr2) ' downward positions
-                            If (GetInt(pptr2) >> 18 And &H7) < 6 Then
+                        fndat.p1 = cdptr
+                        For t = 1 To nties
+                            tieptr = cdptr + 3 + t
+                            ypos = GetPos(tieptr) ' downward positions
+                            If (GetInt(tieptr) >> 18 And &H7) < 6 Then
                                 If ypos > fndat.tpos2 Then fndat.tpos2 = ypos
                                 If ypos < fndat.bpos2 Then fndat.bpos2 = ypos
                             End If
-                            If ypos = pos Then fndat.q1 = pptr2
+                            If ypos = pos Then fndat.q1 = tieptr
                         Next
                     Else
                         ' Other stalk side
-                        fndat.p2 = pptr1
+                        fndat.p2 = cdptr
 
-                        For qptr4 = 1 To qptr3
-                            pptr2 = pptr1 + 3 + qptr4
-                            ypos = GetPos(pptr2) ' downward positions
-                            If ypos = pos Then fndat.q2 = pptr2
+                        For t = 1 To nties
+                            tieptr = cdptr + 3 + t
+                            ypos = GetPos(tieptr) ' downward positions
+                            If ypos = pos Then fndat.q2 = tieptr
                         Next
                     End If
                 End If
             End If
-            pptr1 = NextCode(pptr1)
+            cdptr = NextCode(cdptr)
         Loop
         Return fndat
     End Function
@@ -498,22 +498,22 @@ Partial Public Class ScoreType
       (ByVal slptr, ByVal st, ByVal pos, ByVal code)
         ' Return the pointer to the given code nearest to pos
         ' in slptr at st.  If slptr = EndOfScore, return 0
-        Dim mknotebol, dis, qq, i As Integer
+        Dim nearest, dis, dist, i As Integer
 
         If EndOfScore(slptr) Then Return 0
         i = slptr + 3
-        mknotebol = 0 : dis = &H1000
+        nearest = 0 : dis = &H1000
         Do Until SS(i) = "**"
             If SS(i) = code And GetByte(i, 2) = st Then
                 ' pos is scaled by 8 before comparing, so pos 2 is measured against 16; strict
                 ' less-than keeps the first of equally near codes.
-                qq = Abs(GetNibble(i + 1, 0) -
+                dist = Abs(GetNibble(i + 1, 0) -
                     (pos << 3))
-                If qq < dis Then dis = qq : mknotebol = i
+                If dist < dis Then dis = dist : nearest = i
             End If
             i = NextCode(i)
         Loop
-        Return mknotebol
+        Return nearest
     End Function
 
 End Class
