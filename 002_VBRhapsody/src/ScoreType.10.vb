@@ -132,8 +132,8 @@ Partial Public Class ScoreType
     End Function
     '------------------------------------------------------------------
 
-    Private Function ScanSlotForSpaceToAddNote(ByVal slptr, ByVal st, ByVal d, ByVal alt) As Boolean
-        'scan for an NC note at staff st with given duration and accidental
+    Private Function ScanSlotForSpaceToAddNote(ByVal slptr, ByVal st, ByVal downstalk, ByVal alt) As Boolean
+        'scan for an NC note at staff st with given stalk side and accidental
         'or the absence of at least one character
 
         Dim p As Integer, code As String
@@ -152,11 +152,11 @@ Partial Public Class ScoreType
                 If code = "CL" Or code = "KS" Then
                     Return False
                 End If
-                ' A d of 2 skips the duplicate check, so existing notes on the stave never block.
-                ' Otherwise bit 16 of the second word must match d, and bit 19 of the third word
-                ' must match alt.
-                If code = "NC" And d <> 2 Then
-                    If ((GetInt(p + 2) >> 16) And 1) = d And ((GetInt(p + 3) >> 19) And 1) = alt Then
+                ' A downstalk of 2 skips the duplicate check, so existing notes on the stave never
+                ' block. Otherwise bit 16 of the second word must match downstalk, and bit 19 of the
+                ' third word must match alt.
+                If code = "NC" And downstalk <> 2 Then
+                    If ((GetInt(p + 2) >> 16) And 1) = downstalk And ((GetInt(p + 3) >> 19) And 1) = alt Then
                         Return False 'note exists already
                     End If
                 End If
@@ -170,8 +170,8 @@ Partial Public Class ScoreType
     End Function
     '------------------------------------------------------------------
 
-    Function ScanSlotForOtherNote(ByVal slptr, ByVal st, ByVal d)
-        'scan slot for an NC or RS code at staff st that is not duration d
+    Function ScanSlotForOtherNote(ByVal slptr, ByVal st, ByVal downstalk)
+        'scan slot for an NC or RS code at staff st that is not on stalk side downstalk
         'returns pointer to found note (or zero if not found)
 
         Dim p As Integer, code As String
@@ -182,7 +182,7 @@ Partial Public Class ScoreType
         Do
             code = SS(p)
             If code = "NC" Then
-                If GetByte(p, 2) = st And ((GetInt(p + 2) And &H10000) <> 0) <> d Then
+                If GetByte(p, 2) = st And ((GetInt(p + 2) And &H10000) <> 0) <> downstalk Then
                     Return p
                 End If
             ElseIf code = "RS" Then
@@ -453,12 +453,12 @@ Partial Public Class ScoreType
         'scans all staves, finds the widest instrument name
         'returns relative to left barline
 
-        Dim p, slptr, staveno As Integer, namelabel As String
+        Dim p, slptr, lhflags As Integer, namelabel As String
         Dim namelength As Integer
         Dim stavename As String
 
         minlhindent = 0
-        staveno = 0
+        lhflags = 0
         p = 4
         ' Only blocks before the first **SY block are scanned, so stave blocks must come before
         ' system blocks.
@@ -468,7 +468,7 @@ Partial Public Class ScoreType
                 slptr = p + 2
                 ' The 3-bit field at bits 22-24 is ORed across all staves, so any stave can set a
                 ' bit for the whole score.
-                staveno = staveno Or ((GetInt(slptr + 1) >> 22) And 7)
+                lhflags = lhflags Or ((GetInt(slptr + 1) >> 22) And 7)
                 'stave length displacement
                 slptr += SCD(slptr)
                 'font
@@ -487,12 +487,12 @@ Partial Public Class ScoreType
 
 
         'next account for OT/-T on first stave (if negative, assume -T is used)
-        If staveno And 1 Then
-            staveno = staveno Or 2
+        If lhflags And 1 Then
+            lhflags = lhflags Or 2
         End If
-        staveno >>= 1
+        lhflags >>= 1
         'account for left barline at BL + 16
-        minlhindent = (minlhindent << 4) + 16 * staveno
+        minlhindent = (minlhindent << 4) + 16 * lhflags
 
     End Sub
     '---------------------------------------------------------------------------

@@ -3,8 +3,8 @@ Option Explicit On
 Imports System.Math
 Partial Public Class ScoreType
 	Public Sub ScanScoreForXY(ByVal x, ByVal y, ByVal fnum, ByRef slptr, ByRef stave, ByRef pos, ByRef CurXorg, ByRef CurYorg, ByRef code, ByRef slptr2, ByRef cdptr, ByRef xorg, ByRef yorg)
-		Dim localText As String
-		Dim stno, jj, curwidth, mnum, ybottom, xpos, xend, tempxorg, tempforce77, staveptr, sltptr, scno, lookahead, ii, bsplag As Integer
+		Dim edgecode As String
+		Dim stno, jj, curwidth, mnum, ybottom, xpos, xend, px, py, staveptr, sltptr, scno, lookahead, ii, bsplag As Integer
 		Dim st() As Integer
 		Dim dd As Long
 		Dim searching As Boolean
@@ -15,7 +15,7 @@ Partial Public Class ScoreType
 		Dim bestpos As Integer = 0
 		
 		'initialise
-		localText = ""
+		edgecode = ""
 		lookahead = 10
 		st = Nothing
 		searching = False
@@ -26,7 +26,7 @@ Partial Public Class ScoreType
 		scno = 0
 		stave = 0
 		bsplag = 0
-		Dim best_dx As Integer
+		Dim dy As Integer
 		Dim bestxorg As Integer
 		' The scan ends at the "****" block, or ten blocks after the first slot containing x, so a
 		' later match in the same system can still replace it.
@@ -64,16 +64,16 @@ Partial Public Class ScoreType
 												searching = True
 												CurYorg = st(ii)
 												stave = ii
-												best_dx = st(ii) - y
+												dy = st(ii) - y
 												If stavetype(ii) = 1 Then
 													' This rounds the distance from the stave top to the
 													' nearest step, symmetrically about zero: 6 pixels
 													' per step on type 1 staves, 8 otherwise. For
-													' example, best_dx = 10 gives 13 \ 6 = 2 on type 1,
+													' example, dy = 10 gives 13 \ 6 = 2 on type 1,
 													' and 14 \ 8 = 1 otherwise.
-													pos = Sign(best_dx) * (Abs(best_dx) + 3) \ 6
+													pos = Sign(dy) * (Abs(dy) + 3) \ 6
 												Else
-													pos = Sign(best_dx) * (Abs(best_dx) + 4) \ 8
+													pos = Sign(dy) * (Abs(dy) + 4) \ 8
 												End If
 											End If
 											' The next stave's top starts at this stave's bottom.
@@ -120,10 +120,10 @@ Partial Public Class ScoreType
 								Case "NC" 'skip notes belonging to different staffs
 								Case "PM", "PN"
 									yorg = st(GetByte(cdptr, 2)) 'this is sc from debug window
-									tempxorg = xorg + GetNibble(cdptr + 2, 1) ' this is player data xpos
-									tempforce77 = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 2, 0)) 'this is player data Ypos
+									px = xorg + GetNibble(cdptr + 2, 1) ' this is player data xpos
+									py = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 2, 0)) 'this is player data Ypos
 									' A hit must lie within 8 pixels on both axes.
-									If Abs(tempxorg - x) < 9 And Abs(tempforce77 - y) < 9 Then
+									If Abs(px - x) < 9 And Abs(py - y) < 9 Then
 										code = SS(cdptr)
 										slptr2 = slptr
 										stave = scno
@@ -132,9 +132,9 @@ Partial Public Class ScoreType
 									Else
 										' If the first head misses, the second offset (first plus
 										' second nibble pair) is tried and reported as "CP".
-										tempxorg = xorg + GetNibble(cdptr + 2, 1) + GetNibble(cdptr + 3, 1) 'this is player data xpos
-										tempforce77 = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 2, 0) + GetNibble(cdptr + 3, 0)) 'this is player data Ypos
-										If Abs(tempxorg - x) < 9 And Abs(tempforce77 - y) < 9 Then
+										px = xorg + GetNibble(cdptr + 2, 1) + GetNibble(cdptr + 3, 1) 'this is player data xpos
+										py = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 2, 0) + GetNibble(cdptr + 3, 0)) 'this is player data Ypos
+										If Abs(px - x) < 9 And Abs(py - y) < 9 Then
 											code = "CP"
 											slptr2 = slptr
 											stave = scno
@@ -144,9 +144,9 @@ Partial Public Class ScoreType
 									End If
 								Case "HP", "HQ"
 									yorg = st(GetByte(cdptr, 2)) 'this is sc from debug window
-									tempxorg = xorg + GetNibble(cdptr + 2, 1) ' this is player data xpos
-									tempforce77 = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 2, 0)) 'this is player data Ypos
-									If Abs(tempxorg - x) < 9 And Abs(tempforce77 - y) < 9 Then
+									px = xorg + GetNibble(cdptr + 2, 1) ' this is player data xpos
+									py = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 2, 0)) 'this is player data Ypos
+									If Abs(px - x) < 9 And Abs(py - y) < 9 Then
 										code = SS(cdptr)
 										slptr2 = slptr
 										stave = scno
@@ -155,13 +155,13 @@ Partial Public Class ScoreType
 									End If
 								Case "SB"
 									yorg = st(GetByte(cdptr, 2)) 'this is sc from debug window
-									tempxorg = xorg + GetNibble(cdptr + 1, 1) ' this is player data xpos
-									tempforce77 = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 1, 0)) 'this is player data Ypos
+									px = xorg + GetNibble(cdptr + 1, 1) ' this is player data xpos
+									py = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 1, 0)) 'this is player data Ypos
 									staveptr = FN_reduce(stavetype(scno), GetByte(cdptr + 2, 0))
-									If Abs(tempxorg - x) < 9 Then
+									If Abs(px - x) < 9 Then
 										' This tests two points, staveptr above and below the
 										' stored Y.
-										If Abs(tempforce77 - y + staveptr) < 9 Or Abs(tempforce77 - y - staveptr) < 9 Then
+										If Abs(py - y + staveptr) < 9 Or Abs(py - y - staveptr) < 9 Then
 											code = SS(cdptr)
 											slptr2 = slptr
 											stave = scno
@@ -178,12 +178,12 @@ Partial Public Class ScoreType
 							bestpos = pos
 							If pos < 2 And pos > -2 Then
 								If xend - x <= 16 Then
-									localText = "SWH"
+									edgecode = "SWH"
 								End If
 								' Assigned after "SWH", so "SFH" wins when both edges are within
 								' 16 pixels.
 								If CurXorg - x <= 16 And CurXorg - x >= 0 Then
-									localText = "SFH"
+									edgecode = "SFH"
 								End If
 								bestxorg = CurXorg
 							End If
@@ -200,7 +200,7 @@ Partial Public Class ScoreType
 		code = ""
 		CurXorg = bestxorg
 		' Direct hits exit earlier with their own code; otherwise code is only "", "SWH" or "SFH".
-		code = localText
+		code = edgecode
 	End Sub
 	
 	Public Sub ScanScoreForSlptr(ByVal fnum, ByVal slotptr, ByRef slwptr, ByRef slotnum)
@@ -242,13 +242,13 @@ Partial Public Class ScoreType
 		End If
 	End Function
 	Public Function ScanScoreForPointer(ByVal cptr) As Object
-		Dim bucks, xpos As Integer
-		bucks = 4
-		bucks = NextSlot(bucks)
+		Dim slptr, xpos As Integer
+		slptr = 4
+		slptr = NextSlot(slptr)
 		xpos = GetCsysLhindent(0)
-		Do While bucks < cptr And Not EndOfScore(bucks)
-			xpos = xpos + Slotwidth(bucks)
-			bucks = NextSlot(bucks)
+		Do While slptr < cptr And Not EndOfScore(slptr)
+			xpos = xpos + Slotwidth(slptr)
+			slptr = NextSlot(slptr)
 		Loop
 		ScanScoreForPointer = xpos
 	End Function

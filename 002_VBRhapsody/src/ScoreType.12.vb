@@ -7,7 +7,7 @@ Partial Public Class ScoreType
 	Private Sub ScanSlot(ByVal slptr As Object, ByVal st As Object, ByVal f As Object)
 		
 		Dim ptr As Integer
-		Dim sss As String
+		Dim code As String
 		
 		ptr = slptr + 3
 		
@@ -20,13 +20,13 @@ Partial Public Class ScoreType
 		
 		Do While Not EndOfCodes(ptr)
 			
-			sss = SS(ptr)
+			code = SS(ptr)
 			
 			' Time signatures apply whatever their stave, so this comes before the stave filter.
-			If sss = "TS" Then SetMicrobeatsForTimeSig(SCD(ptr + 1))
+			If code = "TS" Then SetMicrobeatsForTimeSig(SCD(ptr + 1))
 			
 			If GetByte(ptr, 2) = st Then
-				Select Case sss
+				Select Case code
 					Case "CL"
 						SetClef(st, GetByte(ptr + 1, 0))
 					Case "KS"
@@ -37,7 +37,7 @@ Partial Public Class ScoreType
 						obar_type = SCD(ptr + 1)
 					Case "NC"
 						If f = False Then GoTo nextcode
-						Dim jptr, k, j As Integer
+						Dim shiftidx, k, j As Integer
 						' The entry count is in the low 4 bits, so there are at most 15 entries.
 						For j = 1 To SCD(ptr + 3) And 15
 							' The low 6 bits give the position 0..63, which matches the AccSh
@@ -45,8 +45,8 @@ Partial Public Class ScoreType
 							k = SCD(ptr + 3 + j) And 63
 							' Bits 8-9 select the shift. A value of 0 leaves the position
 							' unchanged.
-							jptr = (SCD(ptr + 3 + j) >> 8) And 3
-							If jptr > 0 Then AccSh(1, st, k) = AccShift(jptr) + 16
+							shiftidx = (SCD(ptr + 3 + j) >> 8) And 3
+							If shiftidx > 0 Then AccSh(1, st, k) = AccShift(shiftidx) + 16
 						Next 
 				End Select
 			End If
@@ -195,25 +195,25 @@ nextcode:
 	
 	Private Function GetDefaultSysheight(ByVal selection As Object) As Object
 		
-		Dim ptr, j, gsh As Integer
+		Dim ptr, j, height As Integer
 		
 		ptr = 4
 		
 		j = 1
 		
-		gsh = 0
+		height = 0
 		
 		Do While SSSS(ptr) <> "**HD"
 			If SSSS(ptr) = "**ST" Then
 				If IsSelected(j, selection) Then
-					gsh = gsh + (GetNibble(ptr + 5, 0) + GetNibble(ptr + 5, 1))
+					height = height + (GetNibble(ptr + 5, 0) + GetNibble(ptr + 5, 1))
 				End If
 				j = j + 1
 			End If
 			ptr = NextBlock(ptr)
 		Loop 
 		
-		GetDefaultSysheight = gsh
+		GetDefaultSysheight = height
 		
 	End Function
 	
@@ -599,7 +599,7 @@ nextcode:
 		Dim hptr, j As Integer
 		Dim k As Integer
 		Dim tptr As Integer
-		Dim sss As String
+		Dim code As String
 		
 		hptr = 4
 		
@@ -637,8 +637,8 @@ nextcode:
 		
 		k = hptr + 3
 		Do While SS(k) <> "**"
-			sss = SS(k)
-			Select Case sss
+			code = SS(k)
+			Select Case code
 				Case "TL"
 					j = GetByte(k, 2) + 1
 					' Title numbers above 4 fold back into slot 1.

@@ -57,15 +57,14 @@ Partial Public Class ScoreType
         MDIWindow.SendPCNow(GetStaveData1(cst), GetStaveData2(cst)) ' update pc
     End Sub
     Public Function NRehearsalLetters() 'count the number of rehearsal letters in this score
-        Dim n, ncode, cptr As Integer
-        n = 4 : ncode = 0
-        Do Until EndOfScore(n)
-            If IsSlotBlock(n) Then
-                cptr = GetInt(n + 1)
-                ' Local cptr hides the cursor field, so counting never moves the cursor.
-                If cptr < 0 And (cptr >> 16 And 7) = 4 Then ncode += 1
+        Dim slptr, ncode, flags As Integer
+        slptr = 4 : ncode = 0
+        Do Until EndOfScore(slptr)
+            If IsSlotBlock(slptr) Then
+                flags = GetInt(slptr + 1)
+                If flags < 0 And (flags >> 16 And 7) = 4 Then ncode += 1
             End If
-            n = NextSlot(n)
+            slptr = NextSlot(slptr)
         Loop
         Return ncode
     End Function
@@ -75,14 +74,13 @@ Partial Public Class ScoreType
         Return ScanSlotForCode(n, 1, "RS") <> 0 'check for presence of an *RS code
     End Function
     Public Function AnnacrucisRest() 'the duration of the annacrucis rest
-        Dim n1 As Integer
-        ' Local cptr hides the cursor field.
-        Dim cptr As Object
-        n1 = NextSlot(4) 'first bar
-        cptr = ScanSlotForCode(n1, 1, "RS") 'check for presence of an *RS code
+        Dim slptr As Integer
+        Dim rsptr As Object
+        slptr = NextSlot(4) 'first bar
+        rsptr = ScanSlotForCode(slptr, 1, "RS") 'check for presence of an *RS code
         ' ScanSlotForCode gives 0 when the code is absent, so no *RS returns 0.
-        If cptr > 0 Then
-            Return CalculateNoteLength(SCD(cptr + 1))
+        If rsptr > 0 Then
+            Return CalculateNoteLength(SCD(rsptr + 1))
         End If
         Return 0
     End Function
@@ -300,7 +298,7 @@ Partial Public Class ScoreType
         ' F= 0 replace thise system only
         'f = 1 (2,3) : replace this and all subsequent systems with the same format,  return bulk data and draw pitches and figures
         ' f = 4: repaginate only
-        Dim st, fptr, addr, bulk, nsel, n, nptr As Integer
+        Dim st, fnum, fdptr, sdptr, nsel, n, nptr As Integer
         Dim bulkdata As Integer
         Dim pw, ph, tm, bm, lm, rm As Integer
 
@@ -308,30 +306,30 @@ Partial Public Class ScoreType
 
         If sysptr = 0 Then MsgBox("Place the sursor in the system you want to change") : Exit Sub
         st = SCD(7) ' number of staves
-        fptr = GetByte(sysptr + 1, 2) 'pointer to the current format
-        If fptr = 0 Then MsgBox("Linear format cannot be changed") : Exit Sub
+        fnum = GetByte(sysptr + 1, 2) 'number of the current format
+        If fnum = 0 Then MsgBox("Linear format cannot be changed") : Exit Sub
         'set the initial values of the clefs and key signatures
         For n = 1 To st
             clef(n) = &HFF01 : key(0, n) = &HFF08
         Next n
         SetClefKeyParameters(4, sysptr)
         SetStaveHeights()
-        addr = GetFormatDataPtr(fptr) 'pointer to the start of the system format
-        bulk = ScanSlotForCode(sysptr, -1, "SD") 'pointer to start of system data
-        nsel = SCD(addr + 2) 'the current selection and paragraph bits
+        fdptr = GetFormatDataPtr(fnum) 'pointer to the start of the system format
+        sdptr = ScanSlotForCode(sysptr, -1, "SD") 'pointer to start of system data
+        nsel = SCD(fdptr + 2) 'the current selection and paragraph bits
         ' Replaces only bits 16-23. For example, nsel &H12345678 with pf &H9A gives &H129A5678.
         If pf > 0 Then nsel = nsel And &HFF00FFFF Or pf << 16 'new paragraph bits
-        pw = SCD(addr + 5) 'page width
-        ph = SCD(addr + 6) 'page height
-        tm = SCD(addr + 7) 'top margin
-        bm = SCD(addr + 8) 'bottom margin
-        lm = SCD(addr + 9) 'left margin
-        rm = SCD(addr + 10) 'right margin
-        vtindent = SCD(bulk + 4) 'vertical text indent
-        If sel = 0 Then sel = GetLong(bulk + 5) ' no *HS modifier
+        pw = SCD(fdptr + 5) 'page width
+        ph = SCD(fdptr + 6) 'page height
+        tm = SCD(fdptr + 7) 'top margin
+        bm = SCD(fdptr + 8) 'bottom margin
+        lm = SCD(fdptr + 9) 'left margin
+        rm = SCD(fdptr + 10) 'right margin
+        vtindent = SCD(sdptr + 4) 'vertical text indent
+        If sel = 0 Then sel = GetLong(sdptr + 5) ' no *HS modifier
         ' Only lengths 1 to 599 are rejected; 0 or less passes through.
         If syslen > 0 And syslen < 600 Then MsgBox("Left and right indents are too large.") : Exit Sub
-        oldsysptr = NextSystemPtr(sysptr, fptr) 'establish whether this is the top system
+        oldsysptr = NextSystemPtr(sysptr, fnum) 'establish whether this is the top system
         MDIWindow.ProgressBar1.Show()
         MDIWindow.ProgressBar1.Value = 50
         MDIWindow.Cursor = Cursors.WaitCursor
@@ -339,19 +337,19 @@ Partial Public Class ScoreType
         Select Case f
             Case 0 'remove current system and replace it with a new one
                 bulkdata = RemoveSystem(sysptr, True)
-                nptr = InsertSystemBlock(sysptr, fptr, nsel, sel, lhindent, syslen, bulkdata, 0) 'Add stored bulk data, no redraw
+                nptr = InsertSystemBlock(sysptr, fnum, nsel, sel, lhindent, syslen, bulkdata, 0) 'Add stored bulk data, no redraw
             Case 1, 2, 3 'insert the current and all subsequent systems with the same format number (except when blank to hide the edit fields)
-                bulkdata = RemoveFormat(fptr, sysptr, True, False) 'change format block - don't remove the fields
-                nptr = InsertSystemBlock(sysptr, fptr, nsel, sel, lhindent, syslen, bulkdata, f) 'Add stored bulk data;  redraw
+                bulkdata = RemoveFormat(fnum, sysptr, True, False) 'change format block - don't remove the fields
+                nptr = InsertSystemBlock(sysptr, fnum, nsel, sel, lhindent, syslen, bulkdata, f) 'Add stored bulk data;  redraw
                 Do Until SSSS(nptr) = "****"
                     MDIWindow.ProgressBar1.Value = (100 * nptr) / (SCD.Length)
                     ' Each later system is treated as not the top system.
                     oldsysptr = 0
-                    nptr = InsertSystemBlock(nptr, fptr, nsel, sel, lhindent, syslen, 0, 1)
+                    nptr = InsertSystemBlock(nptr, fnum, nsel, sel, lhindent, syslen, 0, 1)
                 Loop
-                RepaginateScore(sysptr, fptr, ph, tm, bm) ' change the systems spacing
+                RepaginateScore(sysptr, fnum, ph, tm, bm) ' change the systems spacing
             Case 4
-                RepaginateScore(sysptr, fptr, ph, tm, bm)
+                RepaginateScore(sysptr, fnum, ph, tm, bm)
         End Select
         MDIWindow.Cursor = Cursors.Default
         MDIWindow.ProgressBar1.Hide()
