@@ -4,16 +4,16 @@ Partial Public Class ScoreType
 	
     Private Sub RepaginateScore(ByVal sptr As Object, ByVal fn As Object, ByVal pagelen As Object, ByVal tmargin As Object, ByVal bmargin As Object)
 		Dim available As Integer
-		Dim breakwidth As Integer
+		Dim vpos As Integer
 		Dim itemfound As Boolean
 		Dim nextpage As Integer
 		Dim warning As Boolean
-		Dim slptr, sptr2, sptr3, FDslot, slotcount, sysht, nitems, inc, itempos As Integer
+		Dim slptr, sptr2, sptr3, sdptr, totalht, sysht, nitems, inc, itempos As Integer
 		
 		slptr = 4 'Ptr to first system
 		slptr = NextSystemPtr(slptr, fn) 'Ptr to 1st system
 		nextpage = 0
-		breakwidth = tmargin + 200
+		vpos = tmargin + 200
 		available = pagelen - bmargin
 		itemfound = False
 		
@@ -23,24 +23,24 @@ Partial Public Class ScoreType
 		' placement resumes after them.
 		While slptr <= sptr And StrComp(SSSS(slptr), "****") <> 0
 			My.Forms.MDIWindow.ProgressBar1.Value = 100 * slptr / SCD.Length
-			FDslot = ScanSlotForCode(slptr, -1, "SD")
+			sdptr = ScanSlotForCode(slptr, -1, "SD")
 			' The SD word at offset 4 holds the system's vertical position, so position plus
 			' height gives its page. E.g. pagelen 1000, position 1850 and height 120 give
-			' breakwidth 1970, nextpage 1 and available 2000 minus bmargin.
-			breakwidth = SCD(FDslot + 4) + GetSysHeight(slptr, 0)
-			nextpage = breakwidth \ pagelen
+			' vpos 1970, nextpage 1 and available 2000 minus bmargin.
+			vpos = SCD(sdptr + 4) + GetSysHeight(slptr, 0)
+			nextpage = vpos \ pagelen
 			available = ((nextpage + 1) * pagelen) - bmargin
 			itemfound = False
 			slptr = NextSystemPtr(slptr, fn) 'next system
 		End While
 		
 		'Test here for system oversize error
-		If (available - breakwidth < GetSysHeight(slptr, 0)) Then
+		If (available - vpos < GetSysHeight(slptr, 0)) Then
 			' The space left below the last kept system is too small for the next one, so
 			' placement starts on a fresh page.
 			nextpage = nextpage + 1
 			itemfound = True
-			breakwidth = (nextpage * pagelen) + tmargin
+			vpos = (nextpage * pagelen) + tmargin
 			available = ((nextpage * pagelen) + pagelen) - bmargin
 		End If
 		
@@ -52,19 +52,19 @@ Partial Public Class ScoreType
 			'Scan all systems on this page and stop if
 			'we reach max.
 			'Calculate space available
-			sysht = available - breakwidth
+			sysht = available - vpos
 			sptr2 = slptr
-			slotcount = 0
+			totalht = 0
 			nitems = 0
 			Do 
 				inc = GetSysHeight(sptr2, 0)
-				slotcount = slotcount + inc
+				totalht = totalht + inc
 				nitems = nitems + 1
 				sptr2 = NextSystemPtr(sptr2, fn)
-			Loop Until slotcount > sysht Or StrComp(SSSS(sptr2), "****") = 0
+			Loop Until totalht > sysht Or StrComp(SSSS(sptr2), "****") = 0
 			' The system that overflowed is taken back, so only systems that fit go on this page.
-			If slotcount > sysht Then
-				slotcount = slotcount - inc
+			If totalht > sysht Then
+				totalht = totalht - inc
 				nitems = nitems - 1
 			End If
 			' When no system fits, one is placed anyway and the final message is raised. After a
@@ -72,12 +72,12 @@ Partial Public Class ScoreType
 			' meets the bottom margin.
 			If nitems < 1 Then
 				nitems = 1
-				slotcount = sysht
+				totalht = sysht
 				warning = True
 				If itemfound Then 'thisone
-					breakwidth = (nextpage * pagelen) + tmargin
+					vpos = (nextpage * pagelen) + tmargin
 				Else
-					breakwidth = ((nextpage + 1) * pagelen) - bmargin - inc
+					vpos = ((nextpage + 1) * pagelen) - bmargin - inc
 				End If
 				
 			End If
@@ -85,28 +85,28 @@ Partial Public Class ScoreType
 			If nitems > 0 Then
 				
 				'Use available space for remaining systems
-				inc = slotcount \ nitems
+				inc = totalht \ nitems
 				' Leftover height is shared evenly among sptr3 + 1 gaps, using the average system
 				' height. E.g. sysht 900 and three systems totalling 750 give inc 250, sptr3 3 and
 				' avgsys (900 - 750) \ 4 = 37 above each system. A forced oversize system gets inc
 				' = sysht and avgsys 0.
 				sptr3 = sysht \ inc
-				slotcount = sptr3 * inc
+				totalht = sptr3 * inc
 				Dim avgsys As Integer
-				avgsys = (sysht - slotcount) \ (sptr3 + 1) 'spare space left now
+				avgsys = (sysht - totalht) \ (sptr3 + 1) 'spare space left now
 				
 				For itempos = 1 To nitems
-					breakwidth = breakwidth + avgsys
+					vpos = vpos + avgsys
 					
-					FDslot = ScanSlotForCode(slptr, -1, "SD")
-					PutInteger(FDslot + 4, breakwidth)
-					breakwidth = breakwidth + GetSysHeight(slptr, 0)
+					sdptr = ScanSlotForCode(slptr, -1, "SD")
+					PutInteger(sdptr + 4, vpos)
+					vpos = vpos + GetSysHeight(slptr, 0)
 					slptr = NextSystemPtr(slptr, fn) 'next system
 				Next itempos
 			End If
 			nextpage = nextpage + 1
 			itemfound = True
-			breakwidth = (nextpage * pagelen) + tmargin
+			vpos = (nextpage * pagelen) + tmargin
 			available = ((nextpage * pagelen) + pagelen) - bmargin
 		Loop
 		
@@ -169,18 +169,18 @@ Partial Public Class ScoreType
         Loop
     End Sub
     Private Function InsertSystemBlock(ByVal slptr As Object, ByVal fn As Object, ByVal f_para As Object, ByVal f_sel As Object, ByVal lhindent As Object, ByVal syslen As Object, ByVal FDbklen As Object, ByVal f As Object) As Object
-        Dim tright_i, staveheight, barClefWidth, sigwidth As Integer
-        Dim i, tindex, ptr, FDptr, nstaves, kensig, KSwidth As Integer
+        Dim clefwidth, staveheight, blklen, sigwidth As Integer
+        Dim i, sdptr, ptr, FDptr, nstaves, ks, KSwidth As Integer
         nstaves = SCD(7)
         ' The block is 3 header words plus an SD slot of 8 + nstaves words, followed by FDbklen
         ' words copied from Bk.
-        barClefWidth = 10 + nstaves + 1 + FDbklen
+        blklen = 10 + nstaves + 1 + FDbklen
 
         'Make space for block
-        MoveData(slptr, barClefWidth)
+        MoveData(slptr, blklen)
         'Make the header
         PutInteger(slptr, CodeNumber("**SY"))
-        PutNibble(slptr + 1, 0, barClefWidth)
+        PutNibble(slptr + 1, 0, blklen)
         ' An "OB" type of 4 or 6 at the end of the previous system sets bit 8 here, which widens
         ' the header by 48 below.
         If obar_type = 4 Or obar_type = 6 Then
@@ -188,12 +188,12 @@ Partial Public Class ScoreType
         End If
         PutNibble(slptr + 1, 1, fn Or 1792)
         PutInteger(slptr + 2, &H10S) 'width = 16
-        tindex = slptr + 3
-        PutInteger(tindex, CodeByte("SD", 0, 7 + nstaves + 1))
-        PutInteger(tindex + 1, bar_type)
-        PutInteger(tindex + 2, 0)
-        PutLong(tindex + 5, f_sel)
-        tright_i = 0
+        sdptr = slptr + 3
+        PutInteger(sdptr, CodeByte("SD", 0, 7 + nstaves + 1))
+        PutInteger(sdptr + 1, bar_type)
+        PutInteger(sdptr + 2, 0)
+        PutLong(sdptr + 5, f_sel)
+        clefwidth = 0
         KSwidth = 0
         staveheight = 0
         For i = 1 To nstaves
@@ -202,26 +202,26 @@ Partial Public Class ScoreType
                 ' stored for every stave.
                 staveheight = staveheight + (stavetop(i) + stavebot(i))
             End If
-            PutNibble(tindex + 6 + i, 0, stavetop(i))
-            PutNibble(tindex + 6 + i, 1, stavebot(i))
+            PutNibble(sdptr + 6 + i, 0, stavetop(i))
+            PutNibble(sdptr + 6 + i, 1, stavebot(i))
 
             ' A clef whose high byte is not &HFF reserves 56 for all staves. The key signature
             ' reserves the widest width found across staves.
             If (clef(i) And &HFF00) <> (&HFF00) Then
-                tright_i = 56
+                clefwidth = 56
             End If
             If (key(0, i) And &HFF00) <> (&HFF00) Then
-                kensig = key(0, i) And &HFF
-                sigwidth = KeySigWidth(kensig)
+                ks = key(0, i) And &HFF
+                sigwidth = KeySigWidth(ks)
                 If KSwidth < sigwidth Then KSwidth = sigwidth
             End If
 
         Next i
 
-        ptr = tindex + 7 + nstaves
+        ptr = sdptr + 7 + nstaves
         PutInteger(ptr, 0) 'no objects present
         'Adjust barline and clef widths
-        Increment(slptr + 2, tright_i + KSwidth + 16)
+        Increment(slptr + 2, clefwidth + KSwidth + 16)
         If (bar_type And 8) Then
             PutByte(slptr + 2, 0, GetByte(slptr + 2, 0) + 48)
         End If
@@ -229,7 +229,7 @@ Partial Public Class ScoreType
         PutByte(slptr + 2, 1, GetByte(slptr + 2, 0) - 16)
         'Calculate place to put FD block if any
 
-        FDptr = tindex + GetByte(tindex, 3)
+        FDptr = sdptr + GetByte(sdptr, 3)
         If FDbklen > 0 Then
             For i = 0 To FDbklen - 1
                 PutInteger(FDptr + i, Bk(i))
@@ -244,7 +244,7 @@ Partial Public Class ScoreType
         sptr = ReconstructSystemBlock(slptr, lhindent, syslen, f_para, f)
         ' The vertical position goes into the SD word at offset 4, which RepaginateScore later
         ' reads and rewrites.
-        PutInteger(tindex + 4, vtindent)
+        PutInteger(sdptr + 4, vtindent)
         vtindent = vtindent + staveheight
         SetClefKeyParameters(slptr, sptr)
         Return sptr
@@ -305,10 +305,10 @@ Partial Public Class ScoreType
         Dim complen As Integer
         complen = limit(f_para >> 16 And &HFF, 50, 150)
         optimal_length = (optimal_length * complen) \ 100
-        Dim slcount As Integer
-        slcount = ScanSlotForCode(slptr, -1, "SD")
+        Dim sdptr As Integer
+        sdptr = ScanSlotForCode(slptr, -1, "SD")
         Dim selection As Long
-        selection = GetLong(slcount + 5)
+        selection = GetLong(sdptr + 5)
         'FD is at root of slotcode.  Objects are indexed from this slot
 
         Dim sxtra As Integer
@@ -317,19 +317,19 @@ Partial Public Class ScoreType
 
         sxtra = 0
 
-        Dim slot, slwidth, fright, pslwidth, lbarpt As Integer
-        Dim optibar, forwardbar, prevwidth, barindex As Integer
+        Dim slot, slwidth, fright, pbarpt, lbarpt As Integer
+        Dim optibar, forwardbar, cutptr, barindex As Integer
         Dim pre As Integer
-        Dim barcount, bkptr, barstate As Integer
+        Dim obptr, bkptr, barstate As Integer
         Dim bigbar, bkidx As Integer
 
         slot = slptr
         barstate = 0
         pre = 0
         sysfirst = 1
-        prevwidth = 0
+        cutptr = 0
         thisone = False
-        pslwidth = 0
+        pbarpt = 0
         lbarpt = 0
         Do
             If slot = slptr Then
@@ -357,16 +357,16 @@ Partial Public Class ScoreType
                     If IsBarline(slot) And ((sysfirst > 0) Or (pre > 0)) Then notableitem = IsBarEmpty(slot, selection)
                     If Not notableitem Then
                         enbk = enbk + 1
-                        barcount = ScanSlotForCode(slot, -1, "OB")
-                        If barcount <> 0 Then barcount = SCD(barcount + 1)
-                        If (barcount > 0 And barcount < 10) Or IsBarline(slot) Then
+                        obptr = ScanSlotForCode(slot, -1, "OB")
+                        If obptr <> 0 Then obptr = SCD(obptr + 1)
+                        If (obptr > 0 And obptr < 10) Or IsBarline(slot) Then
                             If f = 1 Then
                                 barstate = 1
                             End If
                             If f = 2 And barstate = 1 Then
                                 barstate = 2
                             End If
-                            pslwidth = lbarpt
+                            pbarpt = lbarpt
                             lbarpt = slot 'save pointer to previous barline
                             forwardbar = barindex 'save position of previous barline in table
                             barindex = enbk 'save position of this barline in table
@@ -409,13 +409,13 @@ Partial Public Class ScoreType
                 Case 0
                     thisone = slot >= oldsysptr '  stop once past first bar and quit all formatting
                     If thisone Then
-                        prevwidth = lbarpt
+                        cutptr = lbarpt
                         optibar = barindex
                     End If
                 Case 1
                     thisone = (barstate = 1 And sxtra >= optimal_length)
                     If thisone Then
-                        prevwidth = lbarpt
+                        cutptr = lbarpt
                         optibar = barindex
                     End If
                 Case 2
@@ -424,17 +424,17 @@ Partial Public Class ScoreType
                     End If
                     thisone = (barstate = 2)
                     If thisone Then
-                        prevwidth = lbarpt
+                        cutptr = lbarpt
                         optibar = barindex
                     End If
                 Case 3
                     thisone = slot >= oldsysptr
                     If thisone Then
-                        If pslwidth > 0 Then
-                            prevwidth = pslwidth
+                        If pbarpt > 0 Then
+                            cutptr = pbarpt
                             optibar = forwardbar
                         Else
-                            prevwidth = lbarpt
+                            cutptr = lbarpt
                             optibar = barindex
                             FormatWarning = FormatWarning Or 4
                         End If
@@ -443,7 +443,7 @@ Partial Public Class ScoreType
             ' The end block always stops the scan, so the loop ends even when no rule matches.
             If StrComp(SSSS(slot), "****") = 0 Then
                 thisone = True
-                prevwidth = slot
+                cutptr = slot
                 optibar = enbk
             End If
 
@@ -451,22 +451,22 @@ Partial Public Class ScoreType
                 slot = NextSlot(slot) 'Slot
             End If
         Loop Until thisone
-        ' prevwidth is a slot pointer, and 0 means no bar was recorded.
-        If prevwidth = 0 Then 'next bar not found, paginate everything
-            prevwidth = PreviousBlock(slot) 'back up to previous slot
+        ' 0 means no bar was recorded.
+        If cutptr = 0 Then 'next bar not found, paginate everything
+            cutptr = PreviousBlock(slot) 'back up to previous slot
             optibar = enbk
         End If
         PutBkByte(optibar, 2, 0)
         ' chop data at this point
-        If StrComp(SSSS(prevwidth), "****") <> 0 Then
-            If IsBarline(prevwidth) Then
-                bar_type = GetNibble(prevwidth + 1, 1) And 4095S
+        If StrComp(SSSS(cutptr), "****") <> 0 Then
+            If IsBarline(cutptr) Then
+                bar_type = GetNibble(cutptr + 1, 1) And 4095S
             Else
                 bar_type = 0
             End If
-            barcount = ScanSlotForCode(prevwidth, -1, "OB")
-            If barcount > 0 Then
-                obar_type = SCD(barcount + 1)
+            obptr = ScanSlotForCode(cutptr, -1, "OB")
+            If obptr > 0 Then
+                obar_type = SCD(obptr + 1)
             Else
                 obar_type = 0
             End If
@@ -477,14 +477,14 @@ Partial Public Class ScoreType
                 'stuff extra width into the preceding slot to make room in case of system elongation
                 PutBkByte(optibar, 0, GetBkByte(optibar, 1)) ' move bar width to screen width
             End If
-            prevwidth = NextBlock(prevwidth)
+            cutptr = NextBlock(cutptr)
         End If
         'Fix Hindent
         sxtra = 0
         For bkidx = 0 To optibar
             sxtra = sxtra + GetBkByte(bkidx, 0)
         Next bkidx
-        PutInteger(slcount + 3, lhindent)
+        PutInteger(sdptr + 3, lhindent)
         leading = syslen - sxtra
         ' More than three times the content width left over is not stretched, and bit 1 of
         ' FormatWarning flags it. E.g. syslen 1000 with content 200 leaves 800, which is over 600.
@@ -494,13 +494,13 @@ Partial Public Class ScoreType
         End If
         'Reserve space for system header
         skip = SCD(7)
-        bkptr = slcount + 7 + skip
+        bkptr = sdptr + 7 + skip
         ' pre now holds how many table words to add beyond the count already stored. The system
         ' length, SD length and returned pointer all move by that amount.
         pre = (optibar + 1) - GetNibble(bkptr, 0)
         MoveData(bkptr, pre)
-        prevwidth = prevwidth + pre
-        PutByte(slcount, 3, GetByte(slcount, 3) + pre)
+        cutptr = cutptr + pre
+        PutByte(sdptr, 3, GetByte(sdptr, 3) + pre)
         PutNibble(slptr + 1, 0, GetNibble(slptr + 1, 0) + pre)
         PutInteger(bkptr, optibar + 1)
         bkptr = bkptr + 1
@@ -512,7 +512,7 @@ Partial Public Class ScoreType
         '*************************Leading******************************************************
 
         If leading = 0 Then
-            ReconstructSystemBlock = prevwidth
+            ReconstructSystemBlock = cutptr
             Exit Function
         End If
         Dim rnd As New Random
@@ -548,7 +548,7 @@ Partial Public Class ScoreType
             FormatWarning = FormatWarning Or 1
         End If
         If nleading = 0 And leading < 0 Then FormatWarning = FormatWarning Or 2
-        ReconstructSystemBlock = prevwidth
+        ReconstructSystemBlock = cutptr
         Exit Function
     End Function
 	

@@ -7,7 +7,7 @@ Partial Public Class ScoreType
 
   Public Function InsertClef(ByVal action, ByVal newclef, ByVal slptr, ByVal f) As Object
 
-    Dim nuclef, oldclef, nudirection As Integer
+    Dim clptr, oldclef, prevclef As Integer
     Dim flag As Boolean
 
 
@@ -26,7 +26,7 @@ Partial Public Class ScoreType
     ' The low byte is the clef in force at slptr. The next byte holds the clef it replaced, which
     ' Delete restores.
     oldclef = clef(cst) And &HFF
-    nudirection = (clef(cst) >> 8) And &HFF
+    prevclef = (clef(cst) >> 8) And &HFF
 
     If action = "Next" Then
 
@@ -48,18 +48,18 @@ Partial Public Class ScoreType
 
       Case "At"
 
-        nuclef = ScanSlotForCode(slptr, cst, "CL")
+        clptr = ScanSlotForCode(slptr, cst, "CL")
 
-        If nuclef Then
+        If clptr Then
 
           ' Only byte 0 is replaced, so the recorded previous clef survives.
-          PutByte(nuclef + 1, 0, newclef)
+          PutByte(clptr + 1, 0, newclef)
 
         Else
 
-          nuclef = ScanSlotForCode(slptr, cst, "")
+          clptr = ScanSlotForCode(slptr, cst, "")
 
-          If nuclef = 0 Then
+          If clptr = 0 Then
 
             NewDoubletCode(slptr, cst, "CL", newclef Or (oldclef << 8))
 
@@ -95,13 +95,13 @@ Partial Public Class ScoreType
         ' on entry, current slot (cptr) is known to contain a clef (ScanSlot...)
         ' so get rid of it and all is well.
 
-        nuclef = ScanSlotForCode(slptr, cst, "CL")
-        If nuclef = 0 Then
+        clptr = ScanSlotForCode(slptr, cst, "CL")
+        If clptr = 0 Then
           Beep()
           Return False
         Else
-          DeleteCode(slptr, nuclef)
-          newclef = nudirection
+          DeleteCode(slptr, clptr)
+          newclef = prevclef
 
         End If
 
@@ -120,11 +120,11 @@ Partial Public Class ScoreType
 
   Private Sub ChangeClef(ByVal slptr, ByVal st, ByVal newclef, ByVal oldclef, ByVal flag)
     Dim clef_ptr As Integer
-    Dim ClefOffset As Integer
+    Dim offsetdiff As Integer
 
     ' Adding the offset difference keeps pos - ClefOffset constant, so the notes keep their
     ' sounding pitch under the new clef.
-    ClefOffset = Me.ClefOffset(newclef) - Me.ClefOffset(oldclef)
+    offsetdiff = ClefOffset(newclef) - ClefOffset(oldclef)
 
     Do
 
@@ -132,10 +132,10 @@ Partial Public Class ScoreType
       If flag Then
         SND = GetShortNoteData(slptr, st, 0, 0, 0)
         If (SND.p1 <> 0) Then
-          ShiftNote(SND.p1, ClefOffset)
+          ShiftNote(SND.p1, offsetdiff)
         End If
         If (SND.p2 <> 0) Then
-          ShiftNote(SND.p2, ClefOffset)
+          ShiftNote(SND.p2, offsetdiff)
         End If
       End If
 
@@ -185,7 +185,7 @@ Partial Public Class ScoreType
 
   Public Function InsertKeySig(ByVal action, ByVal newkey, ByVal slptr, ByVal f) As Object
 
-    Dim nukey, oldkey, nudirection As Integer
+    Dim ksptr, oldkey, prevkey As Integer
     Dim flag As Boolean
 
     If slptr = 0 Then
@@ -201,7 +201,7 @@ Partial Public Class ScoreType
     ScanScoreUpto(slptr, cst, 0)
 
     oldkey = key(0, cst) And &HFF
-    nudirection = (key(0, cst) >> 8) And &HFF
+    prevkey = (key(0, cst) >> 8) And &HFF
 
     If action = "Next" Then
 
@@ -223,13 +223,13 @@ Partial Public Class ScoreType
 
       Case "At"
 
-        nukey = ScanSlotForCode(slptr, cst, "KS")
+        ksptr = ScanSlotForCode(slptr, cst, "KS")
 
-        If nukey Then
-          PutByte(nukey + 1, 0, newkey)
+        If ksptr Then
+          PutByte(ksptr + 1, 0, newkey)
         Else
-          nukey = ScanSlotForCode(slptr, cst, "")
-          If nukey = 0 Then
+          ksptr = ScanSlotForCode(slptr, cst, "")
+          If ksptr = 0 Then
             NewDoubletCode(slptr, cst, "KS", newkey Or (oldkey << 8))
           Else
             Beep()
@@ -258,13 +258,13 @@ Partial Public Class ScoreType
         ' on entry, current slot (cptr) is known to contain a Key Signature (ScanSlot...)
         ' so get rid of it and all is well.
 
-        nukey = ScanSlotForCode(slptr, cst, "KS")
-        If nukey = 0 Then
+        ksptr = ScanSlotForCode(slptr, cst, "KS")
+        If ksptr = 0 Then
           Beep()
           Return False
         Else
-          DeleteCode(slptr, nukey)
-          newkey = nudirection
+          DeleteCode(slptr, ksptr)
+          newkey = prevkey
 
         End If
 
@@ -305,7 +305,7 @@ Partial Public Class ScoreType
   End Sub
 
   Private Sub ChangeKey(ByVal slptr, ByVal st, ByVal newkey, ByVal oldkey, ByVal flag)
-    Dim nukey, lastptr, stptr, k As Integer
+    Dim ksptr, lastptr, stptr, k As Integer
 
     stptr = NextSlot(slptr)
 
@@ -318,21 +318,21 @@ Partial Public Class ScoreType
 
       slptr = NextSlot(slptr)
 
-      ' Only "**SL" slots are checked, and nukey stays 0 across the others.
+      ' Only "**SL" slots are checked, and ksptr stays 0 across the others.
       If SSSS(slptr) = "**SL" Then
 
-        nukey = ScanSlotForCode(slptr, st, "KS")
+        ksptr = ScanSlotForCode(slptr, st, "KS")
 
 
-        If nukey Then
+        If ksptr Then
 
 
           lastptr = slptr
-          k = GetByte(nukey + 1, 0)
+          k = GetByte(ksptr + 1, 0)
 
           If k = newkey Then
 
-            DeleteCode(slptr, nukey)
+            DeleteCode(slptr, ksptr)
 
             TidySlot(slptr, -1, 0)
 
@@ -342,7 +342,7 @@ Partial Public Class ScoreType
 
 
           Else
-            PutByte(nukey + 1, 1, newkey)
+            PutByte(ksptr + 1, 1, newkey)
           End If
 
         End If
@@ -350,7 +350,7 @@ Partial Public Class ScoreType
       End If
 
 
-    Loop Until (nukey > 0) Or EndOfScore(slptr)
+    Loop Until (ksptr > 0) Or EndOfScore(slptr)
 
     ' Without a later key signature, the transposition runs to the last slot scanned.
     If lastptr = -1 Then lastptr = slptr
@@ -519,7 +519,7 @@ Partial Public Class ScoreType
   End Function
 
   Private Function CalcBasicPitch(ByVal pos, ByVal clef)
-    Dim note, octave, lap As Integer
+    Dim note, octave, semitone As Integer
 
     ' The +35 keeps note non-negative while pos - ClefOffset(clef) is at least -35; \ and Mod
     ' truncate toward zero, so a negative value would give the wrong step and octave.
@@ -527,17 +527,17 @@ Partial Public Class ScoreType
     octave = note \ 7
     note = note Mod 7
     ' Steps 0 to 6 map to semitones 0, 2, 4, 5, 7, 9, 11 by doubling and taking one off from step
-    ' 3 up. For example, note 45 gives octave 6 and step 3, so lap is 6 - 1 = 5 and the result is
-    ' 77.
-    lap = note << 1
+    ' 3 up. For example, note 45 gives octave 6 and step 3, so semitone is 6 - 1 = 5 and the
+    ' result is 77.
+    semitone = note << 1
 
-    If lap > 4 Then
-      lap -= 1
+    If semitone > 4 Then
+      semitone -= 1
     End If
 
-    lap = lap + 12 * octave
+    semitone = semitone + 12 * octave
 
-    Return lap
+    Return semitone
 
   End Function
 

@@ -4,19 +4,19 @@ Partial Public Class ScoreType
     '                               Time signatures
 
     Public Function InsertTimesig(ByVal action, ByVal timesig, ByVal slptr)
-        Dim ts As Integer, n As String, code As Integer, flag1 As Boolean
+        Dim ts As Integer, n As String, tsptr As Integer, flag1 As Boolean
 
         If slptr = 0 Then Beep() : Return False
         ' Element 0 goes in bits 0-7 and element 1 in bits 8-15. For example, {3, 4} gives 3 +
         ' 1024 = 1027.
         ts = timesig(0) + (timesig(1) << 8)
 
-        code = ScanSlotForCode(slptr, -1, "TS")
+        tsptr = ScanSlotForCode(slptr, -1, "TS")
 
         Select Case action
             Case "At"
-                If code <> 0 Then
-                    PutInteger(code + 1, ts)
+                If tsptr <> 0 Then
+                    PutInteger(tsptr + 1, ts)
                     SetMicrobeatsForTimeSig(ts)
 
                 Else
@@ -54,8 +54,8 @@ Partial Public Class ScoreType
                 If flag1 Then cptr = slptr
 
             Case "Delete"
-                If code <> 0 Then
-                    DeleteCode(slptr, code)
+                If tsptr <> 0 Then
+                    DeleteCode(slptr, tsptr)
                     SetMicrobeats(slptr)
 
                 Else : Beep() : Return False
@@ -97,14 +97,14 @@ Partial Public Class ScoreType
     ' ********************************************************************************************
     '                                 Tempo, volume and exp changes ********************************************************************************************
 
-    Public Function InsertTempVolExp(ByVal action, ByVal code, ByVal cptr, ByVal data, ByVal beats, ByVal flag, ByVal shiftkey)
+    Public Function InsertTempVolExp(ByVal action, ByVal code, ByVal slptr, ByVal data, ByVal beats, ByVal flag, ByVal shiftkey)
 
         Dim n As Integer, ptr As Integer, st As Integer
 
-        If cptr = 0 Then Beep() : Return False
+        If slptr = 0 Then Beep() : Return False
         ' Holding shift stores the change with zero beats.
         If shiftkey Then beats = 0
-        ptr = cptr
+        ptr = slptr
         st = 0
         ' Only a "VO" change without flag is tied to the current staff. All other codes use staff
         ' 0.
@@ -139,12 +139,12 @@ Partial Public Class ScoreType
     ' ********************************************************************************************
     '                                 Voice changes ********************************************************************************************
 
-    Public Function InsertVoiceChange(ByVal action, ByVal cptr, ByVal stdata2, ByVal instrumentname) As Object
+    Public Function InsertVoiceChange(ByVal action, ByVal slptr, ByVal stdata2, ByVal instrumentname) As Object
 
         Dim st As Integer, n As Integer, ptr As Integer, nw As Integer
 
-        If cptr = 0 Then Beep() : Return False
-        ptr = cptr
+        If slptr = 0 Then Beep() : Return False
+        ptr = slptr
         st = cst
         n = ScanSlotForCode(ptr, st, "VC")
         DeleteCode(ptr, n)
@@ -469,11 +469,11 @@ Partial Public Class ScoreType
 
     End Sub
 
-    Private Sub scan_for_id(ByVal code, ByVal id, ByRef slptr, ByRef cdptr, ByRef n, ByRef x)
+    Private Sub scan_for_id(ByVal code, ByVal id, ByRef slptr, ByRef cdptr, ByRef nslots, ByRef width)
         '*** returns slot ptr if id found ***
 
-        n = 0
-        x = 0
+        nslots = 0
+        width = 0
 
         Do
             cdptr = slptr + 3
@@ -481,8 +481,8 @@ Partial Public Class ScoreType
             ' Only "**SL" slots are counted. On a match, n and x include the found slot and cdptr
             ' points at the code. Otherwise slptr ends as 0.
             If SSSS(slptr) = "**SL" Then
-                n = n + 1
-                x = x + Slotwidth(slptr)
+                nslots = nslots + 1
+                width = width + Slotwidth(slptr)
 
                 ' A slot's code list runs until a code tagged "**".
                 While SS(cdptr) <> "**"
