@@ -225,9 +225,9 @@ Partial Public Class ScoreType
         Loop Until reslt Or EndOfScore(ptr)
     End Sub
 
-    Public Sub TransposeBlock(ByVal sptr, ByVal eptr, ByVal sst, ByVal est, ByVal int, ByVal withkeys, ByVal newkey)
-        Dim st As Integer, ptr As Integer, j As Integer, k As String, pos As Integer
-        Dim lod As Integer = 0, hid As Integer = 0, basekey As Integer, hiw As Integer, low As Integer, w As Integer
+    Public Sub TransposeBlock(ByVal sptr, ByVal eptr, ByVal sst, ByVal est, ByVal interval, ByVal withkeys, ByVal newkey)
+        Dim st As Integer, ptr As Integer, j As Integer, k As String, cdptr As Integer
+        Dim gckey As Integer = 0, gctype As Integer = 0, basekey As Integer, nlow As Integer, nhigh As Integer, w As Integer
 
         ' This routine transposes a given stave in the block from ptr1 to ptr2.
         ' If st is -1 then do all staves.
@@ -265,19 +265,19 @@ Partial Public Class ScoreType
             If SSSS(ptr) = "**SL" Then
                 If IsBarline(ptr) Then ResetAccshifts(sst, est)
                 ' ok now scan along for keys and NC's and do them.
-                pos = ptr + 3
-                Do While Not EndOfCodes(pos)
-                    k = SS(pos)
+                cdptr = ptr + 3
+                Do While Not EndOfCodes(cdptr)
+                    k = SS(cdptr)
                     If k = "CL" Then
-                        st = GetByte(pos, 2) : clef(st) = GetByte(pos + 1, 0)
+                        st = GetByte(cdptr, 2) : clef(st) = GetByte(cdptr + 1, 0)
                         ResetAccshift(0, st) : ResetAccshift(1, st)
                     ElseIf k = "KS" Then
-                        st = GetByte(pos, 2) : key(0, st) = GetByte(pos + 1, 0)
+                        st = GetByte(cdptr, 2) : key(0, st) = GetByte(cdptr + 1, 0)
                         If st >= sst And st <= est And withkeys Then
                             ' Multiplying semitones by 7 moves round the circle of fifths; key 8
                             ' up 2 gives 0, then 2, then code 10; key 8 down 1 gives 13.
                             basekey = ((key(0, st) And 255) + 4) Mod 12
-                            basekey = (basekey + (7 * int) + 1200) Mod 12  'this is temporary to convert minus to maybe plus key
+                            basekey = (basekey + (7 * interval) + 1200) Mod 12  'this is temporary to convert minus to maybe plus key
                             ' But some scores are written with flat based keys. Best convert minus to flat so as to have one minus
                             ' then we can Mod(-1) -> Mod(11) & +1200 to convert it back to flat. without this if we convert to plus it
                             ' won't convert to a flat from a plus.
@@ -285,40 +285,40 @@ Partial Public Class ScoreType
                             ' Keeps the code in 2..13; key 8 up 1 gives 15, stored as 3.
                             If basekey > 13 Then basekey = basekey - 12
                             ' The upper bits of the key word are kept.
-                            PutInteger(pos + 1, basekey Or (SCD(pos + 1) And (-256)))
+                            PutInteger(cdptr + 1, basekey Or (SCD(cdptr + 1) And (-256)))
                             key(1, st) = basekey
                         Else
                             key(1, st) = key(0, st)
                         End If
                         ResetAccshift(0, st) : ResetAccshift(1, st)
                     ElseIf k = "NC" Then
-                        st = GetByte(pos, 2)
+                        st = GetByte(cdptr, 2)
                         If st >= sst And st <= est Then
                             ' The low nibble and high nibble together give the number of notes.
-                            hiw = SCD(pos + 3) And 15 : low = SCD(pos + 3) >> 4 And 15
-                            For w = 1 To hiw + low
+                            nlow = SCD(cdptr + 3) And 15 : nhigh = SCD(cdptr + 3) >> 4 And 15
+                            For w = 1 To nlow + nhigh
                                 If withkeys Then
-                                    TransposeNote1(pos, st, w, int)
+                                    TransposeNoteInKey(cdptr, st, w, interval)
                                 Else
-                                    TransposeNote2(pos, st, w, int)
+                                    TransposeNoteChromatic(cdptr, st, w, interval)
                                 End If
                             Next w
                         End If
                     ElseIf k = "GC" Then
-                        st = GetByte(pos, 2)
+                        st = GetByte(cdptr, 2)
                         If st >= sst And st <= est Then
-                            GetGchordKeyType(SCD(pos + 2), lod, hid)
-                            If lod > -1 Then
+                            GetGchordKeyType(SCD(cdptr + 2), gckey, gctype)
+                            If gckey > -1 Then
                                 ' The +1200 keeps the Mod non-negative for intervals down to -171.
-                                lod = (lod + (7 * int) + 1200) Mod 12
-                                PutInteger(pos + 2, GuitarChords(lod, hid))
-                                j = 3 + (Len(GuitarChordNames(lod, hid)) + 4 >> 2) - GetByte(pos, 3)
-                                If j > 0 Then MoveData(pos + 3, j) : Increment(ptr + 1, j) : Increment(pos, j << 24) : eptr += j
-                                PutString(pos + 3, GuitarChordNames(lod, hid))
+                                gckey = (gckey + (7 * interval) + 1200) Mod 12
+                                PutInteger(cdptr + 2, GuitarChords(gckey, gctype))
+                                j = 3 + (Len(GuitarChordNames(gckey, gctype)) + 4 >> 2) - GetByte(cdptr, 3)
+                                If j > 0 Then MoveData(cdptr + 3, j) : Increment(ptr + 1, j) : Increment(cdptr, j << 24) : eptr += j
+                                PutString(cdptr + 3, GuitarChordNames(gckey, gctype))
                             End If
                         End If
                     End If
-                    pos = NextCode(pos)
+                    cdptr = NextCode(cdptr)
                 Loop
                 TidySlot(ptr, -1, 0)
             End If

@@ -4,7 +4,7 @@ Option Explicit On
 Imports VB = Microsoft.VisualBasic
 Partial Public Class ScoreType
 
-    Private Sub TransposeNote1(ByVal cdptr, ByVal st, ByVal n, ByVal int)
+    Private Sub TransposeNoteInKey(ByVal cdptr, ByVal st, ByVal n, ByVal interval)
 
         Dim k, c, cl As Integer
         k = key(0, st) And 255
@@ -16,28 +16,28 @@ Partial Public Class ScoreType
         Dim noteName As Integer
         Dim existing As Integer
         Dim newnotename As Integer
-        Dim newaccnum As Integer
-        Dim newpitchacc As Integer
+        Dim newshift As Integer
+        Dim oldshift As Integer
 
         ' Staff-step shift for the key change from k to c, where 4 steps per key difference is
         ' taken mod 7. The +70 keeps Mod non-negative. Example: c - k = 1 gives 4, and c - k = -1
         ' gives 276 Mod 7 = 3.
         pitchchange = (4 * (c - k + 70)) Mod 7
         ' A whole octave overrides the key-derived shift with 7 staff steps.
-        If int = 12 Then pitchchange = 7
-        If int = -12 Then pitchchange = -7
+        If interval = 12 Then pitchchange = 7
+        If interval = -12 Then pitchchange = -7
         ' Downward intervals use the same degree one octave lower, so 3 becomes -4.
-        If int < 0 And pitchchange > 0 Then pitchchange = pitchchange - 7
+        If interval < 0 And pitchchange > 0 Then pitchchange = pitchchange - 7
 
         existing = SCD(cdptr + 3 + n)
         noteName = existing And 63
         ' Degree 0-6 of the note before the move, relative to the clef offset. It is used to look
         ' up the old key's entry.
         newnotename = (noteName - ClefOffset(cl) + 70) Mod 7
-        newpitchacc = Mastershift(k, newnotename)
+        oldshift = Mastershift(k, newnotename)
         newnotename = (noteName + pitchchange - ClefOffset(cl) + 70) Mod 7
 
-        newaccnum = Mastershift(c, newnotename)
+        newshift = Mastershift(c, newnotename)
 
         accCode = (existing >> 8) And 7
         shift = AccShift(accCode)
@@ -47,35 +47,35 @@ Partial Public Class ScoreType
         ' is left as it is.
         Select Case True
             Case accCode = 0
-            Case shift = newpitchacc Or (accCode = 3 And newpitchacc = 0)
+            Case shift = oldshift Or (accCode = 3 And oldshift = 0)
                 Select Case True
-                    Case newaccnum = 0 : accCode = 3
-                    Case newaccnum = 1 : accCode = 1
-                    Case newaccnum = -1 : accCode = 2
+                    Case newshift = 0 : accCode = 3
+                    Case newshift = 1 : accCode = 1
+                    Case newshift = -1 : accCode = 2
                 End Select
-            Case shift = newpitchacc + 1 Or (accCode = 3 And newpitchacc = -1)
+            Case shift = oldshift + 1 Or (accCode = 3 And oldshift = -1)
                 Select Case True
-                    Case newaccnum = 0 : accCode = 1
-                    Case newaccnum = 1 : accCode = 4
-                    Case newaccnum = -1 : accCode = 3
+                    Case newshift = 0 : accCode = 1
+                    Case newshift = 1 : accCode = 4
+                    Case newshift = -1 : accCode = 3
                 End Select
-            Case shift = newpitchacc - 1 Or (accCode = 3 And newpitchacc = 1)
+            Case shift = oldshift - 1 Or (accCode = 3 And oldshift = 1)
                 Select Case True
-                    Case newaccnum = 0 : accCode = 2
-                    Case newaccnum = 1 : accCode = 3
-                    Case newaccnum = -1 : accCode = 5
+                    Case newshift = 0 : accCode = 2
+                    Case newshift = 1 : accCode = 3
+                    Case newshift = -1 : accCode = 5
                 End Select
-            Case shift = newpitchacc + 2
+            Case shift = oldshift + 2
                 Select Case True
-                    Case newaccnum = 0 : accCode = 4
-                    Case newaccnum = 1 : accCode = -1
-                    Case newaccnum = -1 : accCode = 1
+                    Case newshift = 0 : accCode = 4
+                    Case newshift = 1 : accCode = -1
+                    Case newshift = -1 : accCode = 1
                 End Select
-            Case shift = newpitchacc - 2
+            Case shift = oldshift - 2
                 Select Case True
-                    Case newaccnum = 0 : accCode = 5
-                    Case newaccnum = 1 : accCode = 2
-                    Case newaccnum = -1 : accCode = -1
+                    Case newshift = 0 : accCode = 5
+                    Case newshift = 1 : accCode = 2
+                    Case newshift = -1 : accCode = -1
                 End Select
             Case Else : accCode = -1
         End Select
@@ -87,7 +87,7 @@ Partial Public Class ScoreType
         ' other bit of the word.
         PutInteger(cdptr + 3 + n, (existing And &HFFFFF8C0) + noteName + pitchchange + (accCode << 8))
     End Sub
-    Private Sub TransposeNote2(ByVal cdptr, ByVal st, ByVal n, ByVal int)
+    Private Sub TransposeNoteChromatic(ByVal cdptr, ByVal st, ByVal n, ByVal interval)
 
         Dim existing, a, x As Integer
 
@@ -97,7 +97,7 @@ Partial Public Class ScoreType
         x = CalcPitch(0, st, existing)
         ' Shifts are stored plus 16, so readers of AccSh must subtract 16.
         If a > 0 Then AccSh(0, st, existing And &H3F) = AccShift(a) + 16 'captures accidental shift code
-        existing = CodePitch(st, x + int)
+        existing = CodePitch(st, x + interval)
         a = (existing >> 8) And 7
         If a > 0 Then AccSh(1, st, existing And &H3F) = AccShift(a) + 16 'captures accidental shift code
         ' Bits outside the note and accidental fields come from the original word.
@@ -109,15 +109,15 @@ Partial Public Class ScoreType
     ''' selected note's position. Nothing happens when no block is selected (sbptr = 0).
     ''' </summary>
     Public Sub ShiftBlock(ByVal d, ByVal bud, ByVal altkey)
-        Dim c, i, p As Integer
+        Dim c, i, st As Integer
         Dim scode As String
         If sbptr = 0 Then Exit Sub
         c = sbptr
         Do While Not EndOfScore(c) And c <= ebptr
             i = c + 3
             Do While Not EndOfCodes(i)
-                p = GetByte(i, 2)
-                If p >= sbst And p <= ebst Then
+                st = GetByte(i, 2)
+                If st >= sbst And st <= ebst Then
                     scode = SS(i)
                     If scode = "NC" Then
                         Dim critsplit, altered As Boolean

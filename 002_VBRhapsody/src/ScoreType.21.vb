@@ -61,10 +61,10 @@ Partial Public Class ScoreType
 	
 	
 	Public Function CopyBlock(ByVal sptr As Object, ByVal eptr As Object, ByVal sst As Object, ByVal est As Object, ByVal cst As Object, ByVal copy As Object, ByVal insert As Object, ByVal DestScNo As Object) As Object
-		'XPtr is the pointer that we will be
+		'axptr is the pointer that we will be
 		'scanning through the _source.
 		'That is, the slot that we are going
-		'to copy into CursorPtr.
+		'to copy into bxptr.
 		
 		If sptr = 0 Then 'No selection.
 			CopyBlock = False
@@ -80,14 +80,14 @@ Partial Public Class ScoreType
 		Dim x As Integer
 		Dim j As Integer
 		Dim jj As Integer
-		Dim fx As String
+		Dim code As String
 		Dim k As Integer
 		Dim i As Integer
-		Dim extra As Integer
-		Dim be As Integer
-		Dim mmm As Integer
-		Dim ddd As Integer
-		Dim mzz As Boolean
+		Dim idoffset As Integer
+		Dim lastdestst As Integer
+		Dim srcst As Integer
+		Dim destst As Integer
+		Dim wanted As Boolean
 		Dim deleted As Boolean
 		Dim length As Integer
 		Dim mydat() As Object
@@ -95,7 +95,7 @@ Partial Public Class ScoreType
 		Dim rnd As New System.Random
 		
 		'Make a random number to write into the slots copied first.
-		extra = rnd.Next(&HFFFFFF) 'The number of the original copied slot.
+		idoffset = rnd.Next(&HFFFFFF) 'Added to the ids of the copied phrase marks and hairpins.
 		
 		If MainModule.Score(DestScNo).cptr = 0 Then
 			MsgBox("Place the cursor at the point where the block is to be copied.")
@@ -105,8 +105,8 @@ Partial Public Class ScoreType
 		
 		' This is the destination staff of the last source staff; e.g. cursor staff 3 with staves
 		' 2 to 4 selected gives 5, which must not exceed SCD(7).
-		be = MainModule.Score(DestScNo).cst + est - sst
-		If be > MainModule.Score(DestScNo).SCD(7) Then 'Not enough staves.
+		lastdestst = MainModule.Score(DestScNo).cst + est - sst
+		If lastdestst > MainModule.Score(DestScNo).SCD(7) Then 'Not enough staves.
 			MsgBox("There are not enough staves to copy into.")
 			CopyBlock = False
 			Exit Function
@@ -148,28 +148,28 @@ Partial Public Class ScoreType
 					xxptr = axptr + 3
 					Do Until EndOfCodes(xxptr)
 						
-						fx = SS(xxptr) 'Get the code mnemonic.
+						code = SS(xxptr) 'Get the code mnemonic.
 						
-						mmm = GetByte(xxptr, 2) 'Is the code at the correct staff?
-						If mmm >= sst And mmm <= est Then
+						srcst = GetByte(xxptr, 2) 'Is the code at the correct staff?
+						If srcst >= sst And srcst <= est Then
 							
-							ddd = MainModule.Score(DestScNo).cst + mmm - sst
+							destst = MainModule.Score(DestScNo).cst + srcst - sst
 							
-							mzz = False 'Is the code correctly selected?
+							wanted = False 'Is the code correctly selected?
 							Select Case copy
 								Case "Everything"
-									mzz = True
+									wanted = True
 								Case "Up tails only"
-									If fx = "NC" And Not GetBit(xxptr + 2, 16) Then mzz = True
+									If code = "NC" And Not GetBit(xxptr + 2, 16) Then wanted = True
 								Case "Down tails only"
-									If fx = "NC" And GetBit(xxptr + 2, 16) Then mzz = True
+									If code = "NC" And GetBit(xxptr + 2, 16) Then wanted = True
 								Case "Notes and rests"
-									If fx = "NC" Or fx = "RS" Then mzz = True
+									If code = "NC" Or code = "RS" Then wanted = True
 								Case "Text"
-									If fx = "TX" Then mzz = True
+									If code = "TX" Then wanted = True
 							End Select
 							
-							If mzz = True Then 'The code should be copied.
+							If wanted = True Then 'The code should be copied.
 								
 								length = GetByte(xxptr, 3)
 								
@@ -180,10 +180,10 @@ Partial Public Class ScoreType
 									mydat(i) = GetInt(xxptr + i)
 								Next 
 								'Change the staff to the destination staff.
-								mydat(0) = (mydat(0) And &HFF00FFFF) Or (ddd << 16)
-								'Change the extra field in a text line.
-								If fx = "HP" Or fx = "PM" Or fx = "HQ" Or fx = "PN" Then
-									mydat(1) = mydat(1) + extra
+								mydat(0) = (mydat(0) And &HFF00FFFF) Or (destst << 16)
+								'Change the id field in a text line.
+								If code = "HP" Or code = "PM" Or code = "HQ" Or code = "PN" Then
+									mydat(1) = mydat(1) + idoffset
 								End If
 								MainModule.Score(DestScNo).PutIntegers(MainModule.Score(DestScNo).bxptr + 3, length, mydat)
 							End If

@@ -3,7 +3,7 @@ Partial Public Class ScoreType
     Public Sub ReBarBlock()
 
         Dim barstrat As Boolean = True
-        Dim sptr, meter, thismeter As Integer
+        Dim sptr, slotlen, barpos As Integer
 
         If sbptr = 0 Then Exit Sub
         sptr = sbptr
@@ -15,39 +15,39 @@ Partial Public Class ScoreType
 
         ScanScoreUpto(sbptr, 0, False)
 
-        meter = 0
-        thismeter = 0
+        slotlen = 0
+        barpos = 0
         If IsBarline3(sptr) Then sptr = NextSlot(sptr)
         Do While Not EndOfScore(sptr) And sptr <= ebptr
             ' The first pass turns each slot's running position in the bar into its own length.
             ' For example, positions 2, 4, 8 give lengths 2, 2, 4.
-            meter = GetNibble(sptr + 2, 1) - thismeter
+            slotlen = GetNibble(sptr + 2, 1) - barpos
             If SCD(sptr + 1) < 0 Then DeleteSlot(sptr)
-            thismeter = GetNibble(sptr + 2, 1)
-            PutNibble(sptr + 2, 1, meter)
+            barpos = GetNibble(sptr + 2, 1)
+            PutNibble(sptr + 2, 1, slotlen)
             sptr = NextSlot(sptr)
         Loop
 
         sptr = sbptr
-        thismeter = 0
+        barpos = 0
         If IsBarline3(sptr) Then sptr = NextSlot(sptr)
 
         ' The second pass adds the lengths back up and inserts a barline whenever the total
         ' reaches the bar length. A note running past the bar stops the pass.
         Do While Not EndOfScore(sptr) And sptr <= ebptr
             SetMicrobeatsForSlot(sptr)
-            thismeter = thismeter + GetNibble(sptr + 2, 1)
+            barpos = barpos + GetNibble(sptr + 2, 1)
             Select Case True
-                Case thismeter > microbeats
+                Case barpos > microbeats
                     MsgBox("This routine cannot split notes. Please do this by hand first before trying again.")
                     Exit Do
-                Case thismeter = microbeats
+                Case barpos = microbeats
                     InsertSlot(sptr, &H8001, microbeats)
                     sptr = NextSlot(sptr)
-                    thismeter = 0
+                    barpos = 0
                     PutNibble(sptr + 2, 1, 0)
                 Case Else
-                    PutNibble(sptr + 2, 1, thismeter)
+                    PutNibble(sptr + 2, 1, barpos)
             End Select
             sptr = NextSlot(sptr)
         Loop
@@ -206,7 +206,7 @@ Partial Public Class ScoreType
     Public Sub DeleteStave(ByVal st)
 
         Dim z, stsl, stin, stsy As Integer
-        Dim stinsy, stmask As Long
+        Dim mask, stmask As Long
 
         If SCD(7) = 1 Then
             MsgBox("You cannot delete the last stave.")
@@ -251,13 +251,13 @@ Partial Public Class ScoreType
                         Select Case SS(stsy)
 
                             Case "SD"
-                                stinsy = GetLong(stsy + 5)
+                                mask = GetLong(stsy + 5)
                                 stmask = (1L << st) - 1
                                 ' Drops bit st from the stave mask. Bits below st stay and bits
                                 ' above it move down one, so with st = 2 the mask 0b10110 becomes
                                 ' 0b1010.
-                                stinsy = (stinsy >> 1 And Not stmask) Or (stinsy And stmask)
-                                PutLong(stsy + 5, stinsy)
+                                mask = (mask >> 1 And Not stmask) Or (mask And stmask)
+                                PutLong(stsy + 5, mask)
                                 ' Removes the deleted stave's word from the SD code. It then
                                 ' shrinks the slot length and the code length (top byte) by one.
                                 MoveData(stsy + 6 + st, -1)
@@ -265,10 +265,10 @@ Partial Public Class ScoreType
                                 Increment(stsy, -&H1000000)
 
                             Case "FD"
-                                stinsy = GetLong(stsy + 3)
+                                mask = GetLong(stsy + 3)
                                 stmask = (1L << st) - 1
-                                stinsy = (stinsy >> 1 And Not stmask) Or (stinsy And stmask)
-                                PutLong(stsy + 3, stinsy)
+                                mask = (mask >> 1 And Not stmask) Or (mask And stmask)
+                                PutLong(stsy + 3, mask)
 
                         End Select
 
@@ -304,7 +304,7 @@ Partial Public Class ScoreType
 
     Public Sub AddStaves(ByVal below As Object, ByVal CopyKeysigs As Object)
 
-        Dim newblocklength, y, z, zstptr, bstptr, stptr, blst, extrastaves, newst As Integer
+        Dim newblocklength, y, z, cdptr, lowmask, stptr, codest, extrastaves, newst As Integer
 
         newst = cst
         ' Entry 0 holds the number of staves to add, and entries 1 onward describe each one.
@@ -344,39 +344,39 @@ Partial Public Class ScoreType
                 Select Case SSSS(stptr)
 
                     Case "**SY"
-                        zstptr = ScanSlotForCode(stptr, -1, "SD")
-                        If zstptr > 0 Then
+                        cdptr = ScanSlotForCode(stptr, -1, "SD")
+                        If cdptr > 0 Then
                             If newst < 32 Then
-                                bstptr = (1L << newst) - 1
-                                PutInteger(zstptr + 6, (SCD(zstptr + 6) << 1) - (SCD(zstptr + 5) < 0))
+                                lowmask = (1L << newst) - 1
+                                PutInteger(cdptr + 6, (SCD(cdptr + 6) << 1) - (SCD(cdptr + 5) < 0))
                                 ' Opens a gap at bit newst in the low mask word and sets that bit
                                 ' for the new stave. Bits from newst up move one place higher, so
                                 ' with newst = 2 the mask 0b101 becomes 0b1101.
-                                PutInteger(zstptr + 5, (SCD(zstptr + 5) And Not bstptr) << 1 Or (SCD(zstptr + 5) And bstptr) Or 1 << newst)
+                                PutInteger(cdptr + 5, (SCD(cdptr + 5) And Not lowmask) << 1 Or (SCD(cdptr + 5) And lowmask) Or 1 << newst)
                             Else
-                                bstptr = (1 << newst - 32) - 1
-                                PutInteger(zstptr + 6, (SCD(zstptr + 6) And Not bstptr) << 1 Or (SCD(zstptr + 6) And bstptr) Or (1 << newst - 32))
+                                lowmask = (1 << newst - 32) - 1
+                                PutInteger(cdptr + 6, (SCD(cdptr + 6) And Not lowmask) << 1 Or (SCD(cdptr + 6) And lowmask) Or (1 << newst - 32))
                             End If
                             ' Opens one per-stave word at the new stave's index. The slot length
                             ' and the code length (top byte) both grow by one to match.
-                            MoveData(zstptr + 6 + newst, 1)
+                            MoveData(cdptr + 6 + newst, 1)
                             Increment(stptr + 1, 1)
-                            Increment(zstptr, &H1000000)
-                            PutInteger(zstptr + 6 + newst, My.Settings.StaveData3)
+                            Increment(cdptr, &H1000000)
+                            PutInteger(cdptr + 6 + newst, My.Settings.StaveData3)
                         End If
 
                     Case "**SL"
 
                         z = stptr + 3
                         Do Until EndOfCodes(z)
-                            blst = GetByte(z, 2)
+                            codest = GetByte(z, 2)
                             ' The stave number sits in bits 16 to 23 of the code word. Every code
                             ' from the new stave onward moves down one stave.
-                            If blst >= newst Then PutInteger(z, SCD(z) And &HFF00FFFF Or ((blst + 1) << 16))
-                            ' blst is the stave number before renumbering, so this matches the key
+                            If codest >= newst Then PutInteger(z, SCD(z) And &HFF00FFFF Or ((codest + 1) << 16))
+                            ' codest is the stave number before renumbering, so this matches the key
                             ' signature of the stave just displaced and copies it for the new
                             ' stave.
-                            If SS(z) = "KS" And blst = newst And CopyKeysigs Then
+                            If SS(z) = "KS" And codest = newst And CopyKeysigs Then
                                 MoveData(z, 2)
                                 Increment(stptr + 1, 2)
                                 ' Builds a two-word KS code with length 2 in the top byte and the
@@ -399,8 +399,8 @@ Partial Public Class ScoreType
             ' slot is inserted there if it holds no such code.
             If NewStaves(y).stclef > 0 Then
                 stptr = NextSlot(4)
-                zstptr = ScanSlotForCode(stptr, -1, "CL")
-                If zstptr = 0 Then InsertSlot(stptr, 0, 0)
+                cdptr = ScanSlotForCode(stptr, -1, "CL")
+                If cdptr = 0 Then InsertSlot(stptr, 0, 0)
                 If NewStaves(y).stclef < 0 Then NewStaves(y).stclef = 0
                 NewDoubletCode(stptr, newst, "CL", NewStaves(y).stclef)
                 TidySlot(stptr, -1, 0)
@@ -408,8 +408,8 @@ Partial Public Class ScoreType
 
             If NewStaves(y).stkey > 0 Then
                 stptr = NextSlot(NextSlot(4))
-                zstptr = ScanSlotForCode(stptr, -1, "KS")
-                If zstptr = 0 Then InsertSlot(stptr, 0, 0)
+                cdptr = ScanSlotForCode(stptr, -1, "KS")
+                If cdptr = 0 Then InsertSlot(stptr, 0, 0)
                 If NewStaves(y).stkey < 0 Then NewStaves(y).stkey = 8
                 NewDoubletCode(stptr, newst, "KS", NewStaves(y).stkey)
                 TidySlot(stptr, -1, 0)
@@ -431,8 +431,8 @@ Partial Public Class ScoreType
 
         Dim FullSTdata() As Integer
 
-        Dim bardb As Integer
-        Dim bwly As Long
+        Dim pair As Integer
+        Dim fdmask As Long
 
         sp1 = 4
         csz = 0
@@ -486,20 +486,20 @@ Partial Public Class ScoreType
                                 stsy = GetLong(z + 5)
                                 ' Reads the mask bits for st and st + 1. Only 01 and 10 differ, so
                                 ' Xor 3 swaps them and leaves 00 or 11 unchanged.
-                                bardb = stsy >> st And 3
-                                If bardb = 1 Or bardb = 2 Then
-                                    bardb = bardb Xor 3
-                                    stsy = (stsy And Not (3L << st)) Or (CLng(bardb) << st)
+                                pair = stsy >> st And 3
+                                If pair = 1 Or pair = 2 Then
+                                    pair = pair Xor 3
+                                    stsy = (stsy And Not (3L << st)) Or (CLng(pair) << st)
                                     PutLong(z + 5, stsy)
                                 End If
 
                             Case "FD"
-                                bwly = GetLong(z + 3)
-                                bardb = bwly >> st And 3
-                                If bardb = 1 Or bardb = 2 Then
-                                    bardb = bardb Xor 3
-                                    bwly = (bwly And Not (3L << st)) Or (CLng(bardb) << st)
-                                    PutLong(z + 3, bwly)
+                                fdmask = GetLong(z + 3)
+                                pair = fdmask >> st And 3
+                                If pair = 1 Or pair = 2 Then
+                                    pair = pair Xor 3
+                                    fdmask = (fdmask And Not (3L << st)) Or (CLng(pair) << st)
+                                    PutLong(z + 3, fdmask)
                                 End If
 
                         End Select

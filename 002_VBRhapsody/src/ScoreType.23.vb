@@ -19,53 +19,53 @@ Partial Public Class ScoreType
     End Sub
 
     Public Sub PutStaveData(ByVal st)
-        Dim b1, b2 As Boolean
-        Dim byteoff As Integer
+        Dim hadmap, hasmap As Boolean
+        Dim blptr As Integer
         Dim p As Integer
 
         ' Scan the staves to find the correct stave block
-        byteoff = 4
+        blptr = 4
         For n As Integer = 1 To st
-            byteoff = NextBlock(byteoff)
+            blptr = NextBlock(blptr)
         Next
 
         ' Read the stored pitch-map flag before the new settings overwrite it. Comparing old and
         ' new decides whether 32 cells are inserted or removed.
-        b1 = (SCD(byteoff + 3) And &H2000000) <> 0
-        b2 = (STD.stdata1 And &H2000000) <> 0
-        PutInteger(byteoff + 3, STD.stdata1)
-        PutInteger(byteoff + 4, STD.stdata2)
-        PutInteger(byteoff + 5, STD.stdata3)
+        hadmap = (SCD(blptr + 3) And &H2000000) <> 0
+        hasmap = (STD.stdata1 And &H2000000) <> 0
+        PutInteger(blptr + 3, STD.stdata1)
+        PutInteger(blptr + 4, STD.stdata2)
+        PutInteger(blptr + 5, STD.stdata3)
 
-        If b1 And Not b2 Then
-            MoveData(byteoff + 6, -32)
+        If hadmap And Not hasmap Then
+            MoveData(blptr + 6, -32)
             ' The two offsets at +1 and +2 shift by the same 32 cells so the data after them can
             ' still be found.
-            Increment(byteoff + 1, -32)
-            Increment(byteoff + 2, -32)
+            Increment(blptr + 1, -32)
+            Increment(blptr + 2, -32)
         End If
-        If b2 And Not b1 Then
-            MoveData(byteoff + 6, 32)
-            Increment(byteoff + 1, 32)
-            Increment(byteoff + 2, 32)
+        If hasmap And Not hadmap Then
+            MoveData(blptr + 6, 32)
+            Increment(blptr + 1, 32)
+            Increment(blptr + 2, 32)
         End If
-        If b2 Then
-            PutIntegers(byteoff + 6, 32, STD.stpitchmap)
+        If hasmap Then
+            PutIntegers(blptr + 6, 32, STD.stpitchmap)
         End If
 
-        p = byteoff + 2
+        p = blptr + 2
         ' Each string starts where the length stored at p points, so name, abbreviation and voice
         ' must be written in this order.
-        p += SCD(p) : ChangeString(byteoff, 0, p, STD.stname)
-        p += SCD(p) : ChangeString(byteoff, 0, p, STD.stabbreviation)
-        p += SCD(p) : ChangeString(byteoff, 0, p, STD.stvoice)
+        p += SCD(p) : ChangeString(blptr, 0, p, STD.stname)
+        p += SCD(p) : ChangeString(blptr, 0, p, STD.stabbreviation)
+        p += SCD(p) : ChangeString(blptr, 0, p, STD.stvoice)
 
         '
         ' Now fix up the score level data not normally accessed by user
         ' 
-        byteoff = 4  ' skip over headers
-        byteoff = NextSystemPtr(byteoff, 0)
-        p = ScanSlotForCode(byteoff, -1, "SD") ' start next system slot, look for score data
+        blptr = 4  ' skip over headers
+        blptr = NextSystemPtr(blptr, 0)
+        p = ScanSlotForCode(blptr, -1, "SD") ' start next system slot, look for score data
         PutInteger(p + 6 + st, STD.stdata3)
 
         ExtendAndUpdate()
