@@ -499,8 +499,8 @@ Partial Public Class ScoreType
         End If
         NewStaves(st).stdata2 = &H40000000
         NewStaves(st).stdata3 = &H600060
-        ' -1 marks a clef or key as not yet set; CopyFirstStaffData gives an unset key the value 8 on staff
-        ' 1.
+        ' -1 marks a clef or key as not yet set; CopyFirstStaffData gives an unset key the value 8
+        ' on staff 1.
         NewStaves(st).stclef = -1
         NewStaves(st).stkey = -1
         NewStaves(st).stname = ""
