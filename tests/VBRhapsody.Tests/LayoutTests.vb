@@ -1,5 +1,5 @@
 ''' <summary>
-''' Layout jobs: aligning and kerning bars (UpdateQueues with MoveNotecluster/MoveRest) and
+''' Layout: aligning and kerning bars (UpdateQueues with MoveNotecluster/MoveRest) and
 ''' building and removing formats with a stave selection (IsSelected, ScanSlotForObject).
 ''' </summary>
 Public Class LayoutTests

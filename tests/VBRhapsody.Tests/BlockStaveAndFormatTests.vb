@@ -1,8 +1,8 @@
 Imports System.Drawing
 Imports System.Windows.Forms
 
-''' <summary>Score engine jobs 6-11: transposition, block edits, staves, formats, headings, MainModule helpers.</summary>
-Public Class EngineTests2
+''' <summary>Score engine: transposition, block edits, staves, formats, headings, MainModule helpers.</summary>
+Public Class BlockStaveAndFormatTests
 
     ''' <summary>A new score with one stave per clef given: stave i on channel i - 1, named "Si",
     ''' abbreviated "si".</summary>
@@ -88,7 +88,6 @@ Public Class EngineTests2
         If err IsNot Nothing Then Throw New Exception("The job failed", err)
     End Sub
 
-    ' Job 6
     <Fact>
     Public Sub TranspositionMovesNotesKeysAndChords()
         Dim s = Load(), ks = s.NextSlot(s.NextSlot(4))
@@ -118,7 +117,6 @@ Public Class EngineTests2
         Assert.Equal("0: KS2=B0B", Dump(s, s.PreviousSlot(NoteSlot(s, 5)), 1))
     End Sub
 
-    ' Job 7
     <Fact>
     Public Sub BlockEditsChangeTheSelectionOnly()
         Dim s = Load()
@@ -182,7 +180,6 @@ Public Class EngineTests2
         Assert.Equal("0: NC1=6,0,10000001,1F |192 |192 0: NC1=6,0,10000001,1C 192: NC1=4,0,10000001,23", Dump(d, d.NextSlot(NoteSlot(d, 2)), 5))
     End Sub
 
-    ' Job 8
     <Fact>
     Public Sub StavesAreAddedMovedPutAndDeleted()
         Dim s = Blank(1, 5, 1), cl = s.NextSlot(4)
@@ -233,7 +230,6 @@ Public Class EngineTests2
         Assert.Equal((1L << 31) Or 4L, s.GetLong(SD(s, fn) + 5))
     End Sub
 
-    ' Job 9
     <Fact>
     Public Sub FormatIsCreatedReadReformattedAndRepaginated()
         Dim s = Load(), hits(1) As Integer
@@ -297,7 +293,6 @@ Public Class EngineTests2
         Assert.Equal("", s.ReportText)
     End Sub
 
-    ' Job 10
     <Fact>
     Public Sub HeadingsAndFontsComeBack()
         Dim s = Blank(1), cfg = VBRhapsody.Settings.Default
@@ -321,7 +316,6 @@ Public Class EngineTests2
         Assert.Equal("**ST", s.SSSS(s.NextBlock(4)))
     End Sub
 
-    ' Job 11
     <Fact>
     Public Sub MainModuleHelpers()
         Start()

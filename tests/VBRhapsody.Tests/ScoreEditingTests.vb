@@ -1,6 +1,6 @@
-''' <summary>Score engine jobs 1-5: load/save, undo/redo, cursor and score facts, clef/key/time, marks.</summary>
-Public Class EngineTests1
-    Private Shared ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "vbr-e1-" & Process.GetCurrentProcess().Id)).FullName
+''' <summary>Score engine: load/save, undo/redo, cursor and score facts, clef/key/time, marks.</summary>
+Public Class ScoreEditingTests
+    Private Shared ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "vbr-score-files-" & Process.GetCurrentProcess().Id)).FullName
 
     ''' <summary>Two treble staves and a 4/4 slot, as loadXMLfile builds them, saved and loaded as a .vbr.</summary>
     Private Shared Function Loaded() As ScoreType
@@ -31,7 +31,7 @@ Public Class EngineTests1
     End Function
 
     <Fact>
-    Public Sub Job1_SaveLoadBlankAndCopy()
+    Public Sub SaveLoadBlankAndCopy()
         Dim s = Loaded()
         Dim w = Words(s)
         s.SaveScore(Path.Combine(Dir, "a"), True)
@@ -68,7 +68,7 @@ Public Class EngineTests1
     End Sub
 
     <Fact>
-    Public Sub Job2_UndoRedoByMarkerGroups()
+    Public Sub UndoRedoByMarkerGroups()
         Dim s = Loaded()
         Assert.False(s.CanUndo())
         Dim w0 = Words(s)
@@ -100,7 +100,7 @@ Public Class EngineTests1
     End Sub
 
     <Fact>
-    Public Sub Job3_CursorAndScoreFacts()
+    Public Sub CursorAndScoreFacts()
         ' 3/4 at tempo 100 after a crotchet pickup: C5 (stave 1) and C3 (stave 2), E5, G5
         Dim s = FromMidi({{0, 0, &H20 Or 3 << 8 Or 4 << 16}, {0, 0, &H10 Or 100 << 8}, {96, 1, &H90 Or 72 << 8}, {96, 2, &H90 Or 48 << 8},
             {192, 1, &H80 Or 72 << 8}, {288, 1, &H90 Or 76 << 8}, {576, 1, &H80 Or 76 << 8}, {576, 1, &H90 Or 79 << 8},
@@ -151,7 +151,7 @@ Public Class EngineTests1
     End Sub
 
     <Fact>
-    Public Sub Job4_ClefKeyAndTime()
+    Public Sub ClefKeyAndTime()
         Dim s = FromXml()
         s.cst = 1
         Dim cl = s.NextSlot(4), ks = s.NextSlot(cl), ts = s.NextSlot(ks), p = s.NextSlot(ts)
@@ -189,7 +189,7 @@ Public Class EngineTests1
     End Sub
 
     <Fact>
-    Public Sub Job5_MarksAtTheCursor()
+    Public Sub MarksAtTheCursor()
         Dim s = Loaded()
         s.cptr = s.SetPointerTo("End", 0) : s.cst = 1 : s.cpos = 2
         Dim p = s.cptr
