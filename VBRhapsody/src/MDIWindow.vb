@@ -1,5 +1,4 @@
 Imports System.Math
-Imports System.IO.Ports
 
 Partial Public Class MDIWindow
     Inherits System.Windows.Forms.Form

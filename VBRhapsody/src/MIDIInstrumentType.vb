@@ -106,8 +106,6 @@ Public Class MIDIInstrumentType
             ' With groups, the instruments end at the next GROUP or at the section end.
             g = InStr(h + 1, tonesfile, "GROUP")
             If g > 0 And g < k Then k = g
-        Else
-            h = h
         End If
 
         If h = 0 Then
@@ -155,7 +153,6 @@ Public Class MIDIInstrumentType
 
         If VC.withgroups = True Then
             h = InStr(h, tonesfile, "GROUP " & VC.groupname)
-        Else : h = h
         End If
 
         If h = 0 Then
@@ -433,7 +430,7 @@ Public Class MIDIInstrumentType
 
         ' Reached only when no section yields a match.
         VC.sectionname = ""
-        VC.groupname = "" & Chr(34)
+        VC.groupname = Chr(34)
         VC.instrumentname = "<Not listed>"
         VC.stylename = ""
 

@@ -191,7 +191,6 @@ Module MainModule
             s = s & Str(x \ 12).Substring(1)
         End If
         NoteName = s
-        Exit Function
     End Function
 
     Public Function NoteNumber(ByVal name) As Object

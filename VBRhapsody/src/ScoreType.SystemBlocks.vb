@@ -21,7 +21,7 @@ Partial Public Class ScoreType
 
 		' Systems up to sptr keep their positions. Only the page they end on is recomputed, so
 		' placement resumes after them.
-		While slptr <= sptr And StrComp(SSSS(slptr), "****") <> 0
+		While slptr <= sptr And SSSS(slptr) <> "****"
 			My.Forms.MDIWindow.ProgressBar1.Value = 100 * slptr / SCD.Length
 			sdptr = ScanSlotForCode(slptr, -1, "SD")
 			' The SD word at offset 4 holds the system's vertical position, so position plus
@@ -44,7 +44,7 @@ Partial Public Class ScoreType
 			available = ((nextpage * pagelen) + pagelen) - bmargin
 		End If
 		
-		Do While StrComp(SSSS(slptr), "****") <> 0
+		Do While SSSS(slptr) <> "****"
 			My.Forms.MDIWindow.ProgressBar1.Value = 100 * slptr / SCD.Length
 			
 			'add the system height to any other height(s)
@@ -61,7 +61,7 @@ Partial Public Class ScoreType
 				totalht = totalht + inc
 				nitems = nitems + 1
 				sptr2 = NextSystemPtr(sptr2, fn)
-			Loop Until totalht > sysht Or StrComp(SSSS(sptr2), "****") = 0
+			Loop Until totalht > sysht Or SSSS(sptr2) = "****"
 			' The system that overflowed is taken back, so only systems that fit go on this page.
 			If totalht > sysht Then
 				totalht = totalht - inc
@@ -261,7 +261,7 @@ Partial Public Class ScoreType
         ' Slots are applied in order, so the last clef, key or "OB" change before slptr2 carries
         ' into the next system.
         Do
-            If StrComp(SSSS(slptr), "**SL") = 0 Then
+            If SSSS(slptr) = "**SL" Then
                 ' Set Clefs and key if not overridden by barline objects
                 ' Apply any barline objects that may be in system
 
@@ -269,7 +269,7 @@ Partial Public Class ScoreType
                     obar_type = 0
                 End If
                 t_block = slptr + 3
-                Do While StrComp(SS(t_block), "**") <> 0
+                Do While SS(t_block) <> "**"
                     Select Case SS(t_block)
                         Case "CL"
                             clef(GetByte(t_block, 2)) = SCD(t_block + 1)
@@ -338,7 +338,7 @@ Partial Public Class ScoreType
                 sxtra = sxtra + fright
                 enbk = 0
                 Bk(enbk) = fright + (slwidth << 8)
-            ElseIf StrComp(SSSS(slot), "**SL") = 0 Then
+            ElseIf SSSS(slot) = "**SL" Then
                 fright = 0
                 spos = ScanSlotForObject(slot, selection)
                 If spos > 0 Then 'if selected object in slot or
@@ -441,7 +441,7 @@ Partial Public Class ScoreType
                     End If
             End Select
             ' The end block always stops the scan, so the loop ends even when no rule matches.
-            If StrComp(SSSS(slot), "****") = 0 Then
+            If SSSS(slot) = "****" Then
                 thisone = True
                 cutptr = slot
                 optibar = enbk
@@ -458,7 +458,7 @@ Partial Public Class ScoreType
         End If
         PutBkByte(optibar, 2, 0)
         ' chop data at this point
-        If StrComp(SSSS(cutptr), "****") <> 0 Then
+        If SSSS(cutptr) <> "****" Then
             If IsBarline(cutptr) Then
                 bar_type = GetNibble(cutptr + 1, 1) And 4095S
             Else
