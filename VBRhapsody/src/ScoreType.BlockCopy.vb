@@ -124,7 +124,7 @@ Partial Public Class ScoreType
 		
 		' Time offset between the destination slot copied into and the first source slot. When not
 		' inserting, FindTs adds barline times to jj to keep the two scores aligned.
-		j = CInt(MainModule.Score(DestScNo).GetNibble(MainModule.Score(DestScNo).bxptr + 2, 1) - GetNibble(sxptr + 2, 1))
+		j = MainModule.Score(DestScNo).GetNibble(MainModule.Score(DestScNo).bxptr + 2, 1) - GetNibble(sxptr + 2, 1)
 		jj = 0
 		
 		Do Until EndOfScore(axptr) Or axptr > exptr 'For each slot in the _source selection.

@@ -76,9 +76,8 @@ Partial Public Class ScoreType
 #Region " Score and Editing Utilities "
 
     Private Function textlen(ByVal text)
-        Dim n As Integer
         ' Cells needed for a string. For example, 5 characters give (5+8)>>2 = 3.
-        n = (Len(text) + 8) >> 2 : Return n
+        Return (Len(text) + 8) >> 2
     End Function
 
 #End Region
