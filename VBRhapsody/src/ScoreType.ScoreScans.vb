@@ -4,9 +4,9 @@ Imports System.Math
 Partial Public Class ScoreType
 	Public Sub ScanScoreForXY(ByVal x, ByVal y, ByVal fnum, ByRef slptr, ByRef stave, ByRef pos, ByRef CurXorg, ByRef CurYorg, ByRef code, ByRef slptr2, ByRef cdptr, ByRef xorg, ByRef yorg)
 		Dim edgecode As String
-		Dim stno, jj, curwidth, mnum, ybottom, xpos, xend, px, py, staveptr, sltptr, scno, lookahead, ii, bsplag As Integer
+		Dim stno, slotnum, curwidth, ytop, ybottom, xpos, xend, px, py, staveptr, slwptr, stnum, lookahead, ii, byteslag As Integer
 		Dim st() As Integer
-		Dim dd As Long
+		Dim mask As Long
 		Dim searching As Boolean
 		
 		'best match found so far
@@ -23,9 +23,9 @@ Partial Public Class ScoreType
 		xorg = 0
 		yorg = 0
 		slptr = 4
-		scno = 0
+		stnum = 0
 		stave = 0
-		bsplag = 0
+		byteslag = 0
 		Dim dy As Integer
 		Dim bestxorg As Integer
 		' The scan ends at the "****" block, or ten blocks after the first slot containing x, so a
@@ -36,31 +36,31 @@ Partial Public Class ScoreType
 			End If
 			Select Case SSSS(slptr)
 				Case "**ST"
-					scno = scno + 1
-					stavetype(scno) = (SCD(slptr + 3) >> 19) And 7
+					stnum = stnum + 1
+					stavetype(stnum) = (SCD(slptr + 3) >> 19) And 7
 				Case "**SC"
 					stno = SCD(slptr + 3)
 					ReDim st(stno)
 				Case "**SY"
 					If GetByte(slptr + 1, 2) = fnum Then
 						searching = False
-						jj = 1
+						slotnum = 1
 						cdptr = slptr + 3
 						Do While SS(cdptr) <> "**"
 							Select Case SS(cdptr)
 								Case "SD"
 									xpos = SCD(cdptr + 3)
-									mnum = SCD(cdptr + 4)
-									ybottom = mnum
-									dd = GetLong(cdptr + 5)
+									ytop = SCD(cdptr + 4)
+									ybottom = ytop
+									mask = GetLong(cdptr + 5)
 									For ii = 1 To stno
-										If (dd And (1 << ii)) <> 0 Then
+										If (mask And (1 << ii)) <> 0 Then
 											stavetop(ii) = GetNibble(cdptr + 6 + ii, 0)
 											stavebot(ii) = GetNibble(cdptr + 6 + ii, 1)
-											st(ii) = mnum + stavetop(ii)
+											st(ii) = ytop + stavetop(ii)
 											ybottom = ybottom + (stavetop(ii) + stavebot(ii))
 											'ensure that the cursor can be placed above or below the first or last staves
-											If (y > mnum And y <= ybottom) Or (fnum = 0 And ii = 1 And y <= ybottom) Or (fnum = 0 And ii = stno And y > mnum) Then
+											If (y > ytop And y <= ybottom) Or (fnum = 0 And ii = 1 And y <= ybottom) Or (fnum = 0 And ii = stno And y > ytop) Then
 												searching = True
 												CurYorg = st(ii)
 												stave = ii
@@ -77,16 +77,16 @@ Partial Public Class ScoreType
 												End If
 											End If
 											' The next stave's top starts at this stave's bottom.
-											mnum = ybottom
+											ytop = ybottom
 										End If
 									Next ii
 									
 									If fnum = 0 Then
 										xpos = xpos + Slotwidth(slptr)
 									Else
-										sltptr = cdptr + 7 + stno
-										xpos = xpos + GetByte(sltptr + 1, 0)
-										bsplag = GetByte(sltptr + 1, 2)
+										slwptr = cdptr + 7 + stno
+										xpos = xpos + GetByte(slwptr + 1, 0)
+										byteslag = GetByte(slwptr + 1, 2)
 									End If
 							End Select
 							cdptr = NextCode(cdptr)
@@ -100,13 +100,13 @@ Partial Public Class ScoreType
 						Else
 							' A nonzero lag byte means the following slots share the previous
 							' width entry, so they take no width of their own.
-							If bsplag > 0 Then
-								bsplag = bsplag - 1
+							If byteslag > 0 Then
+								byteslag = byteslag - 1
 								curwidth = 0
 							Else
-								jj = jj + 1
-								curwidth = GetByte(sltptr + jj, 0)
-								bsplag = GetByte(sltptr + jj, 2)
+								slotnum = slotnum + 1
+								curwidth = GetByte(slwptr + slotnum, 0)
+								byteslag = GetByte(slwptr + slotnum, 2)
 							End If
 						End If
 						
@@ -115,29 +115,29 @@ Partial Public Class ScoreType
 						CurXorg = xorg
 						cdptr = slptr + 3
 						Do While SS(cdptr) <> "**"
-							scno = GetByte(cdptr, 2) ' this is screen SN
+							stnum = GetByte(cdptr, 2) ' this is screen SN
 							Select Case SS(cdptr)
 								Case "NC" 'skip notes belonging to different staffs
 								Case "PM", "PN"
 									yorg = st(GetByte(cdptr, 2)) 'this is sc from debug window
 									px = xorg + GetNibble(cdptr + 2, 1) ' this is player data xpos
-									py = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 2, 0)) 'this is player data Ypos
+									py = yorg - FN_reduce(stavetype(stnum), GetNibble(cdptr + 2, 0)) 'this is player data Ypos
 									' A hit must lie within 8 pixels on both axes.
 									If Abs(px - x) < 9 And Abs(py - y) < 9 Then
 										code = SS(cdptr)
 										slptr2 = slptr
-										stave = scno
+										stave = stnum
 										pos = 0
 										Exit Sub
 									Else
 										' If the first head misses, the second offset (first plus
 										' second nibble pair) is tried and reported as "CP".
 										px = xorg + GetNibble(cdptr + 2, 1) + GetNibble(cdptr + 3, 1) 'this is player data xpos
-										py = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 2, 0) + GetNibble(cdptr + 3, 0)) 'this is player data Ypos
+										py = yorg - FN_reduce(stavetype(stnum), GetNibble(cdptr + 2, 0) + GetNibble(cdptr + 3, 0)) 'this is player data Ypos
 										If Abs(px - x) < 9 And Abs(py - y) < 9 Then
 											code = "CP"
 											slptr2 = slptr
-											stave = scno
+											stave = stnum
 											pos = 0
 											Exit Sub
 										End If
@@ -145,26 +145,26 @@ Partial Public Class ScoreType
 								Case "HP", "HQ"
 									yorg = st(GetByte(cdptr, 2)) 'this is sc from debug window
 									px = xorg + GetNibble(cdptr + 2, 1) ' this is player data xpos
-									py = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 2, 0)) 'this is player data Ypos
+									py = yorg - FN_reduce(stavetype(stnum), GetNibble(cdptr + 2, 0)) 'this is player data Ypos
 									If Abs(px - x) < 9 And Abs(py - y) < 9 Then
 										code = SS(cdptr)
 										slptr2 = slptr
-										stave = scno
+										stave = stnum
 										pos = 0
 										Exit Sub
 									End If
 								Case "SB"
 									yorg = st(GetByte(cdptr, 2)) 'this is sc from debug window
 									px = xorg + GetNibble(cdptr + 1, 1) ' this is player data xpos
-									py = yorg - FN_reduce(stavetype(scno), GetNibble(cdptr + 1, 0)) 'this is player data Ypos
-									staveptr = FN_reduce(stavetype(scno), GetByte(cdptr + 2, 0))
+									py = yorg - FN_reduce(stavetype(stnum), GetNibble(cdptr + 1, 0)) 'this is player data Ypos
+									staveptr = FN_reduce(stavetype(stnum), GetByte(cdptr + 2, 0))
 									If Abs(px - x) < 9 Then
 										' This tests two points, staveptr above and below the
 										' stored Y.
 										If Abs(py - y + staveptr) < 9 Or Abs(py - y - staveptr) < 9 Then
 											code = SS(cdptr)
 											slptr2 = slptr
-											stave = scno
+											stave = stnum
 											pos = 0
 											Exit Sub
 										End If
@@ -214,7 +214,7 @@ Partial Public Class ScoreType
 			If IsSystemBlock(cptr) Then
 				If GetByte(cptr + 1, 2) = fnum Then
 					p = ScanSlotForCode(cptr, 0, "SD")
-					' The same offset as sltptr in ScanScoreForXY, with SCD(7) in place of stno.
+					' The same offset as slwptr in ScanScoreForXY, with SCD(7) in place of stno.
 					slwptr = p + 7 + SCD(7)
 					slotnum = 1
 					byteslag = GetByte(slwptr + slotnum, 2)
